@@ -1,0 +1,9 @@
+Namespace Enums
+''' <summary>
+''' Namespace for aurora enumerations
+''' </summary>
+Friend Class NamespaceDoc
+
+End Class
+
+End Namespace
