@@ -3,9 +3,9 @@ Imports System.ComponentModel
 Imports System.Linq
 Imports System.Text
 Imports AuroraSDK.Enums
-Imports Keyscan.Enums
+Imports Valvivio.Enums
 ''' <summary>
-''' Wraps one Keyscan.Door for binding. Status fields are read from the base door on first access
+''' Wraps one Valvivio.Door for binding. Status fields are read from the base door on first access
 ''' and then kept current by DoorPropertyChanged. Local edits are tracked in _wasModified, and
 ''' validation messages are kept in _propertyErrors, keyed by the name of a public property of this
 ''' class.
@@ -13,7 +13,7 @@ Imports Keyscan.Enums
 Public Class AuroraDoor
     Implements INotifyPropertyChanged, IDataErrorInfo, IEquatable(Of AuroraDoor), IEquatable(Of Guid), IDisposable
 #Region "Member Variables"
-    Private _door As Keyscan.Door
+    Private _door As Valvivio.Door
     Private _acu As AuroraDoorControlUnit
     Private _assignedTimeZone As AuroraSchedule
     Private _photo As AuroraImage
@@ -209,7 +209,7 @@ Public Class AuroraDoor
     ''' The name is cached at once; status reading is deferred to LoadStatus. Dispose removes the
     ''' PropertyChanged handler added here.
     ''' </summary>
-    Friend Sub New(acuParent As AuroraDoorControlUnit, door As Keyscan.Door)
+    Friend Sub New(acuParent As AuroraDoorControlUnit, door As Valvivio.Door)
         AuroraUser.CheckThreadUser()
         _door = door
         'LoadStatus is where you match the variables. 
@@ -435,7 +435,7 @@ Public Class AuroraDoor
         If userObj IsNot Nothing Then userObj.EndBaseClassOperation()
         If caughtEx IsNot Nothing Then Throw caughtEx
     End Sub
-    Friend Function GetDoor() As Keyscan.Door
+    Friend Function GetDoor() As Valvivio.Door
         Return _door
     End Function
     ''' <summary>
@@ -613,16 +613,16 @@ Public Class AuroraDoor
         Select Case e.Action
             Case Specialized.NotifyCollectionChangedAction.Add
                 'Add readers
-                For Each item In e.NewItems
-                    Dim deviceReader As Keyscan.Reader = item
+                For Each item As Object In e.NewItems
+                    Dim deviceReader As Valvivio.Reader = item
                     Dim reader As AuroraReader = Me.AssignedReaders.FirstOrDefault(Function(x) x.Equals(deviceReader))
                     If reader Is Nothing Then
                         Me.AssignedReaders.Add(_acu.Readers.FirstOrDefault(Function(x) x.ID = deviceReader.ID))
                     End If
                 Next
             Case Specialized.NotifyCollectionChangedAction.Remove
-                For Each item In e.OldItems
-                    Dim deviceReader As Keyscan.Reader = item
+                For Each item As Object In e.OldItems
+                    Dim deviceReader As Valvivio.Reader = item
                     Dim reader As AuroraReader = Me.AssignedReaders.FirstOrDefault(Function(x) x.Equals(deviceReader))
                     If reader IsNot Nothing Then
                         Me.AssignedReaders.Remove(reader)
@@ -644,15 +644,15 @@ Public Class AuroraDoor
         Return Object.Equals(ID, other)
     End Function
     ''' <summary>
-    ''' A Keyscan.Door with the same ID also counts as equal.
+    ''' A Valvivio.Door with the same ID also counts as equal.
     ''' </summary>
     Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then
             Return False
-        ElseIf TypeOf other IsNot AuroraDoor AndAlso TypeOf other IsNot Keyscan.Door Then
+        ElseIf TypeOf other IsNot AuroraDoor AndAlso TypeOf other IsNot Valvivio.Door Then
             Return False
-        ElseIf TypeOf other Is Keyscan.Door Then
-            Return Object.Equals(ID, DirectCast(other, Keyscan.Door).ID)
+        ElseIf TypeOf other Is Valvivio.Door Then
+            Return Object.Equals(ID, DirectCast(other, Valvivio.Door).ID)
         Else
             Return Object.Equals(ID, DirectCast(other, AuroraDoor).ID)
         End If
@@ -706,9 +706,9 @@ Public Class AuroraDoor
     Friend Function CheckForErrors(ByVal caughtEx As Exception) As Boolean
         If _door IsNot Nothing Then
             Try
-                Dim errorList As New List(Of Keyscan.KeyscanValidationError)
+                Dim errorList As New List(Of Valvivio.ValvivioValidationError)
                 _door.Validate(errorList)
-                For Each err As Keyscan.KeyscanValidationError In errorList
+                For Each err As Valvivio.ValvivioValidationError In errorList
                     For Each propertyName As String In err.PropertyNames
                         ErrorDetected(propertyName, err.ErrorMessage)
                     Next
@@ -738,7 +738,7 @@ Public Class AuroraDoor
         ' and bindings see no error.
         Dim toDelete As List(Of String) = _propertyErrors.Keys.ToList
         _propertyErrors.Clear()
-        For Each item In toDelete
+        For Each item As String In toDelete
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(item))
         Next
     End Sub

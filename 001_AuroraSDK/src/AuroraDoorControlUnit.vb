@@ -775,7 +775,7 @@ Public Class AuroraDoorControlUnit
     Public Sub RefreshInputStatuses()
         AuroraUser.CheckThreadUser()
 
-        For Each input In Me.Inputs
+        For Each input As AuroraInput In Me.Inputs
             input.RefreshStatus()
         Next
     End Sub
@@ -872,7 +872,7 @@ Public Class AuroraDoorControlUnit
 
         'Wait for the ACU refresh the input status before polling for new statuses
         System.Threading.Thread.Sleep(refreshWaitTime * 1000)
-        For Each input In Me.Inputs
+        For Each input As AuroraInput In Me.Inputs
             input.RefreshStatus()
         Next
     End Function
@@ -900,7 +900,7 @@ Public Class AuroraDoorControlUnit
 
         'Wait for the ACU refresh the input status before polling for new statuses
         System.Threading.Thread.Sleep(refreshWaitTime * 1000)
-        For Each input In Me.Inputs
+        For Each input As AuroraInput In Me.Inputs
             input.RefreshStatus()
         Next
     End Function
@@ -1442,7 +1442,7 @@ Public Class AuroraDoorControlUnit
                     _readers.Clear() : _readers = Nothing
                 End If
                 If _inputs IsNot Nothing Then
-                    For Each input In _inputs : input.Dispose() : Next
+                    For Each input As AuroraInput In _inputs : input.Dispose() : Next
                     _inputs.Clear() : _inputs = Nothing
                 End If
                 If _auxOutputs IsNot Nothing Then

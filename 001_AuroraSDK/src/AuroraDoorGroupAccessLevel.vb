@@ -1,14 +1,14 @@
 Imports System.ComponentModel
 
 ''' <summary>
-''' Wraps one Keyscan.DoorGroupAccessLevel for a site. Reader, Group and Schedule are looked up from
+''' Wraps one Valvivio.DoorGroupAccessLevel for a site. Reader, Group and Schedule are looked up from
 ''' the parent site on first read and cached. Edits, validation errors and rollbacks are reported
 ''' through PropertyChanged.
 ''' </summary>
 Public Class AuroraDoorGroupAccessLevel
     Implements INotifyPropertyChanged, IDataErrorInfo, IDisposable, IEquatable(Of AuroraDoorGroupAccessLevel), IEquatable(Of Object)
 
-    Private _doorGroupAccessLevel As Keyscan.DoorGroupAccessLevel
+    Private _doorGroupAccessLevel As Valvivio.DoorGroupAccessLevel
     Public ReadOnly Property Reader As AuroraReader
         Get
             ' The reader is found in two steps: first the site's door control unit whose ID
@@ -82,7 +82,7 @@ Public Class AuroraDoorGroupAccessLevel
                     ' A schedule of another type is still written to the base object, but it is
                     ' flagged. Building the message reads Reader and Group, which may trigger
                     ' their lookups.
-                    If value.Type <> Keyscan.ScheduleType.Keyscan Then
+                    If value.Type <> Valvivio.Enums.ScheduleTypes.ValvivioSchedule Then
                         ErrorDetected(NameOf(Schedule), $"The schedule '{value.Name}' is not a Keyscan Schedule. Please provide a Keyscan schedule for the Reader '{Reader.Name}' for Group '{Group.Name}'.")
                     End If
                 Catch ex As Exception
@@ -103,7 +103,7 @@ Public Class AuroraDoorGroupAccessLevel
     End Property
     Private _wasModified As Boolean
 
-    Friend Sub New(parent As AuroraSite, groupAccessLevel As Keyscan.DoorGroupAccessLevel)
+    Friend Sub New(parent As AuroraSite, groupAccessLevel As Valvivio.DoorGroupAccessLevel)
         _doorGroupAccessLevel = groupAccessLevel
         _parent = parent
         AddHandler _doorGroupAccessLevel.PropertyChanged, AddressOf DoorGroupAccessLevelPropertyChanged
@@ -283,20 +283,20 @@ Public Class AuroraDoorGroupAccessLevel
 
     ''' <summary>
     ''' Returns True if local errors exist or the base validation reports any error. Only errors
-    ''' whose instance type is exactly Keyscan.TimeZone are copied, keyed by the base property
+    ''' whose instance type is exactly Valvivio.TimeZone are copied, keyed by the base property
     ''' names.
     ''' </summary>
     Friend Function CheckForErrors(caughtEx As Exception) As Boolean
         Dim isInValid As Boolean = _propertyErrors.Count > 0
         If _doorGroupAccessLevel IsNot Nothing Then
             Try
-                Dim errors As New List(Of Keyscan.KeyscanValidationError)
+                Dim errors As New List(Of Valvivio.ValvivioValidationError)
                 _doorGroupAccessLevel.Validate(errors)
                 If errors.Count > 0 Then
                     isInValid = True
                 End If
                 For Each erro In errors
-                    If erro.Instance.GetType = GetType(Keyscan.TimeZone) Then
+                    If erro.Instance.GetType = GetType(Valvivio.TimeZone) Then
                         For Each eProp In erro.PropertyNames
                             ErrorDetected(eProp, erro.ErrorMessage)
                         Next
@@ -359,14 +359,14 @@ Public Class AuroraDoorGroupAccessLevel
     End Function
 
     Public Overloads Function Equals(other As Object) As Boolean Implements IEquatable(Of Object).Equals
-        ' A bare Keyscan.DoorGroupAccessLevel can also compare equal to this wrapper.
-        If other Is Nothing OrElse Not (TypeOf other Is AuroraDoorGroupAccessLevel Or TypeOf other Is Keyscan.DoorGroupAccessLevel) Then
+        ' A bare Valvivio.DoorGroupAccessLevel can also compare equal to this wrapper.
+        If other Is Nothing OrElse Not (TypeOf other Is AuroraDoorGroupAccessLevel Or TypeOf other Is Valvivio.DoorGroupAccessLevel) Then
             Return False
         Else
             If TypeOf other Is AuroraDoorGroupAccessLevel AndAlso DirectCast(other, AuroraDoorGroupAccessLevel)._doorGroupAccessLevel IsNot Nothing Then
                 Return DirectCast(other, AuroraDoorGroupAccessLevel)._doorGroupAccessLevel.Equals(_doorGroupAccessLevel)
-            ElseIf TypeOf other Is Keyscan.DoorGroupAccessLevel Then
-                Return DirectCast(other, Keyscan.DoorGroupAccessLevel).Equals(_doorGroupAccessLevel)
+            ElseIf TypeOf other Is Valvivio.DoorGroupAccessLevel Then
+                Return DirectCast(other, Valvivio.DoorGroupAccessLevel).Equals(_doorGroupAccessLevel)
             Else
                 Return False
             End If

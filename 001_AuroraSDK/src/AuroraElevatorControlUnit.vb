@@ -5,14 +5,14 @@ Imports System.Linq
 Imports System.Text
 
 ''' <summary>
-''' Wraps one Keyscan.ECU belonging to an elevator bank. Scalar values are copied at construction
+''' Wraps one Valvivio.ECU belonging to an elevator bank. Scalar values are copied at construction
 ''' and kept current by the panel's PropertyChanged events. Readers, schedules and package history
 ''' are built on first read and cached until Dispose.
 ''' </summary>
 Public Class AuroraElevatorControlUnit
     Implements INotifyPropertyChanged, IDataErrorInfo, IEquatable(Of AuroraElevatorControlUnit), IEquatable(Of Guid), IDisposable
 
-    Private _ecu As Keyscan.ECU
+    Private _ecu As Valvivio.ECU
 
     Private _site As AuroraSite
 
@@ -189,7 +189,7 @@ Public Class AuroraElevatorControlUnit
 
                 Try
 
-                    Dim phl As Keyscan.PackageHistoryList = _ecu.HistoryPackages
+                    Dim phl As Valvivio.PackageHistoryList = _ecu.HistoryPackages
                     ' With no history list, _serverPackages stays Nothing, the property returns
                     ' Nothing, and the next read tries again.
                     If phl IsNot Nothing Then
@@ -199,7 +199,7 @@ Public Class AuroraElevatorControlUnit
                         ' same condition. The cast assumes HistoryPackages is an
                         ' MTObservableCollection(Of PendingPackage); anything else throws
                         ' InvalidCastException.
-                        AddHandler DirectCast(_ecu.HistoryPackages, Keyscan.HelperClasses.MTObservableCollection(Of Keyscan.PendingPackage)).CollectionChanged, AddressOf ServerPackageCollectionChangedHandler
+                        AddHandler DirectCast(_ecu.HistoryPackages, Valvivio.HelperClasses.MTObservableCollection(Of Valvivio.PendingPackage)).CollectionChanged, AddressOf ServerPackageCollectionChangedHandler
                     End If
 
                 Catch ex As Exception
@@ -273,7 +273,7 @@ Public Class AuroraElevatorControlUnit
     ''' owner must not be Nothing, since its Site is read. _masterPanelSerialNumber stays Nothing
     ''' when the panel has no master.
     ''' </summary>
-    Friend Sub New(ecu As Keyscan.ECU, owner As AuroraElevatorBank)
+    Friend Sub New(ecu As Valvivio.ECU, owner As AuroraElevatorBank)
         AuroraUser.CheckThreadUser()
 
         _ecu = ecu
@@ -349,7 +349,7 @@ Public Class AuroraElevatorControlUnit
 
     End Sub
 
-    Friend Function GetECU() As Keyscan.ECU
+    Friend Function GetECU() As Valvivio.ECU
         Return _ecu
     End Function
 
@@ -381,7 +381,7 @@ Public Class AuroraElevatorControlUnit
         End If
     End Sub
 
-    Friend Function ChangeLockDownStatusFromBank(ldStatus As Keyscan.Enums.LockDownStatus) As Guid
+    Friend Function ChangeLockDownStatusFromBank(ldStatus As Valvivio.Enums.LockDownStatus) As Guid
         ' Loading first makes ECUPropertyChanged pick up the lockdown change the panel reports
         ' back instead of ignoring it.
         LoadStatus()
@@ -408,7 +408,7 @@ Public Class AuroraElevatorControlUnit
 
         Dim caughtEx As Exception = Nothing
         Try
-            id = _ecu.ChangeLockDownState(Keyscan.Enums.LockDownStatus.LockDownEnabled)
+            id = _ecu.ChangeLockDownState(Valvivio.Enums.LockDownStatus.Enabled)
             ' Gives the panel time to apply the change before RefreshStatus reads it back. The new
             ' value reaches LockDownStatus through ECUPropertyChanged.
             Threading.Thread.Sleep(refreshWaitTime * 1000)
@@ -448,7 +448,7 @@ Public Class AuroraElevatorControlUnit
 
         Dim caughtEx As Exception = Nothing
         Try
-            id = _ecu.ChangeLockDownState(Keyscan.Enums.LockDownStatus.LockDownDisabled)
+            id = _ecu.ChangeLockDownState(Valvivio.Enums.LockDownStatus.Disabled)
             Threading.Thread.Sleep(refreshWaitTime * 1000)
             _ecu.RefreshStatus()
         Catch ex As Exception
@@ -501,7 +501,7 @@ Public Class AuroraElevatorControlUnit
 
         ' This read stays outside the Start/End pair below; on first use the SchedulesStatus
         ' getter runs its own pair. Only schedules matched to a site schedule are toggled.
-        For Each status In SchedulesStatus
+        For Each status As AuroraScheduleStatus In SchedulesStatus
             normalizedTimeZones.Add(status.GetTimeZoneNumber)
         Next
 
@@ -662,7 +662,7 @@ Public Class AuroraElevatorControlUnit
                 ' An item is added only if no existing entry Equals its id, so repeats are not
                 ' duplicated. Only Add and Remove are mirrored; other actions leave
                 ' _serverPackages unchanged.
-                For Each item In e.NewItems
+                For Each item As Object In e.NewItems
                     ' item is typed Object here, so id is read by late binding.
                     Dim packageId As Guid = item.id
 
@@ -673,7 +673,7 @@ Public Class AuroraElevatorControlUnit
                 Next
             Case NotifyCollectionChangedAction.Remove
 
-                For Each item In e.OldItems
+                For Each item As Object In e.OldItems
                     'Compare
                     Dim packageId As Guid = item.id
                     Dim spackage = _serverPackages.FirstOrDefault(Function(x) x.Equals(packageId))
@@ -708,8 +708,8 @@ Public Class AuroraElevatorControlUnit
     Public Overloads Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
 
-        ' If the passed object is a AuroraElevatorControlUnit or Keyscan.ECU then compare the ID
-        If TypeOf (other) Is AuroraElevatorControlUnit OrElse TypeOf (other) Is Keyscan.ECU Then
+        ' If the passed object is a AuroraElevatorControlUnit or Valvivio.ECU then compare the ID
+        If TypeOf (other) Is AuroraElevatorControlUnit OrElse TypeOf (other) Is Valvivio.ECU Then
             Return Equals(Me.ID, other.ID)
         End If
 
@@ -772,16 +772,16 @@ Public Class AuroraElevatorControlUnit
     Friend Function CheckForErrors(ByVal caughtEx As Exception) As Boolean
         If _ecu IsNot Nothing Then
             Try
-                Dim errors As New List(Of Keyscan.KeyscanValidationError)
+                Dim errors As New List(Of Valvivio.ValvivioValidationError)
                 'Validate the Keyscan object
                 _ecu.Validate(errors)
 
-                For Each err In errors
+                For Each err As Valvivio.ValvivioValidationError In errors
                     ' The type must match exactly. Errors on other instances, including subclasses
                     ' of ECU, are skipped.
-                    If err.Instance.GetType = GetType(Keyscan.ECU) Then
+                    If err.Instance.GetType = GetType(Valvivio.ECU) Then
                         'Get the property name
-                        Dim invalidECU = CType(err.Instance, Keyscan.ECU)
+                        Dim invalidECU = CType(err.Instance, Valvivio.ECU)
 
                         For Each propertyName In err.PropertyNames
                             ' Only names this wrapper exposes are kept. An error on the panel's
@@ -861,7 +861,7 @@ Public Class AuroraElevatorControlUnit
 
                     ' Must run before _ecu is set to Nothing below, because the collection is
                     ' reached through _ecu.
-                    RemoveHandler DirectCast(_ecu.HistoryPackages, Keyscan.HelperClasses.MTObservableCollection(Of Keyscan.PendingPackage)).CollectionChanged, AddressOf ServerPackageCollectionChangedHandler
+                    RemoveHandler DirectCast(_ecu.HistoryPackages, Valvivio.HelperClasses.MTObservableCollection(Of Valvivio.PendingPackage)).CollectionChanged, AddressOf ServerPackageCollectionChangedHandler
                     For Each server In _serverPackages
                         server.Dispose()
                     Next

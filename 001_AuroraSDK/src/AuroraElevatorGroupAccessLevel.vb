@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.Runtime.CompilerServices
 Imports System.Threading
-Imports Keyscan
+Imports Valvivio
 
 ''' <summary>
 ''' Represents an elevator group access level in the Aurora system.
@@ -312,16 +312,16 @@ Public Class AuroraElevatorGroupAccessLevel
         Dim hasErrors As Boolean = _propertyErrors.Count > 0
         If _elevatorGroupAccessLevel IsNot Nothing Then
             Try
-                Dim errors As New List(Of KeyscanValidationError)
+                Dim errors As New List(Of ValvivioValidationError)
                 _elevatorGroupAccessLevel.Validate(errors)
                 If errors.Count > 0 Then
                     hasErrors = True
                 End If
 
-                For Each e As KeyscanValidationError In errors
-                    ' Only errors whose instance is exactly Keyscan.TimeZone are copied into
+                For Each e As ValvivioValidationError In errors
+                    ' Only errors whose instance is exactly Valvivio.TimeZone are copied into
                     ' _propertyErrors. Others still make the result True.
-                    If e.Instance.GetType() Is GetType(Keyscan.TimeZone) Then
+                    If e.Instance.GetType() Is GetType(Valvivio.TimeZone) Then
                         For Each key In e.PropertyNames
                             ErrorDetected(key, e.ErrorMessage)
                         Next

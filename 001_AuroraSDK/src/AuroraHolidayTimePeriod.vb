@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 ''' <summary>
-''' Represents a HolidayTimePeriod in the Aurora system. These wrap Keyscan.TimePeriod objects, 
+''' Represents a HolidayTimePeriod in the Aurora system. These wrap Valvivio.TimePeriod objects, 
 ''' and implement the INotifyPropertyChanged interface so that data-binding referencing this type 
 ''' will dynamically update in a Winforms data-bound application.
 ''' </summary>
@@ -9,7 +9,7 @@ Public Class AuroraHolidayTimePeriod
 
 #Region "Private variables"
 
-    Private _timePeriod As Keyscan.TimePeriod
+    Private _timePeriod As Valvivio.TimePeriod
     Private _parentSchedule As AuroraSchedule
     Private _holidayIndex As Integer
 
@@ -27,7 +27,7 @@ Public Class AuroraHolidayTimePeriod
             Return _timePeriod.StartTime
         End Get
         Set(ByVal value As TimeSpan)
-            _timePeriod.ResetTimePeriod(New Keyscan.TimePeriod(CType(value.Days, DayOfWeek), value, Me.EndTime))
+            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(CType(value.Days, DayOfWeek), value, Me.EndTime))
         End Set
     End Property
 
@@ -36,7 +36,7 @@ Public Class AuroraHolidayTimePeriod
             Return _timePeriod.EndTime
         End Get
         Set(ByVal value As TimeSpan)
-            _timePeriod.ResetTimePeriod(New Keyscan.TimePeriod(CType(StartTime.Days, DayOfWeek), StartTime, value))
+            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(CType(StartTime.Days, DayOfWeek), StartTime, value))
         End Set
     End Property
 
@@ -48,7 +48,7 @@ Public Class AuroraHolidayTimePeriod
             ' Keeps the current hour and minute under the new day. Seconds are always set to
             ' zero.
             Dim newtimeSpan = New TimeSpan(value, Me.StartTime.Hours, Me.StartTime.Minutes, 0)
-            _timePeriod.ResetTimePeriod(New Keyscan.TimePeriod(value, newtimeSpan, Me.EndTime, Me.EndDay))
+            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(value, newtimeSpan, Me.EndTime, Me.EndDay))
         End Set
     End Property
 
@@ -64,7 +64,7 @@ Public Class AuroraHolidayTimePeriod
             ' The day comes from StartDay, so changing the hour never moves the day. With
             ' StartDay Monday, hour 14 and minute 30 this gives 1.14:30:00.
             Dim newTimespan = New TimeSpan(Me.StartDay, value, Me.StartTime.Minutes, 0)
-            Dim newTimePeriod = New Keyscan.TimePeriod(Me.StartTime.Days, newTimespan, Me.EndTime, Me.EndDay)
+            Dim newTimePeriod = New Valvivio.TimePeriod(Me.StartTime.Days, newTimespan, Me.EndTime, Me.EndDay)
             _timePeriod.ResetTimePeriod(newTimePeriod)
         End Set
     End Property
@@ -78,7 +78,7 @@ Public Class AuroraHolidayTimePeriod
                 Throw New ArgumentException("The start minutes must be between 00 and 59")
             End If
             Dim newTimespan = New TimeSpan(Me.StartDay, Me.StartTime.Hours, value, 0)
-            _timePeriod.ResetTimePeriod(New Keyscan.TimePeriod(Me.StartTime.Days, newTimespan, Me.EndTime, Me.EndDay))
+            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(Me.StartTime.Days, newTimespan, Me.EndTime, Me.EndDay))
         End Set
     End Property
 
@@ -88,7 +88,7 @@ Public Class AuroraHolidayTimePeriod
         End Get
         Set(ByVal value As DayOfWeek)
             Dim newtimeSpan = New TimeSpan(value, Me.EndTime.Hours, Me.EndTime.Minutes, 0)
-            _timePeriod.ResetTimePeriod(New Keyscan.TimePeriod(Me.StartDay, Me.StartTime, newtimeSpan, value))
+            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(Me.StartDay, Me.StartTime, newtimeSpan, value))
         End Set
     End Property
 
@@ -102,7 +102,7 @@ Public Class AuroraHolidayTimePeriod
             End If
             ' The end keeps its own EndDay, which may differ from the start day.
             Dim newTimespan = New TimeSpan(Me.EndDay, value, Me.EndTime.Minutes, 0)
-            _timePeriod.ResetTimePeriod(New Keyscan.TimePeriod(Me.StartTime.Days, Me.StartTime, newTimespan, Me.EndDay))
+            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(Me.StartTime.Days, Me.StartTime, newTimespan, Me.EndDay))
         End Set
     End Property
 
@@ -115,7 +115,7 @@ Public Class AuroraHolidayTimePeriod
                 Throw New ArgumentException("The end minutes must be between 0 and 59")
             End If
             Dim newtimeSpan = New TimeSpan(Me.EndDay, Me.EndTime.Hours, value, 0)
-            _timePeriod.ResetTimePeriod(New Keyscan.TimePeriod(Me.StartTime.Days, Me.StartTime, newtimeSpan, Me.EndDay))
+            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(Me.StartTime.Days, Me.StartTime, newtimeSpan, Me.EndDay))
         End Set
     End Property
 
@@ -148,7 +148,7 @@ Public Class AuroraHolidayTimePeriod
     ''' Subscribes to the wrapped period so its changes reach bound screens. Dispose removes
     ''' this handler.
     ''' </summary>
-    Friend Sub New(ByVal timePeriod As Keyscan.TimePeriod, ByVal parent As AuroraSchedule, holidayIndex As Integer)
+    Friend Sub New(ByVal timePeriod As Valvivio.TimePeriod, ByVal parent As AuroraSchedule, holidayIndex As Integer)
         AuroraUser.CheckThreadUser()
         _timePeriod = timePeriod
         _parentSchedule = parent
@@ -160,8 +160,8 @@ Public Class AuroraHolidayTimePeriod
     ''' Swaps in a new period and raises PropertyChanged only for the parts that differ, so
     ''' bound controls refresh just the fields that moved.
     ''' </summary>
-    Friend Sub SetTimePeriod(ByVal tp As Keyscan.TimePeriod)
-        Dim oldTp As Keyscan.TimePeriod = _timePeriod
+    Friend Sub SetTimePeriod(ByVal tp As Valvivio.TimePeriod)
+        Dim oldTp As Valvivio.TimePeriod = _timePeriod
         Me._timePeriod = tp
         If oldTp.StartTime.Hours <> Me._timePeriod.StartTime.Hours Then
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("StartHour"))
@@ -200,7 +200,7 @@ Public Class AuroraHolidayTimePeriod
         End If
     End Sub
 
-    Friend Function GetTimePeriod() As Keyscan.TimePeriod
+    Friend Function GetTimePeriod() As Valvivio.TimePeriod
         Return _timePeriod
     End Function
 
@@ -263,7 +263,7 @@ Public Class AuroraHolidayTimePeriod
         End If
 
         If Not TypeOf other Is AuroraHolidayTimePeriod AndAlso _
-        Not TypeOf other Is Keyscan.TimePeriod Then
+        Not TypeOf other Is Valvivio.TimePeriod Then
             Return False
         ElseIf TypeOf other Is AuroraHolidayTimePeriod Then
             Return (Me.HolidayNumber = CType(other, AuroraHolidayTimePeriod).HolidayNumber AndAlso _
@@ -272,9 +272,9 @@ Public Class AuroraHolidayTimePeriod
         Else
             ' Against a raw TimePeriod, its Day is compared with the zero-based holiday index,
             ' so holiday 3 matches a period whose Day is 2.
-            Return (Me.HolidayNumber - 1) = CType(other, Keyscan.TimePeriod).Day AndAlso _
-            (Me.StartTime = CType(other, Keyscan.TimePeriod).StartTime Or _
-            Me.EndTime = CType(other, Keyscan.TimePeriod).EndTime)
+            Return (Me.HolidayNumber - 1) = CType(other, Valvivio.TimePeriod).Day AndAlso _
+            (Me.StartTime = CType(other, Valvivio.TimePeriod).StartTime Or _
+            Me.EndTime = CType(other, Valvivio.TimePeriod).EndTime)
         End If
 
     End Function

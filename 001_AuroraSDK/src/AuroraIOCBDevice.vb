@@ -1,5 +1,5 @@
 Imports System.ComponentModel
-Imports Keyscan.IOCB
+Imports Valvivio.IOCB
 
 ''' <summary>
 ''' Wraps one Keyscan IOCB point of a door control unit. Status is cached on first read and then
@@ -12,7 +12,7 @@ Public MustInherit Class AuroraIOCBDevice
     Implements IDisposable
     Implements IEquatable(Of Guid)
 
-    Protected _iocb As Keyscan.IOCB
+    Protected _iocb As Valvivio.IOCB
     Protected _acu As AuroraDoorControlUnit
 
     ''' <summary>
@@ -102,7 +102,7 @@ Public MustInherit Class AuroraIOCBDevice
     ''' Name, timer and number are copied so the change handler can tell a real change from a
     ''' repeated notice. Dispose removes the handler added here.
     ''' </summary>
-    Friend Sub New(iocbDevice As Keyscan.IOCB, parent As AuroraDoorControlUnit)
+    Friend Sub New(iocbDevice As Valvivio.IOCB, parent As AuroraDoorControlUnit)
         AuroraUser.CheckThreadUser()
         _iocb = iocbDevice
         _acu = parent
@@ -111,7 +111,7 @@ Public MustInherit Class AuroraIOCBDevice
         _timer = _iocb.Timer
         _number = _iocb.Number
 
-        AddHandler CType(_iocb, Keyscan.UniqueBase).PropertyChanged, AddressOf IOCBPropertyChanged
+        AddHandler CType(_iocb, Valvivio.UniqueBase).PropertyChanged, AddressOf IOCBPropertyChanged
     End Sub
 
     Public Overrides Function ToString() As String
@@ -287,9 +287,9 @@ Public MustInherit Class AuroraIOCBDevice
     Public Overloads Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
 
-        ' A raw Keyscan.IOCB with the same ID counts as equal. other.ID is a late-bound call
+        ' A raw Valvivio.IOCB with the same ID counts as equal. other.ID is a late-bound call
         ' because other is typed Object.
-        If TypeOf other IsNot AuroraIOCBDevice AndAlso TypeOf other IsNot Keyscan.IOCB Then Return False
+        If TypeOf other IsNot AuroraIOCBDevice AndAlso TypeOf other IsNot Valvivio.IOCB Then Return False
 
         Return ID.Equals(other.ID)
     End Function
@@ -302,7 +302,7 @@ Public MustInherit Class AuroraIOCBDevice
                 ' cleared, ToString returns an empty string and the other members that read _iocb
                 ' throw.
                 If _iocb IsNot Nothing Then
-                    RemoveHandler CType(_iocb, Keyscan.UniqueBase).PropertyChanged, AddressOf IOCBPropertyChanged
+                    RemoveHandler CType(_iocb, Valvivio.UniqueBase).PropertyChanged, AddressOf IOCBPropertyChanged
                     _iocb = Nothing
                 End If
             End If

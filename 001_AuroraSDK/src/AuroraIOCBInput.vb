@@ -1,4 +1,4 @@
-Imports Keyscan.IOCB
+Imports Valvivio.IOCB
 
 Public Class AuroraIOCBInput
     Inherits AuroraIOCBDevice
@@ -26,7 +26,7 @@ Public Class AuroraIOCBInput
         Return returnString
     End Function
 
-    Friend Sub New(iocbDevice As Keyscan.IOCB, parent As AuroraDoorControlUnit)
+    Friend Sub New(iocbDevice As Valvivio.IOCB, parent As AuroraDoorControlUnit)
         MyBase.New(iocbDevice, parent)
     End Sub
 

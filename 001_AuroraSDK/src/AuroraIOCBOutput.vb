@@ -1,4 +1,4 @@
-Imports Keyscan.IOCB
+Imports Valvivio.IOCB
 
 ''' <summary>
 ''' An output point; besides toggling, it can be returned to its assigned schedule or pulsed.
@@ -14,7 +14,7 @@ Public Class AuroraIOCBOutput
     End Property
 
 
-    Friend Sub New(iocbDevice As Keyscan.IOCB, parent As AuroraDoorControlUnit)
+    Friend Sub New(iocbDevice As Valvivio.IOCB, parent As AuroraDoorControlUnit)
         MyBase.New(iocbDevice, parent)
     End Sub
 

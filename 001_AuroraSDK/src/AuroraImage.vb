@@ -12,7 +12,7 @@ Public Class AuroraImage
 
 #Region "Private variables"
 
-    Private _keyscanImage As Keyscan.KeyscanImage
+    Private _keyscanImage As Valvivio.ValvivioImage
     Private _wasModified As Boolean
 
 #End Region
@@ -69,13 +69,13 @@ Public Class AuroraImage
     ''' <summary>
     ''' Subscribes to the wrapped image. Dispose removes the handler and drops the reference.
     ''' </summary>
-    Protected Friend Sub New(ByVal keyscanImage As Keyscan.KeyscanImage)
+    Protected Friend Sub New(ByVal keyscanImage As Valvivio.ValvivioImage)
         AuroraUser.CheckThreadUser()
         _keyscanImage = keyscanImage
         AddHandler _keyscanImage.PropertyChanged, AddressOf Me.KeyscanImagePropertyChanged
     End Sub
 
-    Protected Friend Function GetKeyscanImage() As Keyscan.KeyscanImage
+    Protected Friend Function GetValvivioImage() As Valvivio.ValvivioImage
         Return _keyscanImage
     End Function
 
@@ -84,9 +84,9 @@ Public Class AuroraImage
         ' Device subclasses are tested first so they get the device message, and any other
         ' parent that is not a Person is refused. A parent of exactly type Device is not a
         ' subclass of itself, so it gets the general message.
-        If _keyscanImage.Parent.GetType.IsSubclassOf(GetType(Keyscan.Device)) Then
+        If _keyscanImage.Parent.GetType.IsSubclassOf(GetType(Valvivio.Device)) Then
             Throw New InvalidOperationException("You cannot delete device photos.")
-        ElseIf Not TypeOf _keyscanImage.Parent Is Keyscan.Person Then
+        ElseIf Not TypeOf _keyscanImage.Parent Is Valvivio.Person Then
             Throw New InvalidOperationException("You cannot delete photos for this type.")
         End If
         If _keyscanImage IsNot Nothing Then
@@ -102,9 +102,9 @@ Public Class AuroraImage
             ' raised again, so a started operation is always ended.
             Dim horror As Exception = Nothing
             Try
-                If TypeOf _keyscanImage.Parent Is Keyscan.Person Then
-                    CType(_keyscanImage.Parent, Keyscan.Person).Photos.Remove(_keyscanImage)
-                ElseIf _keyscanImage.Parent.GetType.IsSubclassOf(GetType(Keyscan.Device)) Then
+                If TypeOf _keyscanImage.Parent Is Valvivio.Person Then
+                    CType(_keyscanImage.Parent, Valvivio.Person).Photos.Remove(_keyscanImage)
+                ElseIf _keyscanImage.Parent.GetType.IsSubclassOf(GetType(Valvivio.Device)) Then
                     Throw New InvalidOperationException("You cannot delete device photos.")
                 Else
                     Throw New InvalidOperationException("You cannot delete photos for this type.")
@@ -124,20 +124,20 @@ Public Class AuroraImage
 
     Public Sub Edit(ByVal newContent() As Byte, newExtension As Enums.ImageExtension)
         AuroraUser.CheckThreadUser()
-        If _keyscanImage.Parent.GetType.IsSubclassOf(GetType(Keyscan.Device)) Then
+        If _keyscanImage.Parent.GetType.IsSubclassOf(GetType(Valvivio.Device)) Then
             Throw New InvalidOperationException("You cannot edit device photos.")
-        ElseIf Not TypeOf _keyscanImage.Parent Is Keyscan.Person Then
+        ElseIf Not TypeOf _keyscanImage.Parent Is Valvivio.Person Then
             Throw New InvalidOperationException("You cannot edit photos for this type.")
         End If
         ' Validation happens before any state changes, so invalid data leaves the image and
         ' its modified flag untouched.
-        If Not Keyscan.KeyscanImage.IsContentValid(newContent) Then
+        If Not Valvivio.ValvivioImage.IsContentValid(newContent) Then
             Throw New ArgumentException("Please provide valid image data", "newContent")
         End If
         If _keyscanImage IsNot Nothing Then
             _wasModified = True
             ' Content is resized for the new extension before it is stored.
-            newContent = Keyscan.KeyscanImage.ResizeImage(newContent, newExtension)
+            newContent = Valvivio.ValvivioImage.ResizeImage(newContent, newExtension)
             Dim previousExtension = _keyscanImage.Extension
             Dim auser As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
             If auser IsNot Nothing Then
@@ -145,12 +145,12 @@ Public Class AuroraImage
             End If
             Dim horror As Exception = Nothing
             Try
-                If TypeOf _keyscanImage.Parent Is Keyscan.Person Then
+                If TypeOf _keyscanImage.Parent Is Valvivio.Person Then
                     ' Extension is assigned before Image. If assigning Image throws, the new
                     ' extension remains.
                     _keyscanImage.Extension = newExtension
                     _keyscanImage.Image = newContent
-                ElseIf _keyscanImage.Parent.GetType.IsSubclassOf(GetType(Keyscan.Device)) Then
+                ElseIf _keyscanImage.Parent.GetType.IsSubclassOf(GetType(Valvivio.Device)) Then
                     Throw New InvalidOperationException("You cannot edit device photos.")
                 Else
                     Throw New InvalidOperationException("You cannot edit photos for this type.")
@@ -170,9 +170,9 @@ Public Class AuroraImage
 
     Public Sub SetAsDefault()
         AuroraUser.CheckThreadUser()
-        If _keyscanImage.Parent.GetType.IsSubclassOf(GetType(Keyscan.Device)) Then
+        If _keyscanImage.Parent.GetType.IsSubclassOf(GetType(Valvivio.Device)) Then
             Throw New InvalidOperationException("You cannot set the default photo for devices.")
-        ElseIf Not TypeOf _keyscanImage.Parent Is Keyscan.Person Then
+        ElseIf Not TypeOf _keyscanImage.Parent Is Valvivio.Person Then
             Throw New InvalidOperationException("You cannot set the default photo for this type.")
         End If
         If _keyscanImage IsNot Nothing Then
@@ -182,14 +182,14 @@ Public Class AuroraImage
             End If
             Dim horror As Exception = Nothing
             Try
-                If TypeOf _keyscanImage.Parent Is Keyscan.Person Then
+                If TypeOf _keyscanImage.Parent Is Valvivio.Person Then
                     ' Unlike Delete and Edit, this method sets the flag only once the parent
                     ' is known to be a Person.
                     _wasModified = True
                     ' Changes which photo the person shows as default. The image content
                     ' itself is not changed.
-                    CType(_keyscanImage.Parent, Keyscan.Person).DefaultPhoto = _keyscanImage
-                ElseIf _keyscanImage.Parent.GetType.IsSubclassOf(GetType(Keyscan.Device)) Then
+                    CType(_keyscanImage.Parent, Valvivio.Person).DefaultPhoto = _keyscanImage
+                ElseIf _keyscanImage.Parent.GetType.IsSubclassOf(GetType(Valvivio.Device)) Then
                     Throw New InvalidOperationException("You cannot set the default photo for devices.")
                 Else
                     Throw New InvalidOperationException("You cannot set the default photo for this type.")
@@ -213,7 +213,7 @@ Public Class AuroraImage
         If _keyscanImage Is Nothing OrElse _keyscanImage.Image Is Nothing OrElse _keyscanImage.Image.Length = 0 Then
             Throw New InvalidOperationException("There is no image content to save")
         End If
-        If Not TypeOf _keyscanImage.Parent Is Keyscan.Person Then
+        If Not TypeOf _keyscanImage.Parent Is Valvivio.Person Then
             Throw New InvalidOperationException("You can only save Person images")
         End If
         If String.IsNullOrEmpty(directory) OrElse Not IO.Directory.Exists(directory) Then
@@ -222,14 +222,14 @@ Public Class AuroraImage
         Dim imageName As String
         ' Names the file after the person: GivenName_Surname, or GivenName_MiddleName_Surname
         ' when a middle name is present.
-        If TypeOf _keyscanImage.Parent Is Keyscan.Person Then
-            If String.IsNullOrEmpty(CType(_keyscanImage.Parent, Keyscan.Person).MiddleName) Then
-                imageName = String.Format("{0}_{1}", CType(_keyscanImage.Parent, Keyscan.Person).GivenName, _
-                                          CType(_keyscanImage.Parent, Keyscan.Person).Surname)
+        If TypeOf _keyscanImage.Parent Is Valvivio.Person Then
+            If String.IsNullOrEmpty(CType(_keyscanImage.Parent, Valvivio.Person).MiddleName) Then
+                imageName = String.Format("{0}_{1}", CType(_keyscanImage.Parent, Valvivio.Person).GivenName, _
+                                          CType(_keyscanImage.Parent, Valvivio.Person).Surname)
             Else
-                imageName = String.Format("{0}_{1}_{2}", CType(_keyscanImage.Parent, Keyscan.Person).GivenName, _
-                                          CType(_keyscanImage.Parent, Keyscan.Person).MiddleName, _
-                                          CType(_keyscanImage.Parent, Keyscan.Person).Surname)
+                imageName = String.Format("{0}_{1}_{2}", CType(_keyscanImage.Parent, Valvivio.Person).GivenName, _
+                                          CType(_keyscanImage.Parent, Valvivio.Person).MiddleName, _
+                                          CType(_keyscanImage.Parent, Valvivio.Person).Surname)
             End If
         Else
             imageName = "AuroraImage"
@@ -300,13 +300,13 @@ Public Class AuroraImage
         If other Is Nothing Then
             Return False
         ElseIf Not TypeOf other Is AuroraImage AndAlso _
-        Not TypeOf other Is Keyscan.KeyscanImage Then
+        Not TypeOf other Is Valvivio.ValvivioImage Then
             Return False
         ElseIf TypeOf other Is AuroraImage Then
             Return ID.Equals(CType(other, AuroraImage).ID)
         Else
-            ' A raw KeyscanImage with the same ID counts as equal to its wrapper.
-            Return ID.Equals(CType(other, Keyscan.KeyscanImage).ID)
+            ' A raw ValvivioImage with the same ID counts as equal to its wrapper.
+            Return ID.Equals(CType(other, Valvivio.ValvivioImage).ID)
         End If
     End Function
 

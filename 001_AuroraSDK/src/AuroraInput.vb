@@ -6,7 +6,7 @@ Public Class AuroraInput
     Implements INotifyPropertyChanged, IDataErrorInfo, IEquatable(Of AuroraInput), IEquatable(Of Guid), IDisposable
 
 #Region "Fields"
-    Private _input As Keyscan.Input
+    Private _input As Valvivio.Input
     Private _acu As AuroraDoorControlUnit
     Private _assignedOutput As AuroraAuxiliaryOutput
     Private _assignedTimeZone As AuroraSchedule
@@ -130,7 +130,7 @@ Public Class AuroraInput
 
 #End Region
 
-    Friend Sub New(input As Keyscan.Input, parent As AuroraDoorControlUnit)
+    Friend Sub New(input As Valvivio.Input, parent As AuroraDoorControlUnit)
         _input = input
         _acu = parent
         ' This handler keeps the instance subscribed to the input's events until Dispose removes
@@ -377,8 +377,8 @@ Public Class AuroraInput
         If other Is Nothing Then
             Return MyBase.Equals(other)
         End If
-        ' A Keyscan.Input also counts as equal when it has the same ID.
-        If Not (TypeOf (other) Is AuroraInput OrElse TypeOf (other) Is Keyscan.Input) Then
+        ' A Valvivio.Input also counts as equal when it has the same ID.
+        If Not (TypeOf (other) Is AuroraInput OrElse TypeOf (other) Is Valvivio.Input) Then
             Return False
         End If
         Return Object.Equals(Me.ID, other.ID)
@@ -431,14 +431,14 @@ Public Class AuroraInput
             Dim errorsFound As Boolean
 
             Try
-                Dim errors = New List(Of Keyscan.KeyscanValidationError)
+                Dim errors = New List(Of Valvivio.ValvivioValidationError)
                 _input.Validate(errors)
                 If errors.Count > 0 Then errorsFound = True
 
-                For Each err As Keyscan.KeyscanValidationError In errors
-                    ' Only errors whose instance is a Keyscan.AuxiliaryOutput are recorded. The
+                For Each err As Valvivio.ValvivioValidationError In errors
+                    ' Only errors whose instance is a Valvivio.AuxiliaryOutput are recorded. The
                     ' return value, however, is True for an error of any type.
-                    If err.Instance.GetType = GetType(Keyscan.AuxiliaryOutput) Then
+                    If err.Instance.GetType = GetType(Valvivio.AuxiliaryOutput) Then
                         For Each errProp In err.PropertyNames
                             ErrorDetected(errProp, err.ErrorMessage)
                         Next

@@ -929,7 +929,7 @@ Public Class AuroraPerson
                 End If
             Catch valEx As Valvivio.ValvivioValidationException
                 'validate all properties
-                For Each err In valEx.InvalidPropertyErrors
+                For Each err As Valvivio.ValvivioValidationError In valEx.InvalidPropertyErrors
                     ' A validation failure from the inner save is not rethrown. Each error is
                     ' routed to the wrapper that owns the failing object, and Save returns
                     ' normally. The caller learns of the failure only through HasErrors, Error or
@@ -2201,7 +2201,7 @@ Public Class AuroraPerson
                 End If
 
                 'validate all properties
-                For Each err In errList
+                For Each err As Valvivio.ValvivioValidationError In errList
                     ' Errors are routed as in Save, except that an existing message is kept and
                     ' only names that are properties of this class are recorded.
                     Dim tp = err.Instance.GetType

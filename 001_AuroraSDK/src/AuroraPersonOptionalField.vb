@@ -11,7 +11,7 @@ Public Class AuroraPersonOptionalField
     Private _optionalField As AuroraOptionalField
     Private _person As AuroraPerson
     Private _site As AuroraSite
-    Private _personOptionalField As Keyscan.PersonOptionalField
+    Private _personOptionalField As Valvivio.PersonOptionalField
     Private ReadOnly Property ID As Guid
         Get
             Return _personOptionalField.ID
@@ -84,12 +84,12 @@ Public Class AuroraPersonOptionalField
     End Property
 
 
-    Friend Sub New(person As AuroraPerson, site As AuroraSite, personOptField As Keyscan.PersonOptionalField)
+    Friend Sub New(person As AuroraPerson, site As AuroraSite, personOptField As Valvivio.PersonOptionalField)
         Me.New(person, personOptField)
         _site = site
     End Sub
 
-    Friend Sub New(person As AuroraPerson, personOptField As Keyscan.PersonOptionalField)
+    Friend Sub New(person As AuroraPerson, personOptField As Valvivio.PersonOptionalField)
 
         AuroraUser.CheckThreadUser()
 
@@ -112,7 +112,7 @@ Public Class AuroraPersonOptionalField
         Return $"{OptionalField.Name}: {_personOptionalField.Value}"
     End Function
 
-    Friend Function GetOptionalField() As Keyscan.PersonOptionalField
+    Friend Function GetOptionalField() As Valvivio.PersonOptionalField
         Return _personOptionalField
     End Function
 
@@ -163,7 +163,7 @@ Public Class AuroraPersonOptionalField
         End If
         ' Both wrappers and raw records are accepted. Either one matches when its ID equals this
         ' record's ID.
-        If Not (TypeOf (other) Is AuroraPersonOptionalField OrElse TypeOf (other) Is Keyscan.PersonOptionalField) Then
+        If Not (TypeOf (other) Is AuroraPersonOptionalField OrElse TypeOf (other) Is Valvivio.PersonOptionalField) Then
             Return False
         End If
         ' Object.Equals compares the boxed Guids by value, not by reference.
@@ -226,7 +226,7 @@ Public Class AuroraPersonOptionalField
 
         If _personOptionalField IsNot Nothing Then
             Try
-                Dim validationResults As New List(Of Keyscan.KeyscanValidationError)
+                Dim validationResults As New List(Of Valvivio.ValvivioValidationError)
                 _personOptionalField.Validate(validationResults)
                 ' Any validation failure counts toward the result, even when its property name is
                 ' not recorded by ErrorDetected.

@@ -2,7 +2,7 @@ Imports System.ComponentModel.DataAnnotations
 Imports System.ComponentModel
 Imports System.Text
 Imports System.Threading
-Imports Keyscan
+Imports Valvivio
 
 ''' <summary>
 ''' This class wraps the Aurora Application Settings object.
@@ -377,7 +377,7 @@ Public Class AuroraSettings
     ''' <summary>
     ''' Clears errors first so that only failures from this pass are reported. Each property is
     ''' pushed in its own Try block, so one rejected value does not stop the rest. A
-    ''' KeyscanValidationException or ValidationException is stored under the property name and
+    ''' ValvivioValidationException or ValidationException is stored under the property name and
     ''' later raised by Save. Any other exception propagates to the caller. A value that equals
     ''' the underlying one is skipped, so the SDK setter runs only for real differences.
     ''' </summary>
@@ -391,7 +391,7 @@ Public Class AuroraSettings
             If AutoGeneratePIN <> _appSettings.AutoGeneratePIN Then
                 _appSettings.AutoGeneratePIN = AutoGeneratePIN
             End If
-        Catch ex As KeyscanValidationException
+        Catch ex As ValvivioValidationException
             SetError("AutoGeneratePIN", ex.Message)
         Catch ex As ValidationException
             SetError("AutoGeneratePIN", ex.Message)
@@ -401,7 +401,7 @@ Public Class AuroraSettings
             If PasswordExpiration <> _appSettings.PasswordExpiration Then
                 _appSettings.PasswordExpiration = PasswordExpiration
             End If
-        Catch ex As KeyscanValidationException
+        Catch ex As ValvivioValidationException
             SetError("PasswordExpiration", ex.Message)
         Catch ex As ValidationException
             SetError("PasswordExpiration", ex.Message)
@@ -411,7 +411,7 @@ Public Class AuroraSettings
             If ComplexPasswordsEnabled <> _appSettings.ComplexPasswordsEnabled Then
                 _appSettings.ComplexPasswordsEnabled = ComplexPasswordsEnabled
             End If
-        Catch ex As KeyscanValidationException
+        Catch ex As ValvivioValidationException
             SetError("ComplexPasswordsEnabled", ex.Message)
         Catch ex As ValidationException
             SetError("ComplexPasswordsEnabled", ex.Message)
@@ -422,7 +422,7 @@ Public Class AuroraSettings
             If AllowedLoginAttempts <> _appSettings.AllowedLoginAttempts Then
                 _appSettings.AllowedLoginAttempts = AllowedLoginAttempts
             End If
-        Catch ex As KeyscanValidationException
+        Catch ex As ValvivioValidationException
             SetError("AllowedLoginAttempts", ex.Message)
         Catch ex As ValidationException
             SetError("AllowedLoginAttempts", ex.Message)
@@ -432,7 +432,7 @@ Public Class AuroraSettings
             If AutoAlarmClearDays <> _appSettings.AutoClearDays Then
                 _appSettings.AutoClearDays = AutoAlarmClearDays
             End If
-        Catch ex As KeyscanValidationException
+        Catch ex As ValvivioValidationException
             SetError("AutoAlarmClearDays", ex.Message)
         Catch ex As ValidationException
             SetError("AutoAlarmClearDays", ex.Message)
@@ -442,7 +442,7 @@ Public Class AuroraSettings
             If AutoClearAllAlarms <> _appSettings.AutoClearAll Then
                 _appSettings.AutoClearAll = AutoClearAllAlarms
             End If
-        Catch ex As KeyscanValidationException
+        Catch ex As ValvivioValidationException
             SetError("AutoClearAllAlarms", ex.Message)
         Catch ex As ValidationException
             SetError("AutoClearAllAlarms", ex.Message)
@@ -452,7 +452,7 @@ Public Class AuroraSettings
             If KabaIntegratedMode <> _appSettings.KabaIntegratedMode Then
                 _appSettings.KabaIntegratedMode = KabaIntegratedMode
             End If
-        Catch ex As KeyscanValidationException
+        Catch ex As ValvivioValidationException
             SetError("KabaIntegratedMode", ex.Message)
         Catch ex As ValidationException
             SetError("KabaIntegratedMode", ex.Message)
@@ -462,7 +462,7 @@ Public Class AuroraSettings
             If KeyscanCredentialsExtendedFormat <> _appSettings.LargeCardMode Then
                 _appSettings.LargeCardMode = KeyscanCredentialsExtendedFormat
             End If
-        Catch ex As KeyscanValidationException
+        Catch ex As ValvivioValidationException
             SetError("KeyscanCredentialsExtendedFormat", ex.Message)
         Catch ex As ValidationException
             SetError("KeyscanCredentialsExtendedFormat", ex.Message)
@@ -472,7 +472,7 @@ Public Class AuroraSettings
             If CredentialExpiryAction <> _appSettings.AutoDeleteOnExpiry Then
                 _appSettings.AutoDeleteOnExpiry = CredentialExpiryAction
             End If
-        Catch ex As KeyscanValidationException
+        Catch ex As ValvivioValidationException
             SetError("CredentialExpiryAction", ex.Message)
         Catch ex As ValidationException
             SetError("CredentialExpiryAction", ex.Message)
@@ -482,7 +482,7 @@ Public Class AuroraSettings
             If AutoLogoutTime <> _appSettings.AutoLogoutTime Then
                 _appSettings.AutoLogoutTime = AutoLogoutTime
             End If
-        Catch ex As KeyscanValidationException
+        Catch ex As ValvivioValidationException
             SetError("AutoLogoutTime", ex.Message)
         Catch ex As ValidationException
             SetError("AutoLogoutTime", ex.Message)
@@ -492,7 +492,7 @@ Public Class AuroraSettings
             If ExtendedPIN <> _appSettings.ExtendedPin Then
                 _appSettings.ExtendedPin = ExtendedPIN
             End If
-        Catch ex As KeyscanValidationException
+        Catch ex As ValvivioValidationException
             SetError("ExtendedPin", ex.Message)
         Catch ex As ValidationException
             SetError("ExtendedPin", ex.Message)

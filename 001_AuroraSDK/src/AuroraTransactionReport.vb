@@ -202,7 +202,7 @@ Public Class AuroraTransactionReport
         End If
 
 
-        Dim trReport As New Keyscan.TransactionReport()
+        Dim trReport As New Valvivio.TransactionReport()
         Dim dsReport As New DataSet
         ' The begin and end operation calls are made only when the principal is an AuroraUser.
         Dim auUser As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
@@ -220,7 +220,7 @@ Public Class AuroraTransactionReport
             trReport.SelectedTimeOnly = _restrictTransactionsBetweenTimes
 
             For Each site As AuroraSite In _sites
-                trReport.SiteFilters.Create(site.ID, Keyscan.Enums.ReportFilterType.Site)
+                trReport.SiteFilters.Create(site.ID, Valvivio.Enums.ReportFilterType.Site)
             Next
 
             ' An empty filter list means no restriction. People are unrestricted only when both
@@ -228,39 +228,39 @@ Public Class AuroraTransactionReport
             trReport.AllTransactions = If( _transactionFilters.Count = 0, True, False)
             trReport.AllPeople = If(_peopleFilters.Count = 0 And _credentialFilters.Count = 0, True, False)
             trReport.AllSchedules = If(_scheduleFilters.Count = 0, True, False)
-            trReport.AllDevices = If(_doorFilters.Count = 0, True, False)
+            trReport.AllDevices = If(_doorFilters.Count = 0 And _valdaviaDoorFilters.Count = 0, True, False)
             For Each trans In _transactionFilters
                 trReport.TransactionFilters.Create(trans)
             Next
 
             For Each person In _peopleFilters
-                trReport.PeopleFilters.Create(person.ID, Keyscan.Enums.ReportFilterType.Person)
+                trReport.PeopleFilters.Create(person.ID, Valvivio.Enums.ReportFilterType.Person)
             Next
 
             For Each cred In _credentialFilters
-                trReport.CredentialFilters.Create(cred.ID, Keyscan.Enums.ReportFilterType.Credential)
+                trReport.CredentialFilters.Create(cred.ID, Valvivio.Enums.ReportFilterType.Credential)
             Next
 
             For Each schedule In _scheduleFilters
-                trReport.ScheduleFilters.Create(schedule.ID, Keyscan.Enums.ReportFilterType.Schedule)
+                trReport.ScheduleFilters.Create(schedule.ID, Valvivio.Enums.ReportFilterType.Schedule)
             Next
 
             For Each door In _doorFilters
-                trReport.DeviceFilters.Create(door.ID, Keyscan.Enums.ReportFilterType.Door)
+                trReport.DeviceFilters.Create(door.ID, Valvivio.Enums.ReportFilterType.Door)
             Next
 
             For Each valdaviaDoor In _valdaviaDoorFilters
-                trReport.DeviceFilters.Create(valdaviaDoor.ID, Keyscan.Enums.ReportFilterType.ValdaViaDoor)
+                trReport.DeviceFilters.Create(valdaviaDoor.ID, Valvivio.Enums.ReportFilterType.ValdaViaDoor)
             Next
 
             ' The report runs only when CheckForErrors returns False. Otherwise the caller has to
             ' read Error or Item for the reasons.
             If Not (CheckForErrors(trReport)) Then
-                dsReport = trReport.RunReport(Keyscan.Enums.ReportFormat.DataSet, False, includeAlarmType)
+                dsReport = trReport.RunReport(Valvivio.Enums.ReportFormat.DataSet, False, includeAlarmType)
             Else
                 Throw New System.ComponentModel.DataAnnotations.ValidationException("The report was invalid: please see error property for details")
             End If
-        Catch ex As Keyscan.KeyscanValidationException
+        Catch ex As Valvivio.ValvivioValidationException
             'We can reformat these into a standard format for the thick client, however for the web/RESTful service, returning the keyscan messages
             ' in a json format would probably be better
 
@@ -370,7 +370,7 @@ Public Class AuroraTransactionReport
     ''' Re-checks the date order and the site list, then adds the TransactionReport's own validation
     ''' messages. Returns True when any error was recorded before that validation ran.
     ''' </summary>
-    Private Function CheckForErrors(ByVal transReport As Keyscan.TransactionReport) As Boolean
+    Private Function CheckForErrors(ByVal transReport As Valvivio.TransactionReport) As Boolean
 
         If Me.ToDate < Me.FromDate Then
             If Not _propertyErrors.ContainsKey("FromDate") Then
@@ -401,10 +401,10 @@ Public Class AuroraTransactionReport
         ' stored but do not change the result.
         Dim bolErrors As Boolean = Me._propertyErrors.Count > 0
         If Not transReport Is Nothing Then
-            Dim listErrors As List(Of Keyscan.KeyscanValidationError) = New List(Of Keyscan.KeyscanValidationError)
+            Dim listErrors As List(Of Valvivio.ValvivioValidationError) = New List(Of Valvivio.ValvivioValidationError)
             transReport.Validate(listErrors)
 
-            For Each invalidProperty As Keyscan.KeyscanValidationError In listErrors
+            For Each invalidProperty As Valvivio.ValvivioValidationError In listErrors
                 For Each propertyName As String In invalidProperty.PropertyNames
                     If propertyName = "SiteFilters" Then
                         'Keyscan have some odd filter properties, so we translate them to something more understandable for the user

@@ -368,7 +368,7 @@ Public Class AuroraUser
             Throw New ArgumentException("You must supply a password", "password")
         End If
 
-        Dim valvivioPrincipal As IPrincipal = ValvivioPrincipal.Login(username, password)
+        Dim valvivioPrincipal As IPrincipal = Valvivio.ValvivioPrincipal.Login(username, password)
         ' A failed login returns False instead of throwing. Only the connection, licence and
         ' argument checks above throw.
         If (valvivioPrincipal Is Nothing) OrElse (Not TypeOf valvivioPrincipal Is ValvivioPrincipal) Then

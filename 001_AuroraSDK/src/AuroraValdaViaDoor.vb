@@ -1,5 +1,5 @@
 Imports System.ComponentModel
-Imports Keyscan.Enums
+Imports Valvivio.Enums
 
 ''' <summary>
 ''' Wraps one Keyscan door. It caches the door's status values, mirrors the door's change
@@ -10,7 +10,7 @@ Public Class AuroraValdaViaDoor
     Implements IDisposable, INotifyPropertyChanged, IDataErrorInfo, IEquatable(Of AuroraValdaViaDoor), IEquatable(Of Guid)
 #Region "Variables"
 #Region "Base-Class"
-    Private _valdaviaDoor As Keyscan.ValdaViaDoor
+    Private _valdaviaDoor As Valvivio.ValdaViaDoor
 #End Region
 
     Private _doorGroup As AuroraValdaViaDoorGroup
@@ -148,7 +148,7 @@ Public Class AuroraValdaViaDoor
 #End Region
 
 #Region "Con(de)structors"
-    Friend Sub New(doorGroup As AuroraValdaViaDoorGroup, valdaviaDoor As Keyscan.ValdaViaDoor)
+    Friend Sub New(doorGroup As AuroraValdaViaDoorGroup, valdaviaDoor As Valvivio.ValdaViaDoor)
         _valdaviaDoor = valdaviaDoor
         _doorGroup = doorGroup
 
@@ -393,7 +393,7 @@ Public Class AuroraValdaViaDoor
         Try
             ' The lockdown call takes the current principal and an array of doors, so this door is
             ' passed as a one-element array.
-            Keyscan.ValdaViaDoor.ChangeLockDownState(Threading.Thread.CurrentPrincipal, New Keyscan.ValdaViaDoor() {_valdaviaDoor}, Keyscan.Enums.LockDownStatus.On)
+            Valvivio.ValdaViaDoor.ChangeLockDownState(Threading.Thread.CurrentPrincipal, New Valvivio.ValdaViaDoor() {_valdaviaDoor}, Valvivio.Enums.LockDownStatus.Enabled)
 
             _valdaviaDoor.Parent.RefreshAssignedDoorsStatus()
 
@@ -419,7 +419,7 @@ Public Class AuroraValdaViaDoor
         Try
             ' Sets lockdown off and then follows the same refresh-and-wait steps as
             ' EnableLockdown.
-            Keyscan.ValdaViaDoor.ChangeLockDownState(Threading.Thread.CurrentPrincipal, New Keyscan.ValdaViaDoor() {_valdaviaDoor}, Keyscan.Enums.LockDownStatus.Off)
+            Valvivio.ValdaViaDoor.ChangeLockDownState(Threading.Thread.CurrentPrincipal, New Valvivio.ValdaViaDoor() {_valdaviaDoor}, Valvivio.Enums.LockDownStatus.Disabled)
 
             _valdaviaDoor.Parent.RefreshAssignedDoorsStatus()
 
@@ -494,7 +494,7 @@ Public Class AuroraValdaViaDoor
         ' With a null argument MyBase.Equals compares against Nothing, so the result is False.
         If other Is Nothing Then
             Return MyBase.Equals(other)
-        ElseIf TypeOf other Is AuroraValdaViaDoor Or TypeOf other Is Keyscan.ValdaViaDoor Then
+        ElseIf TypeOf other Is AuroraValdaViaDoor Or TypeOf other Is Valvivio.ValdaViaDoor Then
             ' Matches either a wrapper or a raw Keyscan door by ID, so a wrapper equals the base
             ' door it wraps.
             Return Object.Equals(Me.ID, other.ID)
@@ -560,16 +560,16 @@ Public Class AuroraValdaViaDoor
         ' After Dispose the base door is Nothing, so this returns False without validating.
         If _valdaviaDoor IsNot Nothing Then
             Try
-                Dim validationErrors As New List(Of Keyscan.KeyscanValidationError)
+                Dim validationErrors As New List(Of Valvivio.ValvivioValidationError)
 
                 _valdaviaDoor.Validate(validationErrors)
 
                 If validationErrors.Count > 0 Then hasErrors = True
 
-                For Each validationError As Keyscan.KeyscanValidationError In validationErrors
-                    ' Only errors whose instance is exactly a Keyscan.ValdaViaDoor are recorded.
+                For Each validationError As Valvivio.ValvivioValidationError In validationErrors
+                    ' Only errors whose instance is exactly a Valvivio.ValdaViaDoor are recorded.
                     ' Errors from other objects still make the return value True but add no entry.
-                    If validationError.Instance.GetType Is GetType(Keyscan.ValdaViaDoor) Then
+                    If validationError.Instance.GetType Is GetType(Valvivio.ValdaViaDoor) Then
                         For Each propertyName As String In validationError.PropertyNames
                             ErrorDetected(propertyName, validationError.ErrorMessage)
                         Next

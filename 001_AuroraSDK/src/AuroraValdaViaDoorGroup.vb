@@ -220,7 +220,7 @@ Public Class AuroraValdaViaDoorGroup
             ' All assigned doors go into a single call along with the thread principal. Unlike
             ' LockAll, doors without a gateway are not filtered out, and there is no group-level
             ' status refresh or extra 2 s wait. With the default of 2 the thread sleeps 2 s.
-            Valvivio.ValdaViaDoor.ChangeLockDownState(Threading.Thread.CurrentPrincipal, _doorGroup.AssignedDoors.ToArray, Valvivio.Enums.LockDownStatus.Enable)
+            Valvivio.ValdaViaDoor.ChangeLockDownState(Threading.Thread.CurrentPrincipal, _doorGroup.AssignedDoors.ToArray, Valvivio.Enums.LockDownStatus.Enabled)
             System.Threading.Thread.Sleep(refreshWaitTime * 1000)
             ' Now refresh the local status information for each door object.
             For Each door In _doorGroup.AssignedDoors
@@ -246,7 +246,7 @@ Public Class AuroraValdaViaDoorGroup
         Try
             ' Mirrors EnableLockdown, with the same single call, the same wait and the same
             ' per-door refresh.
-            Valvivio.ValdaViaDoor.ChangeLockDownState(Threading.Thread.CurrentPrincipal, _doorGroup.AssignedDoors.ToArray, Valvivio.Enums.LockDownStatus.Disable)
+            Valvivio.ValdaViaDoor.ChangeLockDownState(Threading.Thread.CurrentPrincipal, _doorGroup.AssignedDoors.ToArray, Valvivio.Enums.LockDownStatus.Disabled)
             System.Threading.Thread.Sleep(refreshWaitTime * 1000)
             ' Now refresh the local status information for each door object.
             For Each door In _doorGroup.AssignedDoors
@@ -323,7 +323,7 @@ Public Class AuroraValdaViaDoorGroup
     Private Sub DoorListChangedHandler(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
         Select Case e.Action
             Case NotifyCollectionChangedAction.Add
-                For Each item In e.NewItems
+                For Each item As Object In e.NewItems
                     Dim valdaviaDoor As Valvivio.ValdaViaDoor = DirectCast(item, Valvivio.ValdaViaDoor)
                     Dim valdaviaDoorID = valdaviaDoor.ID
                     ' Wrappers are matched by door ID, so a door the Doors getter has already
@@ -334,7 +334,7 @@ Public Class AuroraValdaViaDoorGroup
                     End If
                 Next
             Case NotifyCollectionChangedAction.Remove
-                For Each item In e.OldItems
+                For Each item As Object In e.OldItems
                     Dim valdaviaDoor As Valvivio.ValdaViaDoor = DirectCast(item, Valvivio.ValdaViaDoor)
                     Dim valdaviaDoorID = valdaviaDoor.ID
                     Dim doomedValdaviaDoor As AuroraValdaViaDoor = _valdaviaDoors.FirstOrDefault(Function(x) x.Equals(valdaviaDoorID))
@@ -354,7 +354,7 @@ Public Class AuroraValdaViaDoorGroup
     Private Sub DoorGroupScheduleListChangedHandler(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
         Select Case e.Action
             Case NotifyCollectionChangedAction.Add
-                For Each item In e.NewItems
+                For Each item As Object In e.NewItems
                     Dim myItem As Valvivio.DoorGroupSchedule = DirectCast(item, Valvivio.DoorGroupSchedule)
                     ' Schedule wrappers are matched by Equals against the model schedule object,
                     ' not by an ID.
@@ -364,7 +364,7 @@ Public Class AuroraValdaViaDoorGroup
                     End If
                 Next
             Case NotifyCollectionChangedAction.Remove
-                For Each item In e.OldItems
+                For Each item As Object In e.OldItems
                     Dim myItem As Valvivio.DoorGroupSchedule = DirectCast(item, Valvivio.DoorGroupSchedule)
                     Dim removedSchedule As AuroraValdaViaDoorGroupScheduleSettings = _valdaviaDoorGroupSchedules.FirstOrDefault(Function(x) x.Equals(myItem))
                     If removedSchedule IsNot Nothing Then

@@ -2,9 +2,9 @@ Imports System.ComponentModel
 Imports System.Text
 Imports System.Threading
 Imports AuroraSDK.Utility
-Imports Keyscan
-Imports Keyscan.Comms
-Imports Keyscan.Comms.DataServer
+Imports Valvivio
+Imports Valvivio.Comms
+Imports Valvivio.Comms.DataServer
 
 ''' <summary>
 ''' Wraps one DoorGroupSchedule for client code. It forwards the schedule's change notifications
@@ -230,7 +230,7 @@ Public Class AuroraValdaViaDoorGroupScheduleSettings
         'check for BCL errors
         If _doorGroupSchedule IsNot Nothing Then
             Try
-                Dim errProperties As New List(Of Keyscan.KeyscanValidationError)
+                Dim errProperties As New List(Of Valvivio.ValvivioValidationError)
                 'If the entity is valid, this will set errProperties to be an empty list
                 _doorGroupSchedule.Validate(errProperties)
 
@@ -238,7 +238,7 @@ Public Class AuroraValdaViaDoorGroupScheduleSettings
                     hasAnyError = True
 
                     'process the errors
-                    For Each err In errProperties
+                    For Each err As Valvivio.ValvivioValidationError In errProperties
                         ' The type is compared exactly, so errors raised on other instances,
                         ' including subclasses, are left to their own owners.
                         If err.Instance.GetType = GetType(DoorGroupSchedule) Then

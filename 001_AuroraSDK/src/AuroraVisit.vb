@@ -1,7 +1,7 @@
 Imports System.Collections.ObjectModel
 Imports System.ComponentModel
 Imports System.Threading
-Imports Keyscan
+Imports Valvivio
 
 Public Class AuroraVisit
     Implements INotifyPropertyChanged
@@ -10,7 +10,7 @@ Public Class AuroraVisit
     Implements IEquatable(Of Guid)
     Implements IDisposable
 
-    Private _visit As Keyscan.Visit
+    Private _visit As Valvivio.Visit
     Private _attendees As ObservableCollection(Of AuroraPerson)
     Public ReadOnly Property ID As Guid
         Get
@@ -120,7 +120,7 @@ Public Class AuroraVisit
         End Set
     End Property
 
-    Friend Sub New(visit As Keyscan.Visit)
+    Friend Sub New(visit As Valvivio.Visit)
         _visit = visit
         AddHandler _visit.PropertyChanged, AddressOf VisitPropertyChanged
     End Sub
@@ -239,7 +239,7 @@ Public Class AuroraVisit
 
                     ' Skipped if a wrapper with this id is already present, so an add made
                     ' through this class is not listed twice.
-                    If _attendees.FirstOrDefault(Function(x) x.Equals(personId)) Is Nothing Then _attendees.Add(New AuroraSDK.AuroraPerson(CType(p, Keyscan.Person)))
+                    If _attendees.FirstOrDefault(Function(x) x.Equals(personId)) Is Nothing Then _attendees.Add(New AuroraSDK.AuroraPerson(CType(p, Valvivio.Person)))
                 Next
             Case System.Collections.Specialized.NotifyCollectionChangedAction.Remove
 
@@ -280,14 +280,14 @@ Public Class AuroraVisit
         If other Is Nothing Then Return MyBase.Equals(other)
 
         If Not TypeOf (other) Is AuroraVisit _
-        AndAlso Not TypeOf (other) Is Keyscan.Visit Then Return False
+        AndAlso Not TypeOf (other) Is Valvivio.Visit Then Return False
 
         If TypeOf (other) Is AuroraVisit Then
             ' other is typed Object here, so .ID is resolved late.
             Return Object.Equals(ID, other.ID)
         Else
-            ' A raw Keyscan.Visit counts as equal when its ID matches.
-            Return Object.Equals(ID, CType(other, Keyscan.Visit).ID)
+            ' A raw Valvivio.Visit counts as equal when its ID matches.
+            Return Object.Equals(ID, CType(other, Valvivio.Visit).ID)
         End If
     End Function
 
@@ -327,7 +327,7 @@ Public Class AuroraVisit
         Dim ret As Boolean = _propertyErrors.Count > 0
 
         If _visit IsNot Nothing Then
-            Dim errors As New List(Of KeyscanValidationError)
+            Dim errors As New List(Of ValvivioValidationError)
 
             _visit.Validate(errors)
             If errors.Count > 0 Then

@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports System.Linq
 Imports System.Text
 Imports System.Threading
-Imports Keyscan
+Imports Valvivio
 ''' <summary>
 ''' Keeps its own copy of each field so a bound screen still shows a value the group refused.
 ''' The refusal message is stored under the property's name, and ResetMembersFromBase or Undo
@@ -11,7 +11,7 @@ Imports Keyscan
 Public Class AuroraGroup
     Implements INotifyPropertyChanged, IDataErrorInfo, IEquatable(Of AuroraGroup), IEquatable(Of Guid), IDisposable
 
-    Private _group As Keyscan.Group
+    Private _group As Valvivio.Group
     Private _id As Guid
     Private _name As String
     Private _active As Boolean
@@ -113,7 +113,7 @@ Public Class AuroraGroup
     ''' <summary>
     ''' _isValdaVia is not copied here, so it stays False until ResetMembersFromBase runs.
     ''' </summary>
-    Friend Sub New(grp As Keyscan.Group)
+    Friend Sub New(grp As Valvivio.Group)
         '**The Constructor can only be called from within the DLL. 
         '  When the class was exposed to the outside, consumers were able 
         '  to get a copy of an UNATTACHED Cardholder Object. 
@@ -137,7 +137,7 @@ Public Class AuroraGroup
                                 {_group.Name, _group.Active.ToString(), _group.Number, _group.Active, _group.IsVisitor, _group.IsValdaVia})
     End Function
 
-    Friend Function GetGroup() As Keyscan.Group
+    Friend Function GetGroup() As Valvivio.Group
         Return _group
     End Function
 
@@ -277,9 +277,9 @@ Public Class AuroraGroup
 
     Public Overloads Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
-        ' other.ID is resolved late-bound. A Keyscan.Group with the same ID counts as equal,
+        ' other.ID is resolved late-bound. A Valvivio.Group with the same ID counts as equal,
         ' and any other type never does.
-        Return If(Not (TypeOf other Is AuroraGroup) AndAlso Not (TypeOf other Is Keyscan.Group), False, Equals(Me.ID, other.ID))
+        Return If(Not (TypeOf other Is AuroraGroup) AndAlso Not (TypeOf other Is Valvivio.Group), False, Equals(Me.ID, other.ID))
     End Function
 
     Public Overloads Function Equals(other As AuroraGroup) As Boolean Implements IEquatable(Of AuroraGroup).Equals
@@ -337,12 +337,12 @@ Public Class AuroraGroup
 
     Friend Function CheckForErrors(caughtEx As Exception) As Boolean
         If _group Is Nothing Then Exit Function
-        Dim valErrors As New List(Of Keyscan.KeyscanValidationError)
+        Dim valErrors As New List(Of Valvivio.ValvivioValidationError)
         _group.Validate(valErrors)
-        For Each instError As KeyscanValidationError In valErrors
-            ' Only errors whose instance is exactly Keyscan.Group are used. Errors from other
+        For Each instError As ValvivioValidationError In valErrors
+            ' Only errors whose instance is exactly Valvivio.Group are used. Errors from other
             ' or derived types are ignored.
-            If instError.Instance.GetType() Is GetType(Keyscan.Group) Then
+            If instError.Instance.GetType() Is GetType(Valvivio.Group) Then
                 For Each propName As String In instError.PropertyNames
                     ErrorDetected(propName, instError.ErrorMessage)
                 Next

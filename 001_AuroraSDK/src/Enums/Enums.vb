@@ -839,6 +839,7 @@ Namespace Enums
         RemoveCredentialFromSite
         DeleteCredential
         DeletePerson
+        ToMasterUsers
     End Enum
     Public Enum VisitStatus
         Expected = 0
