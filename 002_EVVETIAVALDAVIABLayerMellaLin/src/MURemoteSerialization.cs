@@ -95,8 +95,8 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
                 {
                     StreamZipCompress.StreamCompress compress = new StreamZipCompress.StreamCompress();
                     MemoryStream CompressedMemStream = compress.Deflate(memStream.GetBuffer());
-                    // null bytes are causing problems even with Base 64 encoding of URL-unsafe chars, so ASCII encoding is used instead
-                    MsgToSend = System.Text.Encoding.ASCII.GetString(CompressedMemStream.GetBuffer(), 0, (int)CompressedMemStream.Length);
+                    // null bytes are causing problems even with Base 64 encoding of URL-unsafe chars, so a one-char-per-byte encoding (Latin-1) is used instead
+                    MsgToSend = System.Text.Encoding.GetEncoding("iso-8859-1").GetString(CompressedMemStream.GetBuffer(), 0, (int)CompressedMemStream.Length);
                 }
                 else
                 {
@@ -183,7 +183,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             {
                 if (bUsingCompression)
                 {
-                    byte[] DataRecv = System.Text.Encoding.ASCII.GetBytes(MsgData.ToCharArray());
+                    byte[] DataRecv = System.Text.Encoding.GetEncoding("iso-8859-1").GetBytes(MsgData.ToCharArray());
                     return Deserialize(ObjType, DataRecv);
                 }
                 else
