@@ -18,6 +18,8 @@ Public Module TestSupport
         Assert.NotNull(principal)
         Dim ctor = GetType(AuroraSDK.AuroraUser).GetConstructor(BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {GetType(ValvivioPrincipal)}, Nothing)
         Dim user = CType(ctor.Invoke({principal}), AuroraSDK.AuroraUser)
+        Dim lookup = GetType(AuroraSDK.AuroraUser).GetProperty("USER_LOOKUP", BindingFlags.NonPublic Or BindingFlags.Static)
+        CType(lookup.GetValue(Nothing), Dictionary(Of Guid, AuroraSDK.AuroraUser))(principal.ID) = user
         Thread.CurrentPrincipal = user
         Return user
     End Function

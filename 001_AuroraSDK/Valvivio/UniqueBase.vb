@@ -22,7 +22,7 @@ Public MustInherit Class UniqueBase
         Dim dt = Db.Table("SELECT * FROM " & TableName & " WHERE false")
         _row = dt.NewRow()
         For Each col As DataColumn In dt.Columns
-            If col.AllowDBNull = False AndAlso col.DataType Is GetType(Boolean) Then _row(col) = False
+            If CBool(col.ExtendedProperties("NotNull")) AndAlso col.DataType Is GetType(Boolean) Then _row(col) = False
         Next
         _row("id") = Guid.NewGuid()
         dt.Rows.Add(_row)
@@ -119,14 +119,16 @@ Public MustInherit Class UniqueBase
 
     ''' <summary>Inserts or updates the row; an update fails when another user changed or deleted it.</summary>
     Protected Sub SaveRow(conn As NpgsqlConnection)
-        Dim cols = (From c As DataColumn In _row.Table.Columns Where c.ColumnName <> "id" AndAlso c.ColumnName <> "last_update" Select c.ColumnName).ToList()
+        ' A new row leaves out the columns it has no value for, so that the store's defaults apply.
+        Dim cols = (From c As DataColumn In _row.Table.Columns Where c.ColumnName <> "id" AndAlso c.ColumnName <> "last_update" AndAlso
+                    Not (IsNew AndAlso _row(c) Is DBNull.Value) Select c.ColumnName).ToList()
         Dim args As New List(Of Object)
         For Each c In cols : args.Add(_row(c)) : Next
         args.Add(ID)
         Dim sql As String
         If IsNew Then
             sql = "INSERT INTO " & TableName & " (" & String.Join(", ", cols) & If(cols.Count > 0, ", ", "") & "id, last_update) VALUES (" &
-                  String.Join(", ", cols.Select(Function(c, i) "@p" & i)) & If(cols.Count > 0, ", ", "") & "@p" & cols.Count & ", clock_timestamp()) RETURNING last_update"
+                  String.Join(", ", cols.Select(Function(c, i) "@p" & i)) & If(cols.Count > 0, ", ", "") & "@p" & cols.Count & ", clock_timestamp()) RETURNING *"
         ElseIf _row.RowState = DataRowState.Modified Then
             args.Add(_row("last_update", DataRowVersion.Original))
             sql = "UPDATE " & TableName & " SET " & String.Join(", ", cols.Select(Function(c, i) c & " = @p" & i)) & If(cols.Count > 0, ", ", "") &
@@ -135,16 +137,19 @@ Public MustInherit Class UniqueBase
             Return
         End If
         Using cmd = Db.Command(conn, sql, args.ToArray())
-            Dim stamp As Object
             Try
-                stamp = cmd.ExecuteScalar()
+                Using reader = cmd.ExecuteReader()
+                    If Not reader.Read() Then
+                        Throw New ValvivioConcurrencyException("The " & Me.GetType().Name & " was changed or deleted by another user since it was read. Refresh it and try again.")
+                    End If
+                    ' The store's values (its defaults and the new stamp) come back into the row.
+                    For i = 0 To reader.FieldCount - 1
+                        If _row.Table.Columns.Contains(reader.GetName(i)) Then _row(reader.GetName(i)) = reader.GetValue(i)
+                    Next
+                End Using
             Catch ex As PostgresException
                 Throw New ValvivioDatabaseException(ex.Message, ex)
             End Try
-            If stamp Is Nothing Then
-                Throw New ValvivioConcurrencyException("The " & Me.GetType().Name & " was changed or deleted by another user since it was read. Refresh it and try again.")
-            End If
-            _row("last_update") = stamp
         End Using
     End Sub
 

@@ -86,6 +86,7 @@ Public Class AuroraScheduleDefaultOffTime
         '  a defaultOffTime may be compared to another defaultoffTime or to a timePeriod
         If Not TypeOf other Is AuroraScheduleDefaultOffTime AndAlso Not TypeOf other Is Valvivio.TimePeriod Then Return False
 
+        If TypeOf other Is AuroraScheduleDefaultOffTime Then Return Equals(DirectCast(other, AuroraScheduleDefaultOffTime))
         ' A holiday off time is matched on its Day and EndTime members, the same rule as below.
         If TypeOf other Is AuroraScheduleHolidayDefaultOffTime Then
             Return (Me.Day = other.Day AndAlso Me.EndTime = other.EndTime)

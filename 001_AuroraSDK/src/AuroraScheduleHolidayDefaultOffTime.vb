@@ -84,8 +84,7 @@ Public Class AuroraScheduleHolidayDefaultOffTime
         If Not TypeOf other Is AuroraScheduleHolidayDefaultOffTime AndAlso Not TypeOf other Is Valvivio.TimePeriod Then Return False
 
         If TypeOf other Is AuroraScheduleHolidayDefaultOffTime Then
-            Return Me.HolidayNumber = DirectCast(other, AuroraScheduleHolidayDefaultOffTime).HolidayNumber AndAlso
-                    (Me.HolidayNumber = other.HolidayNumber AndAlso Me.EndTime = other.EndTime)
+            Return Equals(DirectCast(other, AuroraScheduleHolidayDefaultOffTime))
         Else
             ' Against a library period, HolidayNumber is compared with the period's Day as an
             ' integer. For example, holiday index 2 (number 3) matches a period whose Day converts

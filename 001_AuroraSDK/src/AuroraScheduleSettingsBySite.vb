@@ -213,7 +213,7 @@ Public Class AuroraScheduleSettingsBySite
         '  a ScheduleSettingsBySite may be compared to another ScheduleSettingsBySite or to a TimeZoneSettingsBySite
         If Not TypeOf other Is AuroraScheduleSettingsBySite AndAlso Not TypeOf other Is Valvivio.TimeZoneSettingsBySite Then Return False
         If TypeOf other Is AuroraScheduleSettingsBySite Then
-            Return Me.GetTimeZoneSettingsBySite.Equals(other.GetTimeZoneSettingsBySite())
+            Return Me.GetTimeZoneSettingsBySite.Equals(DirectCast(other, AuroraScheduleSettingsBySite).GetTimeZoneSettingsBySite())
         Else
             Return Me.GetTimeZoneSettingsBySite.Equals(other)
         End If

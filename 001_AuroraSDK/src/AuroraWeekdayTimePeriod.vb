@@ -233,6 +233,7 @@ Public Class AuroraWeekdayTimePeriod
     Public Overloads Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
         If Not TypeOf other Is AuroraWeekdayTimePeriod AndAlso Not TypeOf other Is Valvivio.TimePeriod Then Return False
+        If TypeOf other Is AuroraWeekdayTimePeriod Then Return Equals(DirectCast(other, AuroraWeekdayTimePeriod))
         Return Me.StartTime = other.StartTime Or Me.EndTime = other.EndTime
     End Function
 

@@ -77,6 +77,11 @@ Namespace DAL
                 Catch ex As PostgresException
                     Throw New ValvivioDatabaseException(ex.Message, ex)
                 End Try
+                ' The store enforces NOT NULL; here a value may be missing until the entity is validated.
+                For Each col As DataColumn In dt.Columns
+                    col.ExtendedProperties("NotNull") = Not col.AllowDBNull
+                    col.AllowDBNull = True
+                Next
                 Return dt
             End Using
         End Function

@@ -1,0 +1,200 @@
+Imports System.ComponentModel.DataAnnotations
+Imports System.Reflection
+Imports System.Security.Cryptography
+Imports System.Text
+Imports AuroraSDK
+Imports AuroraSDK.Enums
+Imports Valvivio.DAL
+
+Public Class CredentialTests
+
+    Private Shared ReadOnly Rnd As New Random()
+
+    Private Shared Function Number() As String
+        Return Rnd.Next(100000000, 999999999).ToString()
+    End Function
+
+    ''' <summary>LoginAs, with the user kept where AuroraUser.Login keeps it: the SDK looks it up there while it works as the layer's principal.</summary>
+    Private Shared Function Login() As AuroraUser
+        Dim user = LoginAs()
+        Dim flags = BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.Instance
+        Dim principal = CType(GetType(AuroraUser).GetMethod("GetPrincipal", flags).Invoke(user, Nothing), ValvivioPrincipal)
+        CType(GetType(AuroraUser).GetProperty("USER_LOOKUP", flags).GetValue(Nothing), Dictionary(Of Guid, AuroraUser))(principal.ID) = user
+        Return user
+    End Function
+
+    Private Shared Function NewPerson(Optional email As String = Nothing) As AuroraPerson
+        Dim person = AuroraPerson.CreatePerson(NewName("Cred"), "Holder")
+        person.Email = email
+        person.Save()
+        Return person
+    End Function
+
+    ''' <summary>A new site with two groups; the Master user, who sees every site, is logged in.</summary>
+    Private Shared Function SiteWithTwoGroups() As AuroraSite
+        Dim siteId = CreateSite(NewName("CredSite"))
+        For n = 1 To 2
+            Db.Execute("INSERT INTO access_group (id, site_id, number, name, active, last_update) VALUES (@p0, @p1, @p2, @p3, true, clock_timestamp())", Guid.NewGuid(), siteId, n, "Group " & n)
+        Next
+        Return Login().Sites.First(Function(s) s.ID = siteId)
+    End Function
+
+    ''' <summary>A mobile credential file for the key: AES key and IV under RSA-OAEP, then the entries under AES.</summary>
+    Private Shared Function MobileFile(key As RSACryptoServiceProvider, entries As String) As Byte()
+        Using cipher = Aes.Create()
+            Dim head = key.Encrypt(cipher.Key.Concat(cipher.IV).ToArray(), True)
+            Dim bytes = Encoding.UTF8.GetBytes(entries)
+            Return head.Concat(cipher.CreateEncryptor().TransformFinalBlock(bytes, 0, bytes.Length)).ToArray()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub CardBatchAndCloneAreSavedAndReadBack()
+        Login()
+        Dim person = NewPerson()
+        Dim card = person.AddCredential(CredentialType.Standard26, Number())
+        Dim batch = person.AddCredential(CredentialType.Standard26, "ab", "c" & Number())
+        Dim clone = card.AddClone(CredentialType.H10304, Number())
+        person.Save()
+        Dim ids = AuroraCredential.GetPersonCredentialsDirect(person.ID)
+        Assert.Equal(3, ids.Count)
+        Assert.Contains(clone.ID, ids)
+        Assert.Equal("AB", batch.BatchNumber)
+        Assert.Equal("AB-" & batch.CardNumber, AuroraCredential.GetCredentialInformationDirect(batch.ID, New List(Of String) From {"CardNumber"})("CardNumber"))
+        Assert.Equal(batch.ID, AuroraCredential.FindCredentialByNumber(CredentialType.Standard26, batch.CardNumber, "AB"))
+    End Sub
+
+    <Fact>
+    Public Sub SiteWithTwoGroupsAndTemporaryValidityThenRemoved()
+        Dim site = SiteWithTwoGroups()
+        Dim person = NewPerson()
+        Dim cred = person.AddCredential(CredentialType.Standard26, Number())
+        Dim settings = cred.AddToSite(site)
+        For Each grp In site.Groups
+            settings.AddToGroup(grp)
+        Next
+        settings.IsTemporary = True
+        settings.ValidFrom = Date.Today
+        settings.ValidTo = Date.Today.AddDays(7)
+        person.Save()
+        Assert.Equal(2, AuroraCredential.GetAssignedSiteGroups(cred.ID, site).Count)
+        Dim info = AuroraCredentialSettingsBySite.GetCredentialSiteSettingsInformationDirect(cred.ID, site.ID, New List(Of String) From {"IsTemporary", "ValidTo"})
+        Assert.True(CBool(info("IsTemporary")))
+        Assert.Equal(Date.Today.AddDays(7), CDate(info("ValidTo")))
+        Assert.True(cred.RemoveFromSite(site))
+        person.Save()
+        Assert.Empty(AuroraCredential.GetAssignedSiteIDs(cred.ID))
+    End Sub
+
+    <Fact>
+    Public Sub PinAndDescriptionAreChangedUndoneAndDeleted()
+        Login()
+        Dim person = NewPerson()
+        Dim cred = person.AddCredential(CredentialType.Standard26, Number())
+        person.Save()
+        Dim pin = cred.PINNumber
+        cred.PINNumber = "4321"
+        cred.Description = "Lobby"
+        cred.Undo()
+        Assert.Equal(pin, cred.PINNumber)
+        Assert.Equal("", cred.Description)
+        cred.PINNumber = "4321"
+        cred.Description = "Lobby"
+        person.Save()
+        Dim info = AuroraCredential.GetCredentialInformationDirect(cred.ID, New List(Of String) From {"PINNumber", "Description"})
+        Assert.Equal(4321, CInt(info("PINNumber")))
+        Assert.Equal("Lobby", info("Description"))
+        cred.Delete()
+        person.Save()
+        Assert.Empty(AuroraCredential.GetPersonCredentialsDirect(person.ID))
+    End Sub
+
+    <Fact>
+    Public Sub MobileCredentialFromFileIsMailedToItsHolder()
+        Dim key As New RSACryptoServiceProvider(2048)
+        Db.Execute("INSERT INTO rsa_key (id, key_xml) VALUES (1, @p0) ON CONFLICT (id) DO UPDATE SET key_xml = excluded.key_xml", key.ToXmlString(True))
+        Dim regKey = "rk" & Guid.NewGuid().ToString("N").Substring(0, 12)
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), NewName("mails"))
+        Using sink As New MailSink.SmtpSink(folder)
+            Db.Execute("UPDATE smtp_settings SET host = '127.0.0.1', port = @p0 WHERE id = 1", sink.Port)
+            Login()
+            Dim person = NewPerson(NewName("holder") & "@example.com")
+            Dim cred = person.AddCredential(CredentialType.MobileBLE, MobileFile(key, Number() & vbTab & regKey))
+            person.Save()
+            Assert.Equal(regKey, cred.RegistrationKey)
+            cred.SendMobileCredential()
+            Assert.Contains(regKey.ToUpper(), IO.File.ReadAllText(Assert.Single(sink.Messages)))
+
+            Dim noMail = NewPerson()
+            Dim other = noMail.AddCredential(CredentialType.MobileBLE, MobileFile(key, Number() & vbTab & regKey & "x"))
+            noMail.Save()
+            Dim ex = Assert.Throws(Of Exception)(Sub() other.SendMobileCredential())
+            Assert.Equal(Valvivio.Utils.GetResource("MobileBLENoEmail"), ex.Message)
+            Assert.Throws(Of ArgumentException)(Sub() person.AddCredential(CredentialType.MobileBLE, New Byte() {1, 2, 3}))
+        End Using
+        IO.Directory.Delete(folder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ByIdCallsAndLookupsGiveBackWhatWasCreated()
+        Dim site = SiteWithTwoGroups()
+        Dim groups = site.Groups.ToList()
+        Dim personId = NewPerson().ID
+        Dim card = Number()
+        Dim id = AuroraCredential.CreateCredentialDirect(personId, CredentialType.Standard26, card, "", 123, "Direct", True,
+                     New Dictionary(Of AuroraSite, List(Of AuroraGroup)) From {{site, New List(Of AuroraGroup) From {groups(0)}}})
+        Assert.Equal(id, AuroraCredential.FindCredentialByNumber(CredentialType.Standard26, card))
+        Dim cloneId = AuroraCredential.CreateClonedCredentialDirect(personId, id, CredentialType.H10304, Number(), "")
+        Assert.Equal(site.ID, AuroraCredential.GetAssignedSiteIDs(cloneId).Single())
+
+        AuroraCredential.AddGroupsAndTemporarySettingsBySite(id, site, New List(Of AuroraGroup) From {groups(1)}, True, Date.Today, Date.Today.AddDays(1), 5)
+        Assert.Equal(2, AuroraCredential.GetAssignedSiteGroups(id, site).Count)
+        Assert.Equal(5, CInt(AuroraCredentialSettingsBySite.GetCredentialSiteSettingsInformationDirect(id, site.ID, New List(Of String) From {"LimitedUses"})("LimitedUses")))
+        AuroraCredential.UpdateCredentialDirect(id, New Dictionary(Of String, Object) From {{"Description", "Changed"}})
+        Dim pin = AuroraCredential.GenerateNewPIN(id, site)
+        Dim info = AuroraCredential.GetCredentialInformationDirect(id, New List(Of String) From {"Description", "PINNumber"})
+        Assert.Equal("Changed", info("Description"))
+        Assert.Equal(pin, CInt(info("PINNumber")))
+        Assert.Equal(site.ID, AuroraCredential.GetAssignedSites(id).Single().ID)
+
+        AuroraCredential.RemoveCredentialFromSite(id, site)
+        Assert.Empty(AuroraCredential.GetAssignedSiteIDs(id))
+        AuroraCredential.DeleteCredentialDirect(id)
+        Assert.Equal(Guid.Empty, AuroraCredential.FindCredentialByNumber(CredentialType.Standard26, card))
+    End Sub
+
+    <Fact>
+    Public Sub CardNumberIsUniquePerCredentialType()
+        Login()
+        Dim card = Number()
+        Dim first = NewPerson()
+        first.AddCredential(CredentialType.Standard26, card)
+        first.Save()
+        Dim second = NewPerson()
+        Dim same = second.AddCredential(CredentialType.Standard26, card)
+        Assert.Throws(Of ValidationException)(Sub() second.Save())
+        Assert.NotEmpty(same("CredentialNumber"))
+        same.Delete()
+        second.AddCredential(CredentialType.H10304, card)
+        second.Save()
+        Assert.NotEqual(Guid.Empty, AuroraCredential.FindCredentialByNumber(CredentialType.H10304, card))
+    End Sub
+
+    <Fact>
+    Public Sub PinLengthFollowsTheExtendedPinSetting()
+        Login()
+        Dim settings = Valvivio.ApplicationSettings.AppSettings
+        Dim cred = NewPerson().AddCredential(CredentialType.Standard26, Number())
+        Try
+            settings.ExtendedPin = False
+            cred.PINNumber = "123456"
+            Assert.True(cred.HasErrors)
+            settings.ExtendedPin = True
+            cred.PINNumber = "123456"
+            Assert.False(cred.HasErrors)
+        Finally
+            settings.RejectChanges()
+        End Try
+    End Sub
+
+End Class

@@ -1,0 +1,181 @@
+Imports System.ComponentModel.DataAnnotations
+Imports System.Security
+Imports AuroraSDK
+Imports AuroraSDK.Enums
+Imports Valvivio.DAL
+
+''' <summary>Elevator banks, their floors and elevator control units, with the panel stand-in running.</summary>
+Public Class ElevatorTests
+
+    Private Shared ReadOnly StandIn As PanelServer.Server = StartStandIn()
+
+    Friend Shared Function StartStandIn() As PanelServer.Server
+        Dim server As New PanelServer.Server(50)
+        server.Start()
+        Return server
+    End Function
+
+    ''' <summary>A saved bank of a new site (seen by the user on the thread) with an ECU that serves it.</summary>
+    Private Shared Function BankWithECU(user As AuroraUser, siteId As Guid, floors As Integer) As AuroraElevatorBank
+        Dim bank = user.Sites.First(Function(s) s.ID = siteId).CreateBank(floors)
+        Dim serverId = Guid.NewGuid(), ecuId = Guid.NewGuid()
+        Db.Execute("INSERT INTO communication_server (id, name, last_update) VALUES (@p0, @p1, clock_timestamp())", serverId, NewName("cs"))
+        Db.Execute("INSERT INTO panel (id, site_id, kind, name, serial_number, panel_type, lockdown_status, comms_location_id, last_update) " &
+                   "VALUES (@p0, @p1, 'ECU', @p2, @p3, @p4, 3, @p5, clock_timestamp())", ecuId, siteId, NewName("ecu"), NewName("SN"), CInt(PanelType.Floor16), serverId)
+        Db.Execute("INSERT INTO bank_ecu (panel_id, bank_id) VALUES (@p0, @p1)", ecuId, bank.ID)
+        Return bank
+    End Function
+
+    <Fact>
+    Public Sub BankIsCreatedWithFloorsRenamedSavedUndoneAndRefreshed()
+        Dim siteId = CreateSite(NewName("site"))
+        Dim site = LoginAs().Sites.First(Function(s) s.ID = siteId)
+        Dim bank = site.CreateBank(3)
+        Assert.Equal(3L, CLng(Db.Scalar("SELECT count(*) FROM floor WHERE bank_id = @p0", bank.ID)))
+        Assert.Equal({1, 2, 3}, bank.Floors.Select(Function(f) f.Number))
+        Dim name = NewName("bank")
+        bank.Name = name
+        bank.Floors(0).Name = "Lobby"
+        bank.Save()
+        Assert.False(bank.WasModified)
+        Assert.Equal(name, CStr(Db.Scalar("SELECT name FROM bank WHERE id = @p0", bank.ID)))
+        Assert.Equal("Lobby", CStr(Db.Scalar("SELECT name FROM floor WHERE bank_id = @p0 AND number = 1", bank.ID)))
+        bank.Name = "undone"
+        bank.Undo()
+        Assert.Equal(name, bank.Name)
+        Dim listed = site.ElevatorBanks.First(Function(b) b.ID = bank.ID)
+        Db.Execute("UPDATE bank SET name = 'elsewhere', last_update = clock_timestamp() WHERE id = @p0", bank.ID)
+        site.RefreshBanks()
+        Assert.Equal("elsewhere", listed.Name)
+    End Sub
+
+    <Fact>
+    Public Sub ABankNeedsFloorsAndANameAndAWaitWithinRange()
+        Dim siteId = CreateSite(NewName("site"))
+        Dim site = LoginAs().Sites.First(Function(s) s.ID = siteId)
+        Assert.Throws(Of ArgumentException)(Function() site.CreateBank(0))
+        Dim bank = site.CreateBank(1)
+        bank.Name = ""
+        Assert.Throws(Of ValidationException)(Sub() bank.Save())
+        Assert.Throws(Of ArgumentException)(Sub() bank.SecureAllFloors(31))
+    End Sub
+
+    <Fact>
+    Public Sub FloorsAreSecuredAndReleasedAndOnlyAViewerSeesTheirStatus()
+        Dim siteId = CreateSite(NewName("site"))
+        Dim viewer = NewName("viewer")
+        CreateUser(viewer, "pw", {"View-FloorStatus"}, siteId)
+        Dim bank = BankWithECU(LoginAs(viewer, "pw"), siteId, 2)
+        ' Floors never reported are asked for first: at rest they are secured.
+        bank.RefreshFloorStatuses()
+        Assert.All(bank.Floors, Sub(f) Assert.Equal(FloorStatus.Secured, f.Status))
+        bank.UnsecureAllFloors(1)
+        Assert.All(bank.Floors, Sub(f) Assert.Equal(FloorStatus.Unsecured, f.Status))
+        bank.SecureAllFloors(1)
+        Assert.All(bank.Floors, Sub(f) Assert.Equal(FloorStatus.Secured, f.Status))
+
+        Dim other = NewName("other")
+        CreateUser(other, "pw", {}, siteId)
+        Dim seen = LoginAs(other, "pw").Sites.First(Function(s) s.ID = siteId).ElevatorBanks.First(Function(b) b.ID = bank.ID)
+        Assert.Throws(Of SecurityException)(Sub() seen.RefreshFloorStatuses())
+    End Sub
+
+    <Fact>
+    Public Sub BankAndOneECUAreLockedDownAndReleased()
+        Dim siteId = CreateSite(NewName("site"))
+        Dim bank = BankWithECU(LoginAs(), siteId, 2)
+        Dim ecu = bank.ElevatorControlUnits.Single()
+        bank.EnableLockDown(1)
+        Assert.Equal(LockDownStatus.LockedDown, ecu.LockDownStatus)
+        Assert.Equal(2L, CLng(Db.Scalar("SELECT count(*) FROM floor WHERE bank_id = @p0 AND armed_status = @p1", bank.ID, CInt(FloorStatus.Secured))))
+        bank.DisableLockDown(1)
+        Assert.Equal(LockDownStatus.NotLockedDown, ecu.LockDownStatus)
+        Dim id = ecu.EnableLockDown(1)
+        Assert.Equal(ServerPackageStatus.Successful, AuroraServerPackage.GetServerPackage(id).Status)
+        Assert.Equal(LockDownStatus.LockedDown, ecu.LockDownStatus)
+        ecu.DisableLockDown(1)
+        Assert.Equal(LockDownStatus.NotLockedDown, ecu.LockDownStatus)
+    End Sub
+
+End Class
+
+''' <summary>ValdaVia door groups and their wireless locks, with the panel stand-in running.</summary>
+Public Class ValdaViaTests
+
+    Private Shared ReadOnly StandIn As PanelServer.Server = ElevatorTests.StartStandIn()
+
+    ''' <summary>
+    ''' A new site with a gateway and a door group with the Always schedule in automatic passage
+    ''' mode and three locks: 1 and 2 on the gateway (2 due a sync), 3 without a gateway.
+    ''' </summary>
+    Private Shared Function DoorGroupOf(user As AuroraUser) As AuroraValdaViaDoorGroup
+        Dim siteId = CreateSite(NewName("site"))
+        Dim gatewayId = Guid.NewGuid(), groupId = Guid.NewGuid()
+        Db.Execute("INSERT INTO valdavia_gateway (id, site_id, name, connection_type, ip_address, last_update) VALUES (@p0, @p1, @p2, 1, '127.0.0.1', clock_timestamp())",
+                   gatewayId, siteId, NewName("gw"))
+        Db.Execute("INSERT INTO door_group (id, site_id, name, last_update) VALUES (@p0, @p1, @p2, clock_timestamp())", groupId, siteId, NewName("dg"))
+        Db.Execute("INSERT INTO door_group_schedule (id, door_group_id, time_zone_id, time_zone_on_mode, passage_mode, last_update) VALUES (@p0, @p1, @p2, 0, @p3, clock_timestamp())",
+                   Guid.NewGuid(), groupId, Valvivio.TimeZone.AlwaysID, CInt(PassageMode.Auto))
+        For number = 1 To 3
+            Db.Execute("INSERT INTO valdavia_door (id, door_group_id, gateway_id, number, name, dirty, armed_status, armed_status_reason, status, trouble_status, lockdown_status, unlock_time, last_update) " &
+                       "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, 0, 0, 4, 0, 3, 1, clock_timestamp())",
+                       Guid.NewGuid(), groupId, If(number < 3, CType(gatewayId, Object), Nothing), number, "Lock " & number, number = 2)
+        Next
+        Return user.Sites.First(Function(s) s.ID = siteId).ValdaViaDoorGroups.Single()
+    End Function
+
+    <Fact>
+    Public Sub DoorGroupListsItsDoorsAndSchedulesLocksAndUnlocksAllAndIsLockedDown()
+        Dim group = DoorGroupOf(LoginAs())
+        Assert.Equal({"Lock 1", "Lock 2", "Lock 3"}, group.Doors.Select(Function(d) d.Name))
+        Assert.Equal("127.0.0.1", group.Doors(0).Gateway.IPAddress)
+        Assert.Null(group.Doors(2).Gateway)
+        Dim schedule = group.Schedules.Single()
+        Assert.Equal(AuroraSchedule.Always, schedule.Schedule)
+        Assert.Equal(PassageMode.Auto, schedule.PassageMode)
+        group.LockAll(0)
+        Assert.Equal("Locked Locked Unknown", String.Join(" ", group.Doors.Select(Function(d) d.Status)))
+        group.UnlockAll(0)
+        Assert.Equal("Unlocked Unlocked Unknown", String.Join(" ", group.Doors.Select(Function(d) d.Status)))
+        group.EnableLockdown(1)
+        Assert.Equal("LockedDown LockedDown NotLockedDown", String.Join(" ", group.Doors.Select(Function(d) d.LockDownStatus)))
+        Assert.Equal(DoorStatus.Locked, group.Doors(0).Status)
+        group.DisableLockdown(1)
+        ' The door wrappers read their lockdown state again only on RefreshStatus.
+        Assert.All(group.Doors, Sub(d)
+                                    d.RefreshStatus()
+                                    Assert.Equal(LockDownStatus.NotLockedDown, d.LockDownStatus)
+                                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub DoorIsLockedUnlockedPulsedRevertedSyncedAndClockSynced()
+        Dim door = DoorGroupOf(LoginAs()).Doors(1)
+        door.Lock(1)
+        Assert.Equal(DoorStatus.Locked, door.Status)
+        door.Unlock(1)
+        Assert.Equal(DoorStatus.Unlocked, door.Status)
+        door.Pulse(1)
+        Assert.Equal(DoorStatus.Locked, door.Status)
+        Assert.Equal(DoorStatusReason.Pulse, door.StatusReason)
+        ' The group's schedule (Always, automatic passage) is on: the lock goes back to unlocked.
+        door.RevertToScheduleAssigned(1, True)
+        Assert.Equal(DoorStatus.Unlocked, door.Status)
+        Assert.Equal(DoorStatusReason.Auto, door.StatusReason)
+        Assert.True(door.SyncRequired)
+        door.Sync()
+        door.SyncClock()
+        Threading.Thread.Sleep(1000)
+        door.RefreshStatus()
+        Assert.False(door.SyncRequired)
+        Assert.NotNull(Db.Scalar("SELECT last_clock_sync FROM valdavia_door WHERE id = @p0", door.ID))
+    End Sub
+
+    <Fact>
+    Public Sub ALockWithoutGatewayCannotBeCommandedAndTheWaitIsBounded()
+        Dim group = DoorGroupOf(LoginAs())
+        Assert.Throws(Of InvalidOperationException)(Sub() group.Doors(2).Lock(0))
+        Assert.Throws(Of ArgumentException)(Sub() group.Doors(0).Unlock(31))
+    End Sub
+
+End Class

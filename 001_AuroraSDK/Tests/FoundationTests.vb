@@ -1,0 +1,112 @@
+Imports System.ComponentModel.DataAnnotations
+Imports System.Reflection
+Imports System.Security
+Imports System.Threading
+Imports AuroraSDK
+Imports Valvivio.DAL
+
+Public Class FoundationTests
+
+    <Fact>
+    Public Sub LoginRefusesWithoutLicenceAndWrongPassword()
+        Dim ex = Assert.Throws(Of InvalidOperationException)(Function() AuroraUser.Login(MasterName, MasterPassword))
+        Assert.Contains("SDK license", ex.Message)
+        Assert.Null(ValvivioPrincipal.Login(MasterName, "wrong"))
+        Dim name = NewName("roles")
+        CreateUser(name, "pw", {"CanRunReports"})
+        Dim user = LoginAs(name, "pw")
+        Assert.True(user.IsInRole("CanRunReports"))
+        Assert.False(user.IsInRole("View-FloorStatus"))
+        Assert.True(LoginAs().IsInRole("View-FloorStatus"))
+    End Sub
+
+    <Fact>
+    Public Sub PasswordChangeNeedsLicenceAndTheCurrentPassword()
+        Dim name = NewName("pwd")
+        CreateUser(name, "old", {})
+        Dim user = LoginAs(name, "old")
+        Assert.Throws(Of InvalidOperationException)(Sub() user.UpdatePassword("old", "new"))
+        Thread.CurrentPrincipal = ValvivioPrincipal.Login(name, "old")
+        Assert.False(ValvivioPrincipal.ChangeLoggedInUserPassword(name, "bad", "new"))
+        Assert.True(ValvivioPrincipal.ChangeLoggedInUserPassword(name, "old", "new"))
+        Assert.Null(ValvivioPrincipal.Login(name, "old"))
+        Assert.NotNull(ValvivioPrincipal.Login(name, "new"))
+    End Sub
+
+    <Fact>
+    Public Sub UserListsEnrolledSitesAndNarrowsCurrentSites()
+        Dim a = CreateSite(NewName("siteA")), b = CreateSite(NewName("siteB"))
+        CreateSite(NewName("other"))
+        Dim name = NewName("sites")
+        CreateUser(name, "pw", {}, a, b)
+        Dim user = LoginAs(name, "pw")
+        Assert.Equal({a, b}.OrderBy(Function(g) g), user.Sites.Select(Function(s) s.ID).OrderBy(Function(g) g))
+        Assert.Empty(user.CurrentSites)
+        user.AddCurrentSite(user.Sites.First(Function(s) s.ID = b))
+        Assert.Equal({b}, user.CurrentSites.Select(Function(s) s.ID))
+        Assert.Contains(LoginAs().Sites, Function(s) s.ID = a)
+    End Sub
+
+    <Fact>
+    Public Sub ChangedSettingIsSavedAndRejectedValueRefused()
+        LoginAs()
+        Dim settings = AuroraSettings.GetApplicationSettings()
+        Dim minutes = (settings.AutoLogoutTime + 1) Mod 100
+        settings.AutoLogoutTime = minutes
+        settings.Save()
+        Assert.Equal(minutes, CInt(Db.Scalar("SELECT auto_logout_time FROM app_settings")))
+        Dim name = NewName("other")
+        CreateUser(name, "pw", {})
+        LoginAs(name, "pw")
+        Assert.Equal(minutes, AuroraSettings.GetApplicationSettings().AutoLogoutTime)
+        Dim rejected = AuroraSettings.GetApplicationSettings()
+        rejected.AutoLogoutTime = -1
+        Assert.Throws(Of ValidationException)(Sub() rejected.Save())
+    End Sub
+
+    <Fact>
+    Public Sub CommunicationServerIsCreatedRenamedAndDeleted()
+        LoginAs()
+        Assert.Throws(Of ArgumentException)(Function() AuroraCommunicationServer.CreateCommunicationServer(""))
+        Dim server = AuroraCommunicationServer.CreateCommunicationServer(NewName("cs"))
+        Dim renamed = NewName("cs")
+        server.Name = renamed
+        server.Save()
+        Assert.Equal(renamed, CStr(Db.Scalar("SELECT name FROM communication_server WHERE id = @p0", server.ID)))
+        server.Name = ""
+        Assert.Throws(Of ValidationException)(Sub() server.Save())
+        server.Undo()
+        Dim id = server.ID
+        server.Delete()
+        Assert.Null(Db.Scalar("SELECT name FROM communication_server WHERE id = @p0", id))
+        Assert.DoesNotContain(AuroraCommunicationServer.GetCommunicationServers(), Function(s) s.ID = id)
+    End Sub
+
+    <Fact>
+    Public Sub BackupLocationIsForTheMasterUserOnly()
+        LoginAs()
+        Dim location = "/var/backups/" & NewName("aurora")
+        AuroraDatabaseMaintenance.SetDatabaseBackupLocation(location)
+        Assert.Equal(location, AuroraDatabaseMaintenance.GetDatabaseBackupLocation())
+        Dim name = NewName("backup")
+        CreateUser(name, "pw", {"CanRunReports"})
+        LoginAs(name, "pw")
+        Assert.Throws(Of SecurityException)(Function() AuroraDatabaseMaintenance.GetDatabaseBackupLocation())
+        Assert.Throws(Of SecurityException)(Sub() AuroraDatabaseMaintenance.SetDatabaseBackupLocation("/tmp"))
+    End Sub
+
+    <Fact>
+    Public Sub LostConnectionDisposesTheUser()
+        Dim principal = ValvivioPrincipal.Login(MasterName, MasterPassword)
+        Dim lost = GetType(SoftwareConnection).GetConstructor(BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {GetType(Func(Of Boolean)), GetType(Integer)}, Nothing).
+            Invoke({New Func(Of Boolean)(Function() False), 50})
+        GetType(ValvivioPrincipal).GetField("_softwareConnection", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(principal, lost)
+        Dim user = CType(GetType(AuroraUser).GetConstructor(BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {GetType(ValvivioPrincipal)}, Nothing).Invoke({principal}), AuroraUser)
+        For i = 1 To 100
+            If user.Identity Is Nothing Then Exit For
+            Thread.Sleep(50)
+        Next
+        Assert.Null(user.Identity)
+    End Sub
+
+End Class

@@ -1,0 +1,131 @@
+Imports System.ComponentModel.DataAnnotations
+Imports AuroraSDK
+Imports AuroraSDK.Enums
+Imports Valvivio.DAL
+
+''' <summary>Door control units, their devices and commands, with the panel stand-in running.</summary>
+Public Class PanelTests
+
+    Private Shared ReadOnly StandIn As PanelServer.Server = StartStandIn()
+
+    Private Shared Function StartStandIn() As PanelServer.Server
+        Dim server As New PanelServer.Server(100)
+        server.Start()
+        Return server
+    End Function
+
+    ''' <summary>A new site of the logged-in Master user and a door control unit of the given type on it.</summary>
+    Private Shared Function NewUnit(Optional type As PanelType = PanelType.Door2) As AuroraDoorControlUnit
+        Dim siteId = CreateSite(NewName("site"))
+        Dim site = LoginAs().Sites.First(Function(s) s.ID = siteId)
+        Dim server = AuroraCommunicationServer.CreateCommunicationServer(NewName("cs"))
+        Return AuroraDoorControlUnit.CreateDoorControlUnit(site, type, NewName("acu"), NewName("SN"), PanelCommunicationType.Network, server,
+                                                           communicationIPAddress:="127.0.0.1")
+    End Function
+
+    <Fact>
+    Public Sub UnitIsRegisteredWithTheDevicesOfItsTypeAndAMissingSiteIsRefused()
+        Dim server = AuroraCommunicationServer.CreateCommunicationServer(NewName("cs"), 3001)
+        Assert.Throws(Of ArgumentException)(Function() AuroraDoorControlUnit.CreateDoorControlUnit(Nothing, PanelType.Door1, "x", "1", PanelCommunicationType.Network, server))
+        Dim acu = NewUnit(PanelType.Door4)
+        Assert.Equal(4, acu.Doors.Count)
+        Assert.Equal(4, acu.Readers.Count)
+        Assert.Equal("127.0.0.1", acu.CommsIPAddress)
+        Assert.Contains(acu, acu.Site.DoorControlUnits)
+        Assert.Equal(4L, CLng(Db.Scalar("SELECT count(*) FROM panel_device WHERE panel_id = @p0 AND kind = 'door'", acu.ID)))
+        Assert.NotNull(Db.Scalar("SELECT comms_location_id FROM panel WHERE id = @p0", acu.ID))
+    End Sub
+
+    <Fact>
+    Public Sub DoorIsRenamedAndSavedABlankNameRefusedAndTheUnitDeleted()
+        Dim acu = NewUnit()
+        Dim name = NewName("door")
+        acu.Doors(0).Name = name
+        acu.Save()
+        Assert.Equal(name, CStr(Db.Scalar("SELECT name FROM panel_device WHERE id = @p0", acu.Doors(0).ID)))
+        acu.Doors(1).Name = " "
+        Assert.Throws(Of ValidationException)(Sub() acu.Save())
+        Dim id = acu.ID
+        acu.Delete()
+        Assert.Null(Db.Scalar("SELECT id FROM panel WHERE id = @p0", id))
+    End Sub
+
+    <Fact>
+    Public Sub DoorIsLockedUnlockedPulsedAndTimedAndItsStatusFollows()
+        Dim acu = NewUnit()
+        Db.Execute("UPDATE panel_device SET relay_unlock_time = 1 WHERE panel_id = @p0", acu.ID)
+        Dim door = acu.Doors(0)
+        Assert.Throws(Of ArgumentException)(Function() door.Lock(31))
+        door.Unlock(1)
+        Assert.Equal(DoorStatus.Unlocked, door.Status)
+        door.Lock(1)
+        Assert.Equal(DoorStatus.Locked, door.Status)
+        Assert.Equal(DoorStatusReason.Manual, door.StatusReason)
+        door.TimedUnlock(5, 1)
+        Assert.Equal(DoorStatus.Unlocked, door.Status)
+        Assert.True(door.TimedUnlockUntil > Date.Now)
+        door.Pulse(1)
+        Assert.Equal(DoorStatus.Locked, door.Status)
+        Assert.Equal(DoorStatusReason.Normal, door.StatusReason)
+    End Sub
+
+    <Fact>
+    Public Sub AllDoorsAreUnlockedAndLockedAndLockdownIsEnabledAndLifted()
+        Dim acu = NewUnit()
+        acu.UnlockAllDoors(1)
+        Assert.All(acu.Doors, Sub(d) Assert.Equal(DoorStatus.Unlocked, d.Status))
+        acu.LockAllDoors(1)
+        Assert.All(acu.Doors, Sub(d) Assert.Equal(DoorStatus.Locked, d.Status))
+        Assert.Equal(LockDownStatus.NotLockedDown, acu.LockDownStatus)
+        acu.EnableLockDown(1)
+        Assert.Equal(LockDownStatus.LockedDown, acu.LockDownStatus)
+        acu.DisableLockDown(1)
+        Assert.Equal(LockDownStatus.NotLockedDown, acu.LockDownStatus)
+    End Sub
+
+    <Fact>
+    Public Sub InputsOutputsAndIOCBPointsAreSwitched()
+        Dim acu = NewUnit()
+        acu.ToggleAllInputsOff(1)
+        Assert.All(acu.Inputs, Sub(i) Assert.Equal(InputStatus.Off, i.Status))
+        acu.Inputs(0).ToggleStatus(1)
+        Assert.Equal(InputStatus.On, acu.Inputs(0).Status)
+        acu.ToggleAllAuxiliaryOutputsOn(1)
+        Assert.All(acu.AuxiliaryOutputs, Sub(o) Assert.Equal(AuxiliaryOutputStatus.On, o.Status))
+        acu.AuxiliaryOutputs(0).ToggleArmedStatus(1)
+        Assert.Equal(AuxiliaryOutputStatus.Off, acu.AuxiliaryOutputs(0).Status)
+        acu.ToggleAllIOCBInputsDisarmed(1)
+        Assert.All(acu.IOCBInputs, Sub(i) Assert.Equal(IOCBStatus.Off, i.Status))
+        acu.ToggleAllIOCBOutputsOn(1)
+        Assert.All(acu.IOCBOutputs, Sub(o) Assert.Equal(IOCBStatus.On, o.Status))
+        acu.IOCBOutputs(0).RevertToScheduleAssigned(1)
+        Assert.Equal(IOCBStatus.Off, acu.IOCBOutputs(0).Status)
+    End Sub
+
+    <Fact>
+    Public Sub ScheduleStateIsToggledOnThePanel()
+        Dim acu = NewUnit()
+        AddHandler AppDomain.CurrentDomain.FirstChanceException, Sub(o, e) Console.Error.WriteLine("DBG " & e.Exception.GetType().Name & Environment.StackTrace)
+        Dim settings = acu.Site.CreateSchedule(ScheduleTypes.ValvivioSchedule)
+        settings.Schedule.Name = NewName("sched")
+        settings.Schedule.CreateTimePeriod(DayOfWeek.Monday, 8, 0, 17, 0)
+        acu.Site.SaveSchedules()
+        Dim state = acu.SchedulesStatus.Single()
+        Assert.False(state.ScheduleIsActive)
+        state.ToggleStatus(1)
+        Assert.True(state.ScheduleIsActive)
+    End Sub
+
+    <Fact>
+    Public Sub PackagesAppearInTheHistoryAsSuccessfulAndAreFoundByID()
+        Dim acu = NewUnit()
+        Dim id = acu.Doors(0).Lock(1)
+        Dim package = AuroraServerPackage.GetServerPackage(id)
+        Assert.Equal(ServerPackageType.DoorLock, package.Type)
+        Assert.Equal(ServerPackageStatus.Successful, package.Status)
+        Assert.NotNull(package.Completed)
+        acu.RefreshServerPackageHistory()
+        Assert.Contains(acu.ServerPackageHistory, Function(p) p.ID = id AndAlso p.Status = ServerPackageStatus.Successful)
+    End Sub
+
+End Class

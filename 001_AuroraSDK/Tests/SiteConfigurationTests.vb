@@ -1,0 +1,205 @@
+Imports System.ComponentModel.DataAnnotations
+Imports AuroraSDK
+Imports Valvivio.DAL
+
+Public Class SiteConfigurationTests
+
+    ''' <summary>A new site with active groups numbered 1 to count.</summary>
+    Private Shared Function SiteWithGroups(count As Integer) As Guid
+        Dim siteId = CreateSite(NewName("site"))
+        For number = 1 To count
+            Db.Execute("INSERT INTO access_group (id, site_id, number, name, active, last_update) VALUES (@p0, @p1, @p2, @p3, true, clock_timestamp())",
+                       Guid.NewGuid(), siteId, number, "Group " & number)
+        Next
+        Return siteId
+    End Function
+
+    ''' <summary>The user's site; the user is also put in the SDK's lookup of logged-in users, as Login does.</summary>
+    Private Shared Function SiteOf(user As AuroraUser, siteId As Guid) As AuroraSite
+        Dim lookup = CType(GetType(AuroraUser).GetProperty("USER_LOOKUP", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Dictionary(Of Guid, AuroraUser))
+        lookup(CType(Db.Scalar("SELECT id FROM app_user WHERE name = @p0", user.Identity.Name), Guid)) = user
+        Return user.Sites.First(Function(s) s.ID = siteId)
+    End Function
+
+    Private Shared Function SavedSchedule(site As AuroraSite, Optional type As Enums.ScheduleTypes = Enums.ScheduleTypes.ValvivioSchedule) As AuroraSchedule
+        Dim schedule = site.CreateSchedule(type).Schedule
+        schedule.Name = NewName("sched")
+        schedule.CreateTimePeriod(DayOfWeek.Monday, 8, 0, 17, 0)
+        site.SaveSchedules()
+        Return schedule
+    End Function
+
+    ''' <summary>A site with one group, one device and the stored level between them (NotApplicable).</summary>
+    Private Shared Function SiteWithLevel(table As String, deviceColumn As String, deviceId As Guid, siteId As Guid) As Guid
+        Dim groupId = CType(Db.Scalar("SELECT id FROM access_group WHERE site_id = @p0", siteId), Guid)
+        Db.Execute("INSERT INTO " & table & " (id, site_id, group_id, " & deviceColumn & ", time_zone_id, last_update) VALUES (@p0, @p1, @p2, @p3, @p4, clock_timestamp())",
+                   Guid.NewGuid(), siteId, groupId, deviceId, Valvivio.TimeZone.NotApplicableID)
+        Return siteId
+    End Function
+
+    <Fact>
+    Public Sub GroupsAreRenamedDeactivatedSavedRefreshedAndUndone()
+        Dim siteId = SiteWithGroups(2)
+        Dim site = SiteOf(LoginAs(), siteId)
+        Dim group = site.Groups.First(Function(g) g.Number = 1)
+        Dim name = NewName("grp")
+        group.Name = name
+        group.Active = False
+        site.SaveGroups()
+        Assert.False(group.WasModified)
+        Assert.Equal(name, CStr(Db.Scalar("SELECT name FROM access_group WHERE id = @p0 AND NOT active", group.ID)))
+        group.Name = "undone"
+        site.UndoChangesToGroups()
+        Assert.Equal(name, group.Name)
+        Dim other = SiteOf(LoginAs(), siteId)
+        other.Groups.First(Function(g) g.Number = 1).IsVisitor = True
+        other.SaveGroups()
+        site.RefreshGroups()
+        Assert.True(group.IsVisitor)
+        group.Name = "kept"
+        site.RefreshGroups(True)
+        Assert.Equal("kept", group.Name)
+    End Sub
+
+    <Fact>
+    Public Sub GroupRulesRefuseBlankNameAndStaleSave()
+        Dim siteId = SiteWithGroups(1)
+        Dim site = SiteOf(LoginAs(), siteId)
+        site.Groups(0).Name = " "
+        Assert.Throws(Of ValidationException)(Sub() site.SaveGroups())
+        site.UndoChangesToGroups()
+        site.Groups(0).Name = NewName("mine")
+        Dim other = SiteOf(LoginAs(), siteId)
+        other.Groups(0).Name = NewName("theirs")
+        other.SaveGroups()
+        Assert.Throws(Of Valvivio.ValvivioConcurrencyException)(Sub() site.SaveGroups())
+    End Sub
+
+    <Fact>
+    Public Sub ScheduleIsCreatedWithPeriodsSavedReadBackAndDeleted()
+        Dim siteId = SiteWithGroups(0)
+        Dim site = SiteOf(LoginAs(), siteId)
+        Dim settings = site.CreateSchedule()
+        Dim schedule = settings.Schedule
+        schedule.Name = NewName("sched")
+        schedule.CreateTimePeriod(DayOfWeek.Monday, 8, 0, 17, 30)
+        schedule.CreateTimePeriod(DayOfWeek.Friday, 22, 0, 6, 0, DayOfWeek.Saturday)
+        schedule.CreateHolidayTimePeriod(2, 9, 0, 12, 0)
+        schedule.AddDefaultOffTime(DayOfWeek.Tuesday, 18, 30)
+        schedule.AddHolidayDefaultOffTime(1, 17, 0)
+        Assert.Throws(Of ArgumentException)(Sub() schedule.CreateTimePeriod(DayOfWeek.Monday, 24, 0, 17, 0))
+        site.SaveSchedules()
+
+        Dim read = SiteOf(LoginAs(), siteId)
+        Dim again = read.Schedules.Single()
+        Assert.Equal(schedule.Name, again.Schedule.Name)
+        Assert.True(again.Equals(CObj(read.Schedules(0))))
+        Assert.Equal({8, 22}, again.Schedule.WeeklyTimePeriods.Select(Function(p) p.StartHour))
+        Assert.Equal(DayOfWeek.Saturday, again.Schedule.WeeklyTimePeriods(1).EndDay)
+        Assert.Equal(9, again.Schedule.Holiday2TimePeriods.Single().StartHour)
+        Assert.Empty(again.Schedule.Holiday1TimePeriods)
+        Assert.Equal({DayOfWeek.Tuesday, 18, 30}, {again.Schedule.DefaultOffTimes.Single().Day, again.Schedule.DefaultOffTimes.Single().Hour, again.Schedule.DefaultOffTimes.Single().Minute})
+        Assert.Equal(1, again.Schedule.DefaultHolidayOffTimes.Single().HolidayNumber)
+        Assert.Equal(7, AuroraSchedule.AllDay.WeeklyTimePeriods.Count)
+
+        read.DeleteSchedule(again)
+        Assert.Empty(read.Schedules)
+        Assert.Equal(0L, CLng(Db.Scalar("SELECT count(*) FROM time_zone WHERE id = @p0", schedule.ID)))
+    End Sub
+
+    <Fact>
+    Public Sub ScheduleRulesKeepPeriodsInTheirDayAndReportOthersChanges()
+        Dim siteId = SiteWithGroups(0)
+        Dim site = SiteOf(LoginAs(), siteId)
+        Dim schedule = SavedSchedule(site)
+        Assert.Throws(Of ArgumentException)(Sub() schedule.AddDefaultOffTime(DayOfWeek.Monday, 25, 0))
+        schedule.WeeklyTimePeriods(0).EndHour = 7
+        Assert.Throws(Of ValidationException)(Sub() site.SaveSchedules())
+        site.Schedules(0).Undo()
+        Assert.Equal(17, schedule.WeeklyTimePeriods(0).EndHour)
+
+        schedule.GlobalMessage = True
+        Dim other = SiteOf(LoginAs(), siteId)
+        other.Schedules(0).Schedule.Name = NewName("theirs")
+        other.SaveSchedules()
+        Assert.Throws(Of Valvivio.ValvivioConcurrencyException)(Sub() site.SaveSchedules())
+        site.RefreshSchedules(True)
+        other.DeleteSchedule(other.Schedules(0))
+        site.RefreshSchedules(True)
+        Dim ex = Assert.Throws(Of ValidationException)(Sub() site.SaveSchedules())
+        Assert.Contains("deleted by another user", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub ReferencedValdaViaScheduleIsNotEdited()
+        Dim siteId = SiteWithGroups(0)
+        Dim site = SiteOf(LoginAs(), siteId)
+        Dim schedule = SavedSchedule(site, Enums.ScheduleTypes.ValdaViaSchedule)
+        Db.Execute("INSERT INTO door_group_schedule (id, door_group_id, time_zone_id, last_update) VALUES (@p0, @p1, @p2, clock_timestamp())", Guid.NewGuid(), Guid.NewGuid(), schedule.ID)
+        Dim referenced = SiteOf(LoginAs(), siteId).Schedules(0)
+        Assert.True(referenced.IsReferenced)
+        Assert.Throws(Of ArgumentException)(Sub() referenced.Schedule.CreateTimePeriod(DayOfWeek.Monday, 9, 0, 10, 0))
+    End Sub
+
+    <Fact>
+    Public Sub DoorGroupAccessLevelGetsAScheduleSavedAndReadBack()
+        Dim siteId = SiteWithGroups(1)
+        Dim panelId = Guid.NewGuid(), readerId = Guid.NewGuid()
+        Db.Execute("INSERT INTO panel (id, site_id, kind, name, last_update) VALUES (@p0, @p1, 'ACU', @p2, clock_timestamp())", panelId, siteId, NewName("acu"))
+        Db.Execute("INSERT INTO panel_device (id, panel_id, kind, number, name, last_update) VALUES (@p0, @p1, 'reader', 1, 'R1', clock_timestamp())", readerId, panelId)
+        SiteWithLevel("door_group_access_level", "reader_id", readerId, siteId)
+        Dim site = SiteOf(LoginAs(), siteId)
+        Dim schedule = SavedSchedule(site)
+        Dim level = site.DoorGroupAccessLevels.Single()
+        Assert.Equal("R1", level.Reader.Name)
+        level.Schedule = schedule
+        site.SaveDoorGroupAccessLevels()
+        Assert.Equal(schedule.ID, SiteOf(LoginAs(), siteId).DoorGroupAccessLevels.Single().Schedule.ID)
+    End Sub
+
+    <Fact>
+    Public Sub DoorLevelRefusesAValdaViaScheduleAndIsUndone()
+        Dim siteId = SiteWithGroups(1)
+        SiteWithLevel("door_group_access_level", "reader_id", Guid.NewGuid(), siteId)
+        Dim site = SiteOf(LoginAs(), siteId)
+        Dim level = site.DoorGroupAccessLevels.Single()
+        level.Schedule = SavedSchedule(site, Enums.ScheduleTypes.ValdaViaSchedule)
+        Assert.Throws(Of ValidationException)(Sub() site.SaveDoorGroupAccessLevels())
+        site.UndoChangesToDoorGroupAccessLevels()
+        Assert.Equal(AuroraSchedule.NotApplicable.ID, level.Schedule.ID)
+    End Sub
+
+    <Fact>
+    Public Sub ElevatorGroupAccessLevelGetsAScheduleSavedAndReadBack()
+        Dim siteId = SiteWithGroups(1)
+        Dim bankId = Guid.NewGuid(), floorId = Guid.NewGuid()
+        Db.Execute("INSERT INTO bank (id, site_id, name, last_update) VALUES (@p0, @p1, @p2, clock_timestamp())", bankId, siteId, NewName("bank"))
+        Db.Execute("INSERT INTO floor (id, bank_id, number, name, last_update) VALUES (@p0, @p1, 1, 'F1', clock_timestamp())", floorId, bankId)
+        SiteWithLevel("elevator_group_access_level", "floor_id", floorId, siteId)
+        Dim site = SiteOf(LoginAs(), siteId)
+        Dim schedule = SavedSchedule(site)
+        Dim level = site.ElevatorGroupAccessLevels.Single()
+        Assert.Equal(floorId, level.Floor.ID)
+        level.Schedule = schedule
+        site.SaveElevatorGroupAccessLevels()
+        Assert.Equal(schedule.ID, SiteOf(LoginAs(), siteId).ElevatorGroupAccessLevels.Single().Schedule.ID)
+    End Sub
+
+    <Fact>
+    Public Sub ValdaViaGroupAccessLevelGetsAScheduleSavedAndReadBack()
+        Dim siteId = SiteWithGroups(1)
+        Dim groupId = Guid.NewGuid(), doorId = Guid.NewGuid()
+        Db.Execute("INSERT INTO door_group (id, site_id, name, last_update) VALUES (@p0, @p1, @p2, clock_timestamp())", groupId, siteId, NewName("dg"))
+        Db.Execute("INSERT INTO valdavia_door (id, door_group_id, number, name, last_update) VALUES (@p0, @p1, 1, 'V1', clock_timestamp())", doorId, groupId)
+        SiteWithLevel("valdavia_group_access_level", "valdavia_door_id", doorId, siteId)
+        Dim site = SiteOf(LoginAs(), siteId)
+        Dim schedule = SavedSchedule(site, Enums.ScheduleTypes.ValdaViaSchedule)
+        Db.Execute("INSERT INTO door_group_schedule (id, door_group_id, time_zone_id, last_update) VALUES (@p0, @p1, @p2, clock_timestamp())", Guid.NewGuid(), groupId, schedule.ID)
+        Dim level = site.ValdaViaGroupAccessLevels.Single()
+        Assert.Equal("V1", level.ValdaViaDoor.Name)
+        level.Schedule = schedule
+        site.SaveValdaViaGroupAccessLevels()
+        Assert.Equal(schedule.ID, SiteOf(LoginAs(), siteId).ValdaViaGroupAccessLevels.Single().Schedule.ID)
+    End Sub
+
+End Class

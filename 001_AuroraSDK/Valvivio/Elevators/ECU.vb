@@ -1,0 +1,50 @@
+''' <summary>
+''' An elevator control unit (a panel of kind ECU) and the bank whose floors it drives
+''' (table bank_ecu).
+''' </summary>
+Public Class ECU
+    Inherits Panel
+
+    ' Package types (the integers of the SDK's ServerPackageType).
+    Friend Const SecureFloorPackage As Integer = 84
+    Friend Const UnsecureFloorPackage As Integer = 85
+    Friend Const FloorStatusPackage As Integer = 102
+
+    Private _bank As Bank
+
+    ''' <summary>A new ECU of the site (made by Site.Panels.Create for a floor panel type); it serves no bank yet.</summary>
+    Friend Sub New(siteId As Guid, panelType As Integer)
+        MyBase.New(siteId, panelType)
+    End Sub
+
+    Friend Sub New(row As DataRow)
+        MyBase.New(row)
+    End Sub
+
+    Friend Sub New(row As DataRow, bank As Bank)
+        MyBase.New(row)
+        _bank = bank
+    End Sub
+
+    ''' <summary>The bank that the ECU serves, or Nothing.</summary>
+    Public ReadOnly Property Bank As Bank
+        Get
+            If _bank Is Nothing AndAlso Not IsNew Then
+                Dim dt = Db.Table("SELECT b.* FROM bank b JOIN bank_ecu e ON e.bank_id = b.id WHERE e.panel_id = @p0", ID)
+                If dt.Rows.Count > 0 Then _bank = New Bank(dt.Rows(0))
+            End If
+            Return _bank
+        End Get
+    End Property
+
+    ''' <summary>Secures (True) or releases (False) every floor that the ECU drives.</summary>
+    Public Function SecureAll(secure As Boolean) As Guid
+        Return Send(If(secure, SecureFloorPackage, UnsecureFloorPackage))
+    End Function
+
+    ''' <summary>Asks the ECU to report the status of its floors.</summary>
+    Public Function GetFloorsStatus() As Guid
+        Return Send(FloorStatusPackage)
+    End Function
+
+End Class
