@@ -108,8 +108,8 @@ Public Class ValdaViaTests
     ''' A new site with a gateway and a door group with the Always schedule in automatic passage
     ''' mode and three locks: 1 and 2 on the gateway (2 due a sync), 3 without a gateway.
     ''' </summary>
-    Private Shared Function DoorGroupOf(user As AuroraUser) As AuroraValdaViaDoorGroup
-        Dim siteId = CreateSite(NewName("site"))
+    Friend Shared Function DoorGroupOf(user As AuroraUser, Optional site As Guid? = Nothing) As AuroraValdaViaDoorGroup
+        Dim siteId = If(site, CreateSite(NewName("site")))
         Dim gatewayId = Guid.NewGuid(), groupId = Guid.NewGuid()
         Db.Execute("INSERT INTO valdavia_gateway (id, site_id, name, connection_type, ip_address, last_update) VALUES (@p0, @p1, @p2, 1, '127.0.0.1', clock_timestamp())",
                    gatewayId, siteId, NewName("gw"))

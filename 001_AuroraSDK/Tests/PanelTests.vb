@@ -105,7 +105,6 @@ Public Class PanelTests
     <Fact>
     Public Sub ScheduleStateIsToggledOnThePanel()
         Dim acu = NewUnit()
-        AddHandler AppDomain.CurrentDomain.FirstChanceException, Sub(o, e) Console.Error.WriteLine("DBG " & e.Exception.GetType().Name & Environment.StackTrace)
         Dim settings = acu.Site.CreateSchedule(ScheduleTypes.ValvivioSchedule)
         settings.Schedule.Name = NewName("sched")
         settings.Schedule.CreateTimePeriod(DayOfWeek.Monday, 8, 0, 17, 0)

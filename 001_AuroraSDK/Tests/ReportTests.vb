@@ -46,6 +46,11 @@ Public Class ReportTests
         report.DoorFilters.Add(door)
         Assert.Equal({20}, times())
         report.DoorFilters.Clear()
+        Dim lock = ValdaViaTests.DoorGroupOf(LoginAs(), siteId).Doors(0)
+        Db.Execute("UPDATE transaction_log SET device_id = @p0 WHERE device_id = @p1", lock.ID, door.ID)
+        report.ValdaViaDoorFilters.Add(lock)
+        Assert.Equal({20}, times())
+        report.ValdaViaDoorFilters.Clear()
 
         report.ToDate = Day.AddDays(1).AddHours(10)
         report.FromDate = Day.AddHours(6)

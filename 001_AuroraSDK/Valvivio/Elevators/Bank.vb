@@ -20,7 +20,7 @@ Public Class Bank
     ''' <summary>A new bank of the site with floors numbered 1 to numberOfFloors.</summary>
     Friend Sub New(site As Site, name As String, numberOfFloors As Integer)
         MyBase.New()
-        SetValue("site_id", site.ID, NameOf(SiteID))
+        SetValue("site_id", site.ID, "SiteID")
         SetValue("name", name, NameOf(Me.Name))
         _floors = New MTObservableCollection(Of Floor)
         For number = 1 To numberOfFloors
@@ -31,12 +31,6 @@ Public Class Bank
     Friend Sub New(row As DataRow)
         MyBase.New(row)
     End Sub
-
-    Public ReadOnly Property SiteID As Guid
-        Get
-            Return GetValue(Of Guid)("site_id")
-        End Get
-    End Property
 
     Public Property Name As String
         Get
@@ -76,7 +70,7 @@ Public Class Bank
     Private Function LoadECUs() As IEnumerable(Of ECU)
         If IsNew Then Return New List(Of ECU)
         Return From r As DataRow In Db.Table("SELECT p.* FROM panel p JOIN bank_ecu b ON b.panel_id = p.id WHERE b.bank_id = @p0 ORDER BY p.name", ID).Rows
-               Select New ECU(r, Me)
+               Select New ECU(r)
     End Function
 
     Public Overrides Sub Validate(errors As List(Of ValvivioValidationError))

@@ -18,12 +18,6 @@ Public Class DoorGroup
         MyBase.New(row)
     End Sub
 
-    Public ReadOnly Property SiteID As Guid
-        Get
-            Return GetValue(Of Guid)("site_id")
-        End Get
-    End Property
-
     Public ReadOnly Property Name As String
         Get
             Return GetValue(Of String)("name")

@@ -10,8 +10,6 @@ Public Class ECU
     Friend Const UnsecureFloorPackage As Integer = 85
     Friend Const FloorStatusPackage As Integer = 102
 
-    Private _bank As Bank
-
     ''' <summary>A new ECU of the site (made by Site.Panels.Create for a floor panel type); it serves no bank yet.</summary>
     Friend Sub New(siteId As Guid, panelType As Integer)
         MyBase.New(siteId, panelType)
@@ -20,22 +18,6 @@ Public Class ECU
     Friend Sub New(row As DataRow)
         MyBase.New(row)
     End Sub
-
-    Friend Sub New(row As DataRow, bank As Bank)
-        MyBase.New(row)
-        _bank = bank
-    End Sub
-
-    ''' <summary>The bank that the ECU serves, or Nothing.</summary>
-    Public ReadOnly Property Bank As Bank
-        Get
-            If _bank Is Nothing AndAlso Not IsNew Then
-                Dim dt = Db.Table("SELECT b.* FROM bank b JOIN bank_ecu e ON e.bank_id = b.id WHERE e.panel_id = @p0", ID)
-                If dt.Rows.Count > 0 Then _bank = New Bank(dt.Rows(0))
-            End If
-            Return _bank
-        End Get
-    End Property
 
     ''' <summary>Secures (True) or releases (False) every floor that the ECU drives.</summary>
     Public Function SecureAll(secure As Boolean) As Guid

@@ -31,13 +31,6 @@ Public Class Floor
         _bank = bank
     End Sub
 
-    ''' <summary>The floor with the given ID (with its bank), or Nothing.</summary>
-    Public Shared Function GetFloor(id As Guid) As Floor
-        Dim dt = Db.Table("SELECT b.* FROM bank b JOIN floor f ON f.bank_id = b.id WHERE f.id = @p0", id)
-        If dt.Rows.Count = 0 Then Return Nothing
-        Return New Bank(dt.Rows(0)).Floors.FirstOrDefault(Function(f) f.ID = id)
-    End Function
-
     Public ReadOnly Property Parent As Bank
         Get
             Return _bank

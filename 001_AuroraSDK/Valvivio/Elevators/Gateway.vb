@@ -22,12 +22,6 @@ Public Class Gateway
         Return New Gateway(dt.Rows(0))
     End Function
 
-    Public ReadOnly Property SiteID As Guid
-        Get
-            Return GetValue(Of Guid)("site_id")
-        End Get
-    End Property
-
     Public ReadOnly Property Name As String
         Get
             Return GetValue(Of String)("name")

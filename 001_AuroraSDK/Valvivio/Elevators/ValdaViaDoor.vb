@@ -36,13 +36,6 @@ Public Class ValdaViaDoor
         _parent = parent
     End Sub
 
-    ''' <summary>The door with the given ID (with its door group), or Nothing.</summary>
-    Public Shared Function GetValdaViaDoor(id As Guid) As ValdaViaDoor
-        Dim dt = Db.Table("SELECT g.* FROM door_group g JOIN valdavia_door d ON d.door_group_id = g.id WHERE d.id = @p0", id)
-        If dt.Rows.Count = 0 Then Return Nothing
-        Return New DoorGroup(dt.Rows(0)).AssignedDoors.FirstOrDefault(Function(d) d.ID = id)
-    End Function
-
     Public ReadOnly Property Parent As DoorGroup
         Get
             Return _parent

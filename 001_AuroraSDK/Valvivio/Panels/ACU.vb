@@ -17,7 +17,7 @@ Public Class ACU
     Private _iocbLoaded As Boolean
 
     ''' <summary>The doors of a panel type (the SDK's PanelType: Door8, Door4, Door2, Door1); 0 when it is no door type.</summary>
-    Public Shared Function DoorCount(panelType As Integer) As Integer
+    Friend Shared Function DoorCount(panelType As Integer) As Integer
         Select Case panelType
             Case 0 : Return 8
             Case 1 : Return 4

@@ -25,8 +25,18 @@ Public MustInherit Class Device
         End Set
     End Property
 
+    Private _parent As Panel
+
     ''' <summary>The panel that the device belongs to (Nothing for a panel).</summary>
-    Public Property Parent As Panel
+    Public ReadOnly Property Parent As Panel
+        Get
+            Return _parent
+        End Get
+    End Property
+
+    Friend Sub SetParent(parent As Panel)
+        _parent = parent
+    End Sub
 
     ''' <summary>
     ''' Reads the given columns of the stored row again and raises PropertyChanged for each value

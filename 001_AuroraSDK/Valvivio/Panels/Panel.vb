@@ -52,7 +52,7 @@ Public MustInherit Class Panel
     End Function
 
     ''' <summary>The stored panel with the given ID, or Nothing.</summary>
-    Public Shared Function GetPanel(id As Guid) As Panel
+    Friend Shared Function GetPanel(id As Guid) As Panel
         Dim dt = Db.Table("SELECT * FROM panel WHERE id = @p0", id)
         Return If(dt.Rows.Count = 0, Nothing, FromRow(dt.Rows(0)))
     End Function
@@ -115,26 +115,20 @@ Public MustInherit Class Panel
         End Get
     End Property
 
-    Public Property FirmwareVersion As String
+    Public ReadOnly Property FirmwareVersion As String
         Get
             Return GetValue(Of String)("firmware_version")
         End Get
-        Set(value As String)
-            SetValue("firmware_version", value)
-        End Set
     End Property
 
-    Public Property Location As String
+    Public ReadOnly Property Location As String
         Get
             Return GetValue(Of String)("location")
         End Get
-        Set(value As String)
-            SetValue("location", value)
-        End Set
     End Property
 
     ''' <summary>The panel's time zone; the local one when none is set.</summary>
-    Public Property RegionalTimeZone As TimeZoneInfo
+    Public ReadOnly Property RegionalTimeZone As TimeZoneInfo
         Get
             Dim id = GetValue(Of String)("regional_time_zone")
             If String.IsNullOrEmpty(id) Then Return TimeZoneInfo.Local
@@ -144,9 +138,6 @@ Public MustInherit Class Panel
                 Return TimeZoneInfo.Local
             End Try
         End Get
-        Set(value As TimeZoneInfo)
-            SetValue("regional_time_zone", value?.Id)
-        End Set
     End Property
 
     Public ReadOnly Property LockDownStatus As Enums.LockDownStatus
@@ -219,6 +210,18 @@ Public MustInherit Class Panel
         For Each d In OwnDevices()
             If d.WasModified Then d.Validate(errors)
         Next
+    End Sub
+
+    ''' <summary>
+    ''' Saves the panel and its devices. The reported state is read first, so that writing the
+    ''' rows does not put back a state that the communication server has replaced since.
+    ''' </summary>
+    Public Overrides Sub Save()
+        If Not IsNew Then
+            RefreshStatus()
+            RefreshDeviceStatus(OwnDevices().OfType(Of PanelDevice)())
+        End If
+        MyBase.Save()
     End Sub
 
     Protected Overrides Sub SaveChildren(conn As NpgsqlConnection)
@@ -463,14 +466,11 @@ Public Class PanelCommunication
     End Property
 
     ''' <summary>The panel through which this one is reached, if any.</summary>
-    Public Property MasterPanel As Panel
+    Public ReadOnly Property MasterPanel As Panel
         Get
             Dim id = GetValue(Of Guid)("master_panel_id")
             Return If(id = Guid.Empty, Nothing, Panel.GetPanel(id))
         End Get
-        Set(value As Panel)
-            SetValue("master_panel_id", If(value Is Nothing, Nothing, CType(value.ID, Object)))
-        End Set
     End Property
 
     Friend Sub Validate(errors As List(Of ValvivioValidationError))

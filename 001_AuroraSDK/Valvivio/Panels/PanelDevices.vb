@@ -20,7 +20,7 @@ Public MustInherit Class PanelDevice
     ''' <summary>A new device of the panel, in the normal state of a panel that was just set up.</summary>
     Protected Sub New(parent As Panel, kind As String, number As Integer, name As String, armedStatus As Integer)
         MyBase.New()
-        Me.Parent = parent
+        SetParent(parent)
         SetValue("panel_id", parent.ID, "PanelID")
         SetValue("kind", kind, "Kind")
         SetValue("number", number, NameOf(Me.Number))
@@ -33,7 +33,7 @@ Public MustInherit Class PanelDevice
 
     Protected Sub New(parent As Panel, row As DataRow)
         MyBase.New(row)
-        Me.Parent = parent
+        SetParent(parent)
     End Sub
 
     ''' <summary>The alarm status of a device in its normal state (the SDK's DoorAlarmStatus.Normal).</summary>
@@ -85,14 +85,11 @@ Public MustInherit Class PanelDevice
     End Property
 
     ''' <summary>The schedule that drives the device, or Nothing.</summary>
-    Public Property AssignedTimeZone As TimeZone
+    Public ReadOnly Property AssignedTimeZone As TimeZone
         Get
             Dim id = GetValue(Of Guid)("time_zone_id")
             Return If(id = Guid.Empty, Nothing, TimeZone.Load(id))
         End Get
-        Set(value As TimeZone)
-            SetValue("time_zone_id", If(value Is Nothing, Nothing, CType(value.ID, Object)))
-        End Set
     End Property
 
     ''' <summary>Reads the device's reported status again.</summary>
@@ -134,13 +131,10 @@ Public Class Door
     End Sub
 
     ''' <summary>Seconds the relay stays unlocked on a pulse.</summary>
-    Public Property RelayUnlockTime As Integer
+    Public ReadOnly Property RelayUnlockTime As Integer
         Get
             Return GetValue(Of Integer)("relay_unlock_time")
         End Get
-        Set(value As Integer)
-            SetValue("relay_unlock_time", value)
-        End Set
     End Property
 
     ''' <summary>The end of a timed unlock (Date.MinValue when none).</summary>
@@ -160,11 +154,6 @@ Public Class Door
         End Get
     End Property
 
-
-    Public Overrides Sub Validate(errors As List(Of ValvivioValidationError))
-        MyBase.Validate(errors)
-        If RelayUnlockTime < 0 Then errors.Add(New ValvivioValidationError(Me, "The relay unlock time cannot be negative.", NameOf(RelayUnlockTime)))
-    End Sub
 
     Public Function Lock() As Guid
         Return Send(PackageTypes.DoorLock)
@@ -227,13 +216,10 @@ Public Class Reader
     End Sub
 
     ''' <summary>The door that the reader opens (Guid.Empty when none).</summary>
-    Public Property DoorID As Guid
+    Friend ReadOnly Property DoorID As Guid
         Get
             Return GetValue(Of Guid)("door_id")
         End Get
-        Set(value As Guid)
-            SetValue("door_id", If(value = Guid.Empty, Nothing, CType(value, Object)))
-        End Set
     End Property
 
 End Class
@@ -254,26 +240,20 @@ Public Class Input
     End Sub
 
     ''' <summary>The SDK's InputScheduleMode number.</summary>
-    Public Property Mode As Integer
+    Public ReadOnly Property Mode As Integer
         Get
             Return GetValue(Of Integer)("mode")
         End Get
-        Set(value As Integer)
-            SetValue("mode", value)
-        End Set
     End Property
 
     ''' <summary>The auxiliary output that the input drives, or Nothing.</summary>
-    Public Property AssignedOutput As AuxiliaryOutput
+    Public ReadOnly Property AssignedOutput As AuxiliaryOutput
         Get
             Dim id = GetValue(Of Guid)("assigned_output_id")
             Dim acu = TryCast(Parent, ACU)
             If id = Guid.Empty OrElse acu Is Nothing Then Return Nothing
             Return acu.AuxiliaryOutputs.FirstOrDefault(Function(o) o.ID = id)
         End Get
-        Set(value As AuxiliaryOutput)
-            SetValue("assigned_output_id", If(value Is Nothing, Nothing, CType(value.ID, Object)))
-        End Set
     End Property
 
 
@@ -304,13 +284,10 @@ Public Class AuxiliaryOutput
     End Sub
 
     ''' <summary>The name of the output's off state.</summary>
-    Public Property OffName As String
+    Public ReadOnly Property OffName As String
         Get
             Return GetValue(Of String)("off_name")
         End Get
-        Set(value As String)
-            SetValue("off_name", value)
-        End Set
     End Property
 
     Public Function ToggleArmedStatus() As Guid
@@ -342,29 +319,23 @@ Public Class IOCB
         MyBase.New(parent, row)
     End Sub
 
-    Public ReadOnly Property IsOutput As Boolean
+    Friend ReadOnly Property IsOutput As Boolean
         Get
             Return GetValue(Of String)("kind") = "iocb_output"
         End Get
     End Property
 
     ''' <summary>Seconds an output stays on when pulsed.</summary>
-    Public Property Timer As Integer
+    Public ReadOnly Property Timer As Integer
         Get
             Return GetValue(Of Integer)("timer")
         End Get
-        Set(value As Integer)
-            SetValue("timer", value)
-        End Set
     End Property
 
-    Public Property CanManuallyPulse As Boolean
+    Public ReadOnly Property CanManuallyPulse As Boolean
         Get
             Return GetValue(Of Boolean)("can_manually_pulse")
         End Get
-        Set(value As Boolean)
-            SetValue("can_manually_pulse", value)
-        End Set
     End Property
 
     Public Function ToggleArmedStatus() As Guid

@@ -41,24 +41,6 @@ Public Class PendingPackage
         End Get
     End Property
 
-    Public ReadOnly Property DeviceID As Guid
-        Get
-            Return GetValue(Of Guid)("device_id")
-        End Get
-    End Property
-
-    Public ReadOnly Property PanelID As Guid
-        Get
-            Return GetValue(Of Guid)("panel_id")
-        End Get
-    End Property
-
-    Public ReadOnly Property Argument As String
-        Get
-            Return GetValue(Of String)("argument")
-        End Get
-    End Property
-
     Public ReadOnly Property Status As Integer
         Get
             Return GetValue(Of Integer)("status")
