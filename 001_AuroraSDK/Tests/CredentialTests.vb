@@ -1,5 +1,4 @@
 Imports System.ComponentModel.DataAnnotations
-Imports System.Reflection
 Imports System.Security.Cryptography
 Imports System.Text
 Imports AuroraSDK
@@ -12,15 +11,6 @@ Public Class CredentialTests
 
     Private Shared Function Number() As String
         Return Rnd.Next(100000000, 999999999).ToString()
-    End Function
-
-    ''' <summary>LoginAs, with the user kept where AuroraUser.Login keeps it: the SDK looks it up there while it works as the layer's principal.</summary>
-    Private Shared Function Login() As AuroraUser
-        Dim user = LoginAs()
-        Dim flags = BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.Instance
-        Dim principal = CType(GetType(AuroraUser).GetMethod("GetPrincipal", flags).Invoke(user, Nothing), ValvivioPrincipal)
-        CType(GetType(AuroraUser).GetProperty("USER_LOOKUP", flags).GetValue(Nothing), Dictionary(Of Guid, AuroraUser))(principal.ID) = user
-        Return user
     End Function
 
     Private Shared Function NewPerson(Optional email As String = Nothing) As AuroraPerson
@@ -36,7 +26,7 @@ Public Class CredentialTests
         For n = 1 To 2
             Db.Execute("INSERT INTO access_group (id, site_id, number, name, active, last_update) VALUES (@p0, @p1, @p2, @p3, true, clock_timestamp())", Guid.NewGuid(), siteId, n, "Group " & n)
         Next
-        Return Login().Sites.First(Function(s) s.ID = siteId)
+        Return LoginAs().Sites.First(Function(s) s.ID = siteId)
     End Function
 
     ''' <summary>A mobile credential file for the key: AES key and IV under RSA-OAEP, then the entries under AES.</summary>
@@ -50,7 +40,7 @@ Public Class CredentialTests
 
     <Fact>
     Public Sub CardBatchAndCloneAreSavedAndReadBack()
-        Login()
+        LoginAs()
         Dim person = NewPerson()
         Dim card = person.AddCredential(CredentialType.Standard26, Number())
         Dim batch = person.AddCredential(CredentialType.Standard26, "ab", "c" & Number())
@@ -88,7 +78,7 @@ Public Class CredentialTests
 
     <Fact>
     Public Sub PinAndDescriptionAreChangedUndoneAndDeleted()
-        Login()
+        LoginAs()
         Dim person = NewPerson()
         Dim cred = person.AddCredential(CredentialType.Standard26, Number())
         person.Save()
@@ -117,7 +107,7 @@ Public Class CredentialTests
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), NewName("mails"))
         Using sink As New MailSink.SmtpSink(folder)
             Db.Execute("UPDATE smtp_settings SET host = '127.0.0.1', port = @p0 WHERE id = 1", sink.Port)
-            Login()
+            LoginAs()
             Dim person = NewPerson(NewName("holder") & "@example.com")
             Dim cred = person.AddCredential(CredentialType.MobileBLE, MobileFile(key, Number() & vbTab & regKey))
             person.Save()
@@ -165,7 +155,7 @@ Public Class CredentialTests
 
     <Fact>
     Public Sub CardNumberIsUniquePerCredentialType()
-        Login()
+        LoginAs()
         Dim card = Number()
         Dim first = NewPerson()
         first.AddCredential(CredentialType.Standard26, card)
@@ -182,7 +172,7 @@ Public Class CredentialTests
 
     <Fact>
     Public Sub PinLengthFollowsTheExtendedPinSetting()
-        Login()
+        LoginAs()
         Dim settings = Valvivio.ApplicationSettings.AppSettings
         Dim cred = NewPerson().AddCredential(CredentialType.Standard26, Number())
         Try

@@ -14,10 +14,8 @@ Public Class SiteConfigurationTests
         Return siteId
     End Function
 
-    ''' <summary>The user's site; the user is also put in the SDK's lookup of logged-in users, as Login does.</summary>
+    ''' <summary>The user's site.</summary>
     Private Shared Function SiteOf(user As AuroraUser, siteId As Guid) As AuroraSite
-        Dim lookup = CType(GetType(AuroraUser).GetProperty("USER_LOOKUP", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Dictionary(Of Guid, AuroraUser))
-        lookup(CType(Db.Scalar("SELECT id FROM app_user WHERE name = @p0", user.Identity.Name), Guid)) = user
         Return user.Sites.First(Function(s) s.ID = siteId)
     End Function
 
