@@ -1,9 +1,6 @@
-Imports System.ComponentModel.DataAnnotations
 Imports System.Security.Cryptography
 Imports System.Text
-Imports AuroraSDK
 Imports AuroraSDK.Enums
-Imports Valvivio.DAL
 
 Public Class CredentialTests
 

@@ -1,8 +1,5 @@
-Imports System.ComponentModel.DataAnnotations
 Imports System.Security
-Imports AuroraSDK
 Imports AuroraSDK.Enums
-Imports Valvivio.DAL
 
 ''' <summary>Elevator banks, their floors and elevator control units, with the panel stand-in running.</summary>
 Public Class ElevatorTests

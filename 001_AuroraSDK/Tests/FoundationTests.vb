@@ -1,9 +1,6 @@
-Imports System.ComponentModel.DataAnnotations
 Imports System.Reflection
 Imports System.Security
 Imports System.Threading
-Imports AuroraSDK
-Imports Valvivio.DAL
 
 Public Class FoundationTests
 

@@ -1,7 +1,4 @@
-Imports System.ComponentModel.DataAnnotations
-Imports AuroraSDK
 Imports AuroraSDK.Enums
-Imports Valvivio.DAL
 
 ''' <summary>Door control units, their devices and commands, with the panel stand-in running.</summary>
 Public Class PanelTests

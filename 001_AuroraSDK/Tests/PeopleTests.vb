@@ -1,7 +1,4 @@
-Imports System.ComponentModel.DataAnnotations
 Imports System.IO
-Imports AuroraSDK
-Imports Valvivio.DAL
 
 ''' <summary>The people jobs (4 to 12) through the SDK's public calls, and the rules they rest on.</summary>
 Public Class PeopleTests

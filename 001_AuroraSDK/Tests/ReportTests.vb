@@ -1,7 +1,4 @@
-Imports System.ComponentModel.DataAnnotations
-Imports AuroraSDK
 Imports AuroraSDK.Enums
-Imports Valvivio.DAL
 
 ''' <summary>The transaction report over the transactions that panels reported to the store.</summary>
 Public Class ReportTests

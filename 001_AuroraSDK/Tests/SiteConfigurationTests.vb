@@ -1,7 +1,3 @@
-Imports System.ComponentModel.DataAnnotations
-Imports AuroraSDK
-Imports Valvivio.DAL
-
 Public Class SiteConfigurationTests
 
     ''' <summary>A new site with active groups numbered 1 to count.</summary>

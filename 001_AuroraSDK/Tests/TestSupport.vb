@@ -1,6 +1,5 @@
 Imports System.Reflection
 Imports System.Threading
-Imports Valvivio.DAL
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 

@@ -1,5 +1,4 @@
 Imports System.Runtime.CompilerServices
-Imports Npgsql
 
 ''' <summary>
 ''' An entity of the store that keeps its row. Values are read and written through the row, so

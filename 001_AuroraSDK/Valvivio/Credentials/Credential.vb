@@ -1,4 +1,3 @@
-Imports Npgsql
 Imports Valvivio.Enums
 
 ''' <summary>

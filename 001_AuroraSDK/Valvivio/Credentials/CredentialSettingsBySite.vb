@@ -1,5 +1,3 @@
-Imports Npgsql
-
 ''' <summary>
 ''' What a credential may do at one site (table credential_site): the groups it is assigned
 ''' to, and whether it is temporary (valid from and to, a number of uses, a temporary group).

@@ -1,5 +1,3 @@
-Imports Npgsql
-
 Namespace DAL
 
     ''' <summary>

@@ -1,5 +1,4 @@
 Imports System.Data.Common
-Imports Npgsql
 
 ''' <summary>
 ''' An elevator bank of a site (table bank): its floors (table floor) and the elevator control

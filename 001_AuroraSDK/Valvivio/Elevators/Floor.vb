@@ -1,5 +1,3 @@
-Imports Npgsql
-
 ''' <summary>
 ''' A floor of an elevator bank (table floor). Its armed status (secured or not) and its alarm
 ''' status are what the panels last reported; they are written by the communication server.

@@ -1,5 +1,3 @@
-Imports Npgsql
-
 ''' <summary>
 ''' A piece of hardware kept in the store: a panel, or a device of a panel (table panel_device,
 ''' told apart by its kind). Status columns are written by the communication server; they are

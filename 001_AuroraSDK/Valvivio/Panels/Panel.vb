@@ -1,5 +1,4 @@
 Imports System.Reflection
-Imports Npgsql
 
 ''' <summary>
 ''' A control unit of a site (table panel; kind names the class: ACU, ECU or ICU). Its commands

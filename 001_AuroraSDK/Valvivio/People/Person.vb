@@ -1,5 +1,3 @@
-Imports Npgsql
-
 ''' <summary>
 ''' A person of the access-control system (a row of person) with what belongs to them: the sites
 ''' they are enrolled in, photos, optional field values and visits, all written in one

@@ -1,5 +1,3 @@
-Imports Npgsql
-
 ''' <summary>
 ''' A row that belongs to a person (an enrolment, a photo, an optional field value, a visit): it
 ''' is written, deleted and accepted inside the person's own save.

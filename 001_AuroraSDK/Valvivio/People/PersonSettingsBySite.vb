@@ -1,5 +1,3 @@
-Imports Npgsql
-
 ''' <summary>A person's enrolment in a site (a row of person_site) with the values of the site's optional fields.</summary>
 Public Class PersonSettingsBySite
     Inherits PersonChild

@@ -1,5 +1,3 @@
-Imports Npgsql
-
 ''' <summary>A visit hosted by a person (a row of visit) and the people who attend it.</summary>
 Public Class Visit
     Inherits PersonChild

@@ -1,5 +1,3 @@
-Imports Npgsql
-
 ''' <summary>
 ''' When a group of a site may use one device: the store keeps a level for each group and
 ''' device, and only its schedule changes. The group is the site's own Group object.

@@ -1,5 +1,4 @@
 Imports System.Collections.ObjectModel
-Imports Npgsql
 
 ''' <summary>
 ''' A schedule: its weekly periods, three lists of holiday periods, and the default off-times

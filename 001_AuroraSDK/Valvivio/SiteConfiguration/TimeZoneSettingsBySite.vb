@@ -1,5 +1,3 @@
-Imports Npgsql
-
 ''' <summary>
 ''' A schedule as a site uses it: its number on the site's panels and whether it waits for the
 ''' first person in. Saving the settings saves their schedule in the same transaction.
