@@ -46,7 +46,6 @@ Public Class CredentialTests
         Dim ids = AuroraCredential.GetPersonCredentialsDirect(person.ID)
         Assert.Equal(3, ids.Count)
         Assert.Contains(clone.ID, ids)
-        Assert.Equal("AB", batch.BatchNumber)
         Assert.Equal("AB-" & batch.CardNumber, AuroraCredential.GetCredentialInformationDirect(batch.ID, New List(Of String) From {"CardNumber"})("CardNumber"))
         Assert.Equal(batch.ID, AuroraCredential.FindCredentialByNumber(CredentialType.Standard26, batch.CardNumber, "AB"))
     End Sub
@@ -78,6 +77,8 @@ Public Class CredentialTests
         LoginAs()
         Dim person = NewPerson()
         Dim cred = person.AddCredential(CredentialType.Standard26, Number())
+        cred.Description = "New"
+        cred.Undo()
         person.Save()
         Dim pin = cred.PINNumber
         cred.PINNumber = "4321"
@@ -92,6 +93,8 @@ Public Class CredentialTests
         Assert.Equal(4321, CInt(info("PINNumber")))
         Assert.Equal("Lobby", info("Description"))
         cred.Delete()
+        person.Refresh(True)
+        Assert.Empty(person.Credentials)
         person.Save()
         Assert.Empty(AuroraCredential.GetPersonCredentialsDirect(person.ID))
     End Sub

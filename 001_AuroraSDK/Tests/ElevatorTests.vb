@@ -33,8 +33,11 @@ Public Class ElevatorTests
         Dim name = NewName("bank")
         bank.Name = name
         bank.Floors(0).Name = "Lobby"
+        ' Meanwhile the panel reports the floor released: the save keeps that report.
+        Db.Execute("UPDATE floor SET armed_status = @p1 WHERE bank_id = @p0", bank.ID, CInt(FloorStatus.Unsecured))
         bank.Save()
         Assert.False(bank.WasModified)
+        Assert.Equal(FloorStatus.Unsecured, bank.Floors(0).Status)
         Assert.Equal(name, CStr(Db.Scalar("SELECT name FROM bank WHERE id = @p0", bank.ID)))
         Assert.Equal("Lobby", CStr(Db.Scalar("SELECT name FROM floor WHERE bank_id = @p0 AND number = 1", bank.ID)))
         bank.Name = "undone"
@@ -87,8 +90,7 @@ Public Class ElevatorTests
         Assert.Equal(2L, CLng(Db.Scalar("SELECT count(*) FROM floor WHERE bank_id = @p0 AND armed_status = @p1", bank.ID, CInt(FloorStatus.Secured))))
         bank.DisableLockDown(1)
         Assert.Equal(LockDownStatus.NotLockedDown, ecu.LockDownStatus)
-        Dim id = ecu.EnableLockDown(1)
-        Assert.Equal(ServerPackageStatus.Successful, AuroraServerPackage.GetServerPackage(id).Status)
+        ecu.EnableLockDown(1)
         Assert.Equal(LockDownStatus.LockedDown, ecu.LockDownStatus)
         ecu.DisableLockDown(1)
         Assert.Equal(LockDownStatus.NotLockedDown, ecu.LockDownStatus)

@@ -35,12 +35,17 @@ Public Class FoundationTests
         Dim a = CreateSite(NewName("siteA")), b = CreateSite(NewName("siteB"))
         CreateSite(NewName("other"))
         Dim name = NewName("sites")
-        CreateUser(name, "pw", {}, a, b)
+        Dim userId = CreateUser(name, "pw", {}, a, b)
         Dim user = LoginAs(name, "pw")
         Assert.Equal({a, b}.OrderBy(Function(g) g), user.Sites.Select(Function(s) s.ID).OrderBy(Function(g) g))
         Assert.Empty(user.CurrentSites)
         user.AddCurrentSite(user.Sites.First(Function(s) s.ID = b))
         Assert.Equal({b}, user.CurrentSites.Select(Function(s) s.ID))
+        Dim c = CreateSite(NewName("siteC"))
+        Db.Execute("INSERT INTO user_site (user_id, site_id) VALUES (@p0, @p1)", userId, c)
+        Db.Execute("DELETE FROM user_site WHERE user_id = @p0 AND site_id = @p1", userId, a)
+        user.RefreshUserSites()
+        Assert.Equal({b, c}.OrderBy(Function(g) g), user.Sites.Select(Function(s) s.ID).OrderBy(Function(g) g))
         Assert.Contains(LoginAs().Sites, Function(s) s.ID = a)
     End Sub
 

@@ -67,6 +67,23 @@ Public Class PanelTests
     End Sub
 
     <Fact>
+    Public Sub StateReportedByThePanelFollowsARefreshAndAToggleActsOnIt()
+        Dim acu = NewUnit()
+        Dim door = acu.Doors(0)
+        Assert.Equal(LockDownStatus.NotLockedDown, acu.LockDownStatus)
+        Assert.Equal(DoorStatus.Locked, door.Status)
+        Db.Execute("UPDATE panel SET lockdown_status = 2 WHERE id = @p0", acu.ID)
+        Db.Execute("UPDATE panel_device SET armed_status = 2 WHERE id = @p0", door.ID)
+        acu.Refresh()
+        door.RefreshStatus()
+        Assert.Equal(LockDownStatus.LockedDown, acu.LockDownStatus)
+        Assert.Equal(DoorStatus.Unlocked, door.Status)
+        Db.Execute("UPDATE panel_device SET armed_status = 1 WHERE id = @p0", door.ID)
+        door.ToggleStatus(1)
+        Assert.Equal(DoorStatus.Unlocked, door.Status)
+    End Sub
+
+    <Fact>
     Public Sub AllDoorsAreUnlockedAndLockedAndLockdownIsEnabledAndLifted()
         Dim acu = NewUnit()
         acu.UnlockAllDoors(1)

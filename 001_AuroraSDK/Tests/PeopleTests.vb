@@ -118,6 +118,7 @@ Public Class PeopleTests
         ' Custom identifiers are off by default: a value is refused before it reaches the person.
         Assert.Throws(Of ArgumentException)(Sub() p.CustomUniqueIdentifier = "ID-1")
         Assert.Throws(Of Valvivio.ValvivioValidationException)(Sub() AuroraPerson.CreatePersonDirect("Ann", p.Surname, p.Type, customUniqueIdentifier:="ID-1"))
+        Assert.Throws(Of Valvivio.ValvivioValidationException)(Sub() AuroraPerson.CreatePersonDirect("Ann", p.Surname, p.Type, middleName:="M"))
     End Sub
 
     <Fact>

@@ -7,7 +7,7 @@ Public Class ReportTests
 
     Private Shared Sub AddTransaction(siteId As Guid, at As Date, type As TransactionType, Optional personId As Guid? = Nothing, Optional scheduleId As Guid? = Nothing, Optional deviceId As Guid? = Nothing)
         Db.Execute("INSERT INTO transaction_log (id, site_id, transaction_date, transaction_type, transaction_name, person_id, schedule_id, device_id, person, device, credential) " &
-                   "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, 'Ann', 'Front door', '1234')", Guid.NewGuid(), siteId, at, CInt(type), type.ToString(), personId, scheduleId, deviceId)
+                   "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, 'Front door', '1234')", Guid.NewGuid(), siteId, at, CInt(type), type.ToString(), personId, scheduleId, deviceId, If(personId.HasValue, "Ann", Nothing))
     End Sub
 
     <Fact>
@@ -26,7 +26,7 @@ Public Class ReportTests
         report.Sites.Add(site)
         Dim times = Function() report.RunReport().Select(Function(t) t.Date.Hour).ToArray()
         Assert.Equal({8, 20}, times())
-        Assert.Equal("Ann", report.RunReport()(0).Person)
+        Assert.Equal({"Ann", ""}, report.RunReport().Select(Function(t) t.Person))
 
         report.TransactionFilters.Add(TransactionType.AccessDenied)
         Assert.Equal({20}, times())

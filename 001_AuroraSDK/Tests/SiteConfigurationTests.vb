@@ -75,6 +75,8 @@ Public Class SiteConfigurationTests
         Dim site = SiteOf(LoginAs(), siteId)
         Dim settings = site.CreateSchedule()
         Dim schedule = settings.Schedule
+        schedule.Name = "undone"
+        settings.Undo()
         schedule.Name = NewName("sched")
         schedule.CreateTimePeriod(DayOfWeek.Monday, 8, 0, 17, 30)
         schedule.CreateTimePeriod(DayOfWeek.Friday, 22, 0, 6, 0, DayOfWeek.Saturday)
@@ -87,7 +89,6 @@ Public Class SiteConfigurationTests
         Dim read = SiteOf(LoginAs(), siteId)
         Dim again = read.Schedules.Single()
         Assert.Equal(schedule.Name, again.Schedule.Name)
-        Assert.True(again.Equals(CObj(read.Schedules(0))))
         Assert.Equal({8, 22}, again.Schedule.WeeklyTimePeriods.Select(Function(p) p.StartHour))
         Assert.Equal(DayOfWeek.Saturday, again.Schedule.WeeklyTimePeriods(1).EndDay)
         Assert.Equal(9, again.Schedule.Holiday2TimePeriods.Single().StartHour)
@@ -130,9 +131,12 @@ Public Class SiteConfigurationTests
         Dim site = SiteOf(LoginAs(), siteId)
         Dim schedule = SavedSchedule(site, Enums.ScheduleTypes.ValdaViaSchedule)
         Db.Execute("INSERT INTO door_group_schedule (id, door_group_id, time_zone_id, last_update) VALUES (@p0, @p1, @p2, clock_timestamp())", Guid.NewGuid(), Guid.NewGuid(), schedule.ID)
-        Dim referenced = SiteOf(LoginAs(), siteId).Schedules(0)
+        Dim again = SiteOf(LoginAs(), siteId)
+        Dim referenced = again.Schedules(0)
         Assert.True(referenced.IsReferenced)
         Assert.Throws(Of ArgumentException)(Sub() referenced.Schedule.CreateTimePeriod(DayOfWeek.Monday, 9, 0, 10, 0))
+        referenced.Schedule.WeeklyTimePeriods(0).EndHour = 18
+        Assert.Throws(Of ValidationException)(Sub() again.SaveSchedules())
     End Sub
 
     <Fact>

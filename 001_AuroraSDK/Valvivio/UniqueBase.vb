@@ -118,9 +118,11 @@ Public MustInherit Class UniqueBase
 
     ''' <summary>Inserts or updates the row; an update fails when another user changed or deleted it.</summary>
     Protected Sub SaveRow(conn As NpgsqlConnection)
-        ' A new row leaves out the columns it has no value for, so that the store's defaults apply.
+        ' A new row leaves out the columns it has no value for, so that the store's defaults apply;
+        ' an update writes only the columns changed here, so that what others wrote since stays.
         Dim cols = (From c As DataColumn In _row.Table.Columns Where c.ColumnName <> "id" AndAlso c.ColumnName <> "last_update" AndAlso
-                    Not (IsNew AndAlso _row(c) Is DBNull.Value) Select c.ColumnName).ToList()
+                    If(IsNew, _row(c) IsNot DBNull.Value, Not Object.Equals(_row(c, DataRowVersion.Original), _row(c)))
+                    Select c.ColumnName).ToList()
         Dim args As New List(Of Object)
         For Each c In cols : args.Add(_row(c)) : Next
         args.Add(ID)

@@ -57,7 +57,7 @@ Public Class AuroraUser
                 Try
                     _sites = New ObservableCollection(Of AuroraSite)(From s As Site In _valvivioPrincipal.EnrolledSites
                                                                                Select New AuroraSite(s))
-                    AddHandler _sites.CollectionChanged, AddressOf SitesListChangedHandler
+                    AddHandler _valvivioPrincipal.EnrolledSites.CollectionChanged, AddressOf SitesListChangedHandler
                 Catch ex1 As Exception
                     ex = ex1
                     If ex IsNot Nothing Then
@@ -477,7 +477,7 @@ Public Class AuroraUser
                     For Each aSite As AuroraSite In Me._sites
                         aSite.Dispose()
                     Next
-                    RemoveHandler _sites.CollectionChanged, AddressOf SitesListChangedHandler
+                    RemoveHandler _valvivioPrincipal.EnrolledSites.CollectionChanged, AddressOf SitesListChangedHandler
                     _sites = Nothing
                 End If
                 If Me._valvivioPrincipal IsNot Nothing Then

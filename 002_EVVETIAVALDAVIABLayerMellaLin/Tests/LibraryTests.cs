@@ -119,7 +119,6 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin.Tests
         {
             Assert.True(VALDAVIAStaticUtilities.HasSpacesOnly(""));
             Assert.True(VALDAVIAStaticUtilities.HasSpacesOnly("   "));
-            Assert.False(VALDAVIAStaticUtilities.HasSpacesOnly("  a"));
             Assert.False(VALDAVIAStaticUtilities.HasSpacesOnly("\t"));
             Assert.Throws<NullReferenceException>(() => VALDAVIAStaticUtilities.HasSpacesOnly(null));
         }

@@ -59,6 +59,7 @@ Public Class PersonCredentials
         Dim credential As New Credential(_person, _person.ID, type, CredentialList.JoinNumber(cardNumber, batchNumber))
         If registrationKey IsNot Nothing Then credential.SetRegistrationKey(registrationKey)
         If ApplicationSettings.AppSettings.AutoGeneratePIN Then credential.GeneratePIN()
+        credential.MarkCreated()
         Add(credential)
         Return credential
     End Function
@@ -66,6 +67,7 @@ Public Class PersonCredentials
     ''' <summary>A copy of the credential (PIN, description, state, site settings) of the given type.</summary>
     Public Function AddClone(credential As Credential, type As CredentialType, cardNumber As String) As Credential
         Dim clone = credential.MakeClone(_person, type, cardNumber)
+        clone.MarkCreated()
         Add(clone)
         Return clone
     End Function
@@ -119,6 +121,12 @@ Public Class PersonCredentials
         _refreshing = True
         Try
             MyBase.Refresh(keepChanges)
+            ' With the changes kept, what was removed here stays removed.
+            If keepChanges Then
+                For Each credential In Me.Where(Function(c) _removed.Any(Function(r) r.ID = c.ID)).ToList()
+                    Remove(credential)
+                Next
+            End If
         Finally
             _refreshing = False
         End Try

@@ -30,7 +30,12 @@ Namespace DAL
                 conn.Dispose()
                 Throw New ValvivioDatabaseConnectionLostException("Unable to connect to the Aurora database.", ex)
             End Try
-            EnsureSchema(conn)
+            Try
+                EnsureSchema(conn)
+            Catch
+                conn.Dispose()
+                Throw
+            End Try
             Return conn
         End Function
 

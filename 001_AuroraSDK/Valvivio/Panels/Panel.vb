@@ -244,9 +244,12 @@ Public MustInherit Class Panel
         Communication.RaiseAll()
     End Sub
 
+    ''' <summary>Reads the panel (and its loaded devices) again; the reported states are read first, so that their changes are told.</summary>
     Public Overrides Sub Refresh(keepChanges As Boolean)
+        RefreshStatus()
         MyBase.Refresh(keepChanges)
         If RefreshDevices Then
+            RefreshDeviceStatus(OwnDevices().OfType(Of PanelDevice)())
             For Each d In OwnDevices()
                 d.Refresh(keepChanges)
             Next

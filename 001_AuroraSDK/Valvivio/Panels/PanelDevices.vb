@@ -183,8 +183,9 @@ Public Class Door
         Return Send(PackageTypes.AssignTZToDoor)
     End Function
 
-    ''' <summary>Locks an unlocked door, unlocks a locked one.</summary>
+    ''' <summary>Locks an unlocked door, unlocks a locked one, as the panel last reported it.</summary>
     Public Function ToggleArmedStatus() As Guid
+        RefreshStatus()
         Return If(ArmedStatus = Unlocked, Lock(), Unlock())
     End Function
 

@@ -288,6 +288,9 @@ Partial Public Class Person
         If Not String.IsNullOrEmpty(Email) AndAlso Not Text.RegularExpressions.Regex.IsMatch(Email, "^[^@\s]+@[^@\s]+\.[^@\s]+$") Then
             errors.Add(New ValvivioValidationError(Me, "The email address is not valid.", NameOf(Email)))
         End If
+        If Not String.IsNullOrEmpty(MiddleName) AndAlso Not ApplicationSettings.AppSettings.MiddleNameEnabled Then
+            errors.Add(New ValvivioValidationError(Me, "The system is not configured to use middle name", NameOf(MiddleName)))
+        End If
         If Not String.IsNullOrEmpty(CustomUniqueIdentifier) AndAlso Not ApplicationSettings.AppSettings.CustomPersonIdentifier.IsEnabled Then
             errors.Add(New ValvivioValidationError(Me, "Custom person identifiers are not enabled in the application settings.", NameOf(CustomUniqueIdentifier)))
         ElseIf Not String.IsNullOrEmpty(CustomUniqueIdentifier) AndAlso

@@ -100,9 +100,9 @@ Public Class TransactionReport
 
         Dim args As New List(Of Object) From {FromDate, ToDate, SiteFilters.IDs(Enums.ReportFilterType.Site)}
         Dim sql As New Text.StringBuilder(
-            "SELECT t.transaction_date AS ""TransactionDate"", t.device_id AS ""DeviceID"", t.device AS ""Device"", " &
+            "SELECT t.transaction_date AS ""TransactionDate"", t.device_id AS ""DeviceID"", coalesce(t.device, '') AS ""Device"", " &
             "t.panel AS ""Panel"", s.name AS ""Site"", t.alarm_type AS ""AlarmType"", t.transaction_name AS ""Transaction"", " &
-            "t.credential AS ""Credential"", t.person AS ""Person"" FROM transaction_log t JOIN site s ON s.id = t.site_id " &
+            "coalesce(t.credential, '') AS ""Credential"", coalesce(t.person, '') AS ""Person"" FROM transaction_log t JOIN site s ON s.id = t.site_id " &
             "WHERE t.transaction_date BETWEEN @p0 AND @p1 AND t.site_id = ANY(@p2)")
         If SelectedTimeOnly Then
             sql.Append(" AND t.transaction_date::time BETWEEN @p0::time AND @p1::time")

@@ -327,6 +327,9 @@ Public Class TimeZone
         If _defaultOffTimes.Any(Function(t) t.EndTime.Ticks < 0 OrElse t.EndTime.Days <> t.Day) Then
             errors.Add(New ValvivioValidationError(Me, "A default off-time must be within its day.", NameOf(DefaultOffTimes)))
         End If
+        If WasModified AndAlso Type = Enums.ScheduleTypes.ValdaViaSchedule AndAlso Not IsNew AndAlso References.Count > 0 Then
+            errors.Add(New ValvivioValidationError(Me, "You cannot edit referenced ValdaVia schedules.", NameOf(TimeZoneTimePeriods)))
+        End If
         If Type = Enums.ScheduleTypes.ValdaViaSchedule AndAlso (_holidayTimePeriods.Any(Function(l) l.Count > 0) OrElse _defaultOffTimes.Count > 0 OrElse _defaultHolidayOffTimes.Count > 0) Then
             errors.Add(New ValvivioValidationError(Me, "ValdaVia schedules have no holiday periods or default off-times.", NameOf(HolidayTimePeriods)))
         End If

@@ -85,7 +85,8 @@ Public Class TimeZoneSettingsBySite
     End Sub
 
     Public Overrides Sub RejectChanges()
-        MyBase.RejectChanges()
+        ' New settings hold only the site, schedule and number they were made with: nothing to undo.
+        If Not IsNew Then MyBase.RejectChanges()
         _timeZone.RejectChanges()
         OnPropertyChanged(NameOf(HasFirstPersonIn))
     End Sub
