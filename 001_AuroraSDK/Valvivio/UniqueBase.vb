@@ -154,6 +154,11 @@ Public MustInherit Class UniqueBase
         End Using
     End Sub
 
+    ''' <summary>Marks a new entity's values, as its maker set them, as those that RejectChanges returns to.</summary>
+    Protected Friend Sub MarkCreated()
+        _initial = _row.ItemArray
+    End Sub
+
     ''' <summary>Undoes the changes made since the entity was read or saved.</summary>
     Public Overridable Sub RejectChanges()
         If IsNew Then

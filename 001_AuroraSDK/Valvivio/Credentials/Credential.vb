@@ -12,8 +12,6 @@ Public Class Credential
     Private _owner As Person
     Private _settings As MTObservableCollection(Of CredentialSettingsBySite)
     Private ReadOnly _removedSettings As New List(Of CredentialSettingsBySite)
-    Private _created As Object()
-
     Friend Sub New(owner As Person, personID As Guid, type As CredentialType, cardNumber As String)
         MyBase.New()
         _owner = owner
@@ -302,17 +300,12 @@ Public Class Credential
         End If
     End Sub
 
-    ''' <summary>Marks a new credential's values as those that RejectChanges returns to.</summary>
-    Friend Sub MarkCreated()
-        _created = Row.ItemArray
-    End Sub
-
     Public Overrides Sub RejectChanges()
-        If IsNew AndAlso _created IsNot Nothing Then
+        If IsNew Then
             ' A new credential returns to its values as it was made; its number (set after a clone) stays.
-            _created(Row.Table.Columns.IndexOf("card_number")) = Row("card_number")
-            Row.ItemArray = _created
-            OnPropertyChanged(String.Empty)
+            Dim number = Row("card_number")
+            MyBase.RejectChanges()
+            Row("card_number") = number
         Else
             MyBase.RejectChanges()
         End If
