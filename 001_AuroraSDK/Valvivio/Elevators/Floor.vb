@@ -79,7 +79,7 @@ Public Class Floor
         If Status <> oldStatus Then OnPropertyChanged(NameOf(Status))
     End Sub
 
-    ''' <summary>Writes the row; the reported state is read first, so that the save does not put back one the server has replaced since.</summary>
+    ''' <summary>Writes the row; the reported state is read first, so that the floor shows what the server reported since.</summary>
     Friend Sub SaveWith(conn As NpgsqlConnection)
         If Not IsNew AndAlso WasModified Then
             Using cmd = Db.Command(conn, "SELECT armed_status, status FROM floor WHERE id = @p0", ID), reader = cmd.ExecuteReader()
