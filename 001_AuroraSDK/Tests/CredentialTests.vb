@@ -86,6 +86,10 @@ Public Class CredentialTests
         cred.Undo()
         Assert.Equal(pin, cred.PINNumber)
         Assert.Equal("", cred.Description)
+        cred.PINNumber = "12ab"
+        cred.Undo()
+        Assert.Equal(pin, cred.PINNumber)
+        Assert.False(cred.HasErrors)
         cred.PINNumber = "4321"
         cred.Description = "Lobby"
         person.Save()
@@ -107,9 +111,10 @@ Public Class CredentialTests
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), NewName("mails"))
         Using sink As New MailSink.SmtpSink(folder)
             Db.Execute("UPDATE smtp_settings SET host = '127.0.0.1', port = @p0 WHERE id = 1", sink.Port)
-            LoginAs()
+            Dim user = LoginAs()
             Dim person = NewPerson(NewName("holder") & "@example.com")
-            Dim cred = person.AddCredential(CredentialType.MobileBLE, MobileFile(key, Number() & vbTab & regKey))
+            Dim file = MobileFile(key, Number() & vbTab & regKey)
+            Dim cred = person.AddCredential(CredentialType.MobileBLE, file)
             person.Save()
             Assert.Equal(regKey, cred.RegistrationKey)
             cred.SendMobileCredential()
@@ -120,7 +125,11 @@ Public Class CredentialTests
             noMail.Save()
             Dim ex = Assert.Throws(Of Exception)(Sub() other.SendMobileCredential())
             Assert.Equal(Valvivio.Utils.GetResource("MobileBLENoEmail"), ex.Message)
+            Assert.Same(user, Threading.Thread.CurrentPrincipal)
             Assert.Throws(Of ArgumentException)(Sub() person.AddCredential(CredentialType.MobileBLE, New Byte() {1, 2, 3}))
+            Assert.Same(user, Threading.Thread.CurrentPrincipal)
+            Assert.Throws(Of ArgumentException)(Sub() person.AddCredential(CredentialType.MobileBLE, file))
+            Assert.Same(user, Threading.Thread.CurrentPrincipal)
         End Using
         IO.Directory.Delete(folder, True)
     End Sub

@@ -136,15 +136,12 @@ Public Class ValdaViaTests
         Assert.Equal("Locked Locked Unknown", String.Join(" ", group.Doors.Select(Function(d) d.Status)))
         group.UnlockAll(0)
         Assert.Equal("Unlocked Unlocked Unknown", String.Join(" ", group.Doors.Select(Function(d) d.Status)))
+        Assert.All(group.Doors, Sub(d) Assert.Equal(LockDownStatus.NotLockedDown, d.LockDownStatus))
         group.EnableLockdown(1)
         Assert.Equal("LockedDown LockedDown NotLockedDown", String.Join(" ", group.Doors.Select(Function(d) d.LockDownStatus)))
         Assert.Equal(DoorStatus.Locked, group.Doors(0).Status)
         group.DisableLockdown(1)
-        ' The door wrappers read their lockdown state again only on RefreshStatus.
-        Assert.All(group.Doors, Sub(d)
-                                    d.RefreshStatus()
-                                    Assert.Equal(LockDownStatus.NotLockedDown, d.LockDownStatus)
-                                End Sub)
+        Assert.All(group.Doors, Sub(d) Assert.Equal(LockDownStatus.NotLockedDown, d.LockDownStatus))
     End Sub
 
     <Fact>

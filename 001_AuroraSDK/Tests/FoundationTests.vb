@@ -62,8 +62,44 @@ Public Class FoundationTests
         LoginAs(name, "pw")
         Assert.Equal(minutes, AuroraSettings.GetApplicationSettings().AutoLogoutTime)
         Dim rejected = AuroraSettings.GetApplicationSettings()
+        Dim attempts = rejected.AllowedLoginAttempts
+        rejected.AllowedLoginAttempts = attempts + 4
         rejected.AutoLogoutTime = -1
         Assert.Throws(Of ValidationException)(Sub() rejected.Save())
+        Assert.IsType(Of AuroraUser)(Thread.CurrentPrincipal)
+        Assert.Equal(attempts, AuroraSettings.GetApplicationSettings().AllowedLoginAttempts)
+    End Sub
+
+    <Fact>
+    Public Sub SettingsShowAnotherUsersSaveAfterRefreshAndTheReadValueAfterUndo()
+        LoginAs()
+        Dim settings = AuroraSettings.GetApplicationSettings()
+        Dim minutes = (settings.AutoLogoutTime + 7) Mod 100
+        Dim other = AuroraSettings.GetApplicationSettings()
+        other.AutoLogoutTime = minutes
+        other.Save()
+        settings.Refresh(False)
+        Assert.Equal(minutes, CInt(Db.Scalar("SELECT auto_logout_time FROM app_settings")))
+        Assert.Equal(minutes, settings.AutoLogoutTime)
+        Dim attempts = settings.AllowedLoginAttempts
+        settings.AllowedLoginAttempts = attempts + 3
+        settings.Undo()
+        Assert.Equal(attempts, settings.AllowedLoginAttempts)
+        Assert.False(settings.WasModified)
+    End Sub
+
+    <Fact>
+    Public Sub ServerEditedWhileAnEarlierListIsAliveIsSavedAndItsRefreshShowsTheStore()
+        LoginAs()
+        Dim server = AuroraCommunicationServer.CreateCommunicationServer(NewName("cs"))
+        Dim earlier = AuroraCommunicationServer.GetCommunicationServers()
+        server.ListenPort = 4002
+        server.Save()
+        Assert.Equal(4002, CInt(Db.Scalar("SELECT listen_port FROM communication_server WHERE id = @p0", server.ID)))
+        Db.Execute("UPDATE communication_server SET listen_port = 4003 WHERE id = @p0", server.ID)
+        server.Refresh()
+        Assert.Equal(4003, server.ListenPort)
+        Assert.Equal(4003, earlier.Single(Function(s) s.ID = server.ID).ListenPort)
     End Sub
 
     <Fact>

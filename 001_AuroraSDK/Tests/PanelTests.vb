@@ -48,6 +48,44 @@ Public Class PanelTests
     End Sub
 
     <Fact>
+    Public Sub RefreshShowsWhatTheStoreNowHolds()
+        Dim acu = NewUnit(PanelType.Door4)
+        Assert.Equal(PanelStatus.Active, acu.Status)
+        Dim name = NewName("acu")
+        Db.Execute("UPDATE panel SET name = @p0, status = @p1 WHERE id = @p2", name, CInt(PanelStatus.Disabled), acu.ID)
+        Db.Execute("UPDATE panel_device SET name = 'Lobby' WHERE id = @p0", acu.Doors(3).ID)
+        acu.Site.RefreshAccessControlUnits()
+        Assert.Equal({name, "Lobby"}, {acu.Name, acu.Doors(3).Name})
+        Assert.Equal(PanelStatus.Disabled, acu.Status)
+    End Sub
+
+    <Fact>
+    Public Sub DoorRenamedThroughTheCreatedUnitIsSavedOrRefusedWhileTheSiteListHoldsIt()
+        Dim acu = NewUnit()
+        Assert.NotEmpty(acu.Site.DoorControlUnits.Single(Function(u) u.ID = acu.ID).Doors)
+        acu.Doors(0).Name = ""
+        Assert.Throws(Of ValidationException)(Sub() acu.Save())
+        Dim name = NewName("door")
+        acu.Doors(0).Name = name
+        acu.Save()
+        Assert.Equal(name, CStr(Db.Scalar("SELECT name FROM panel_device WHERE id = @p0", acu.Doors(0).ID)))
+    End Sub
+
+    <Fact>
+    Public Sub RefusedCreatesLeaveNothingBehind()
+        Dim acu = NewUnit()
+        Assert.Throws(Of Valvivio.ValvivioValidationException)(Function() AuroraCommunicationServer.CreateCommunicationServer(NewName("cs"), 0))
+        Dim good = AuroraCommunicationServer.CreateCommunicationServer(NewName("cs"))
+        Dim gone = AuroraCommunicationServer.CreateCommunicationServer(NewName("cs"))
+        Db.Execute("DELETE FROM communication_server WHERE id = @p0", gone.ID)
+        gone.Refresh()
+        Dim count = acu.Site.DoorControlUnits.Count
+        Assert.Throws(Of Valvivio.ValvivioValidationException)(Function() AuroraDoorControlUnit.CreateDoorControlUnit(acu.Site, PanelType.Door2, NewName("acu"), "", PanelCommunicationType.Network, good, communicationIPAddress:="127.0.0.1"))
+        Assert.Throws(Of ArgumentException)(Function() AuroraDoorControlUnit.CreateDoorControlUnit(acu.Site, PanelType.Door2, NewName("acu"), NewName("SN"), PanelCommunicationType.Network, gone))
+        Assert.Equal(count, acu.Site.DoorControlUnits.Count)
+    End Sub
+
+    <Fact>
     Public Sub DoorIsLockedUnlockedPulsedAndTimedAndItsStatusFollows()
         Dim acu = NewUnit()
         Db.Execute("UPDATE panel_device SET relay_unlock_time = 1 WHERE panel_id = @p0", acu.ID)

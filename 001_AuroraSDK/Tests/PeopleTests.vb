@@ -51,7 +51,9 @@ Public Class PeopleTests
         Assert.Empty(Find(surname))
         p.Save()
         Assert.Equal(p.ID, Find(surname).Single().ID)
+        Assert.Equal(CDate(Db.Scalar("SELECT last_update FROM person WHERE id = @p0", p.ID)), p.LastUpdate.Value)
         Assert.Throws(Of ArgumentException)(Sub() AuroraPerson.CreatePerson("", surname))
+        Assert.Throws(Of ArgumentException)(Sub() AuroraPerson.CreatePerson("Grace", ""))
         Dim noSurname = AuroraPerson.CreatePerson()
         noSurname.GivenName = "Ann"
         Dim ex = Assert.Throws(Of ValidationException)(Sub() noSurname.Save())
@@ -112,6 +114,9 @@ Public Class PeopleTests
         p.Email = "not-an-address"
         Assert.Throws(Of ValidationException)(Sub() p.Save())
         Assert.NotEmpty(p("Email"))
+        p.Undo()
+        Assert.Null(p.Email)
+        Assert.False(p.HasErrors)
         p.Email = Nothing
         p.Save()
         Assert.False(p.HasErrors)

@@ -53,6 +53,11 @@ Public Class ReportTests
         report.FromDate = Day.AddHours(6)
         report.RestrictTransactionsBetweenTimes = True
         Assert.Equal({8}, times())
+        AddTransaction(siteId, Day.AddHours(22), TransactionType.AccessGranted)
+        AddTransaction(siteId, Day.AddDays(1).AddHours(3), TransactionType.AccessGranted)
+        report.FromDate = Day.AddHours(-3)
+        report.ToDate = Day.AddDays(1).AddHours(4)
+        Assert.Equal({22, 3}, times())
     End Sub
 
     <Fact>

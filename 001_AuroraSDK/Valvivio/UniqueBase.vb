@@ -80,12 +80,32 @@ Public MustInherit Class UniqueBase
         Dim newValue = Db.ToDbValue(value)
         If Object.Equals(_row(column), newValue) Then Return
         _row(column) = newValue
+        If Not AnnouncesSetValues Then Return
         OnPropertyChanged(propertyName)
         OnPropertyChanged(NameOf(WasModified))
     End Sub
 
+    ''' <summary>
+    ''' False for an object shared by wrappers that each keep their own edits until they save:
+    ''' a value set by one is then told only once saved, refreshed or undone, so that the others
+    ''' do not take a pending value for another user's change.
+    ''' </summary>
+    Protected Overridable ReadOnly Property AnnouncesSetValues As Boolean
+        Get
+            Return True
+        End Get
+    End Property
+
     Protected Sub OnPropertyChanged(propertyName As String)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
+    End Sub
+
+    ''' <summary>Tells listeners that every value may have changed: once with an empty name, then name by name (lists aside).</summary>
+    Protected Sub RaiseValuesChanged()
+        OnPropertyChanged(String.Empty)
+        For Each p In Me.GetType().GetProperties()
+            If p.GetIndexParameters().Length = 0 AndAlso (p.PropertyType Is GetType(String) OrElse Not GetType(IEnumerable).IsAssignableFrom(p.PropertyType)) Then OnPropertyChanged(p.Name)
+        Next
     End Sub
 
     ''' <summary>Adds the entity's broken rules to errors; the base has none.</summary>
@@ -113,6 +133,7 @@ Public MustInherit Class UniqueBase
     Protected Overridable Sub AcceptChanges()
         _row.AcceptChanges()
         _initial = Nothing
+        OnPropertyChanged(NameOf(LastUpdate))
         OnPropertyChanged(NameOf(WasModified))
     End Sub
 
@@ -166,7 +187,7 @@ Public MustInherit Class UniqueBase
         Else
             _row.RejectChanges()
         End If
-        OnPropertyChanged(String.Empty)
+        RaiseValuesChanged()
     End Sub
 
     ''' <summary>Reads the row again; with keepChanges the values changed here are kept.</summary>
@@ -187,7 +208,7 @@ Public MustInherit Class UniqueBase
         End If
         _row = fresh
         LastRefreshed = Date.Now
-        OnPropertyChanged(String.Empty)
+        RaiseValuesChanged()
     End Sub
 
     ''' <summary>Removes the row from the store.</summary>

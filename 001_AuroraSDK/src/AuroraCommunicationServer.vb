@@ -441,9 +441,10 @@ Public Class AuroraCommunicationServer
 
         ' The exception is held until EndBaseClassOperation has run, then rethrown.
         Dim thrownException As Exception = Nothing
+        Dim newValue As CommunicationServer = Nothing
 
         Try
-            Dim newValue = ApplicationSettings.CommunicationServers.Create()
+            newValue = ApplicationSettings.CommunicationServers.Create()
             newValue.Name = name
             newValue.ListenPort = listenPort
             newValue.EncryptionLength = encryptionLength
@@ -451,6 +452,8 @@ Public Class AuroraCommunicationServer
             ApplicationSettings.CommunicationServers.Save()
         Catch ex As Exception
             thrownException = ex
+            ' The refused server leaves the shared list, so that it does not block later saves.
+            If newValue IsNot Nothing AndAlso newValue.IsNew Then ApplicationSettings.CommunicationServers.Remove(newValue)
         End Try
 
         If currentUser IsNot Nothing Then
@@ -487,6 +490,7 @@ Public Class AuroraCommunicationServer
         Try
             If Not CheckForErrors(thrownException) = True Then
                 Valvivio.ApplicationSettings.CommunicationServers.Save()
+                ClearWasModified()
             Else
                 Throw New ValidationException(
                     String.Format("Could not save the communication server.{0}Please correct the following" +

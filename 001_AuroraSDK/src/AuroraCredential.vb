@@ -348,9 +348,10 @@ Public Class AuroraCredential
     End Sub
 
     Friend Sub Synchronize()
-        ' The comparison is numeric, so "00042" matches 42 and raises no change. Integer.Parse
-        ' requires _pin to hold digits.
-        If Integer.Parse(Me._pin) <> Me._credential.PINNumber Then
+        ' The comparison is numeric, so "00042" matches 42 and raises no change. A refused PIN
+        ' that is not a number always differs.
+        Dim pin As Integer
+        If Not Integer.TryParse(Me._pin, pin) OrElse pin <> Me._credential.PINNumber Then
             Me._pin = Me._credential.PINNumber.ToString().PadLeft(5, "0"c)
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("PINNumber"))
         End If
@@ -691,6 +692,7 @@ Public Class AuroraCredential
         Else
             te = New Exception(Utils.GetResource("PersonNoLongerExists"))
         End If
+        If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
         If te IsNot Nothing Then Throw te
     End Sub
 

@@ -56,9 +56,10 @@ Public Class AuroraDoorControlUnit
         AuroraUser.CheckThreadUser()
         Dim currentUser = TryCast(System.Threading.Thread.CurrentPrincipal, AuroraUser)
         currentUser?.StartBaseClassOperation()
+        Dim acu As Valvivio.ACU = Nothing
         Try
             '1. Create the ACU and populate the properties
-            Dim acu As Valvivio.ACU = site.GetSite.Panels.Create(panelType)
+            acu = site.GetSite.Panels.Create(panelType)
 
             If name IsNot Nothing Then acu.Name = name
             acu.SerialNumber = serialNumber : acu.Password = password : acu.Status = status : acu.Communication.Type = communicationType
@@ -83,11 +84,13 @@ Public Class AuroraDoorControlUnit
                     If communicationReceiverIP IsNot Nothing Then acu.Communication.TargetCommsIPAddress = communicationReceiverIP
                     If communicationFailoverIP IsNot Nothing Then acu.Communication.FailoverCommsIPAddress = communicationFailoverIP
             End Select
-            'Save the current acu instance and return a new AuroraDoorControlUnit
+            'Save the current acu instance and return the site's AuroraDoorControlUnit of it
             acu.Save()
-            Return New AuroraDoorControlUnit(acu, site)
+            Return site.DoorControlUnits.First(Function(u) u.ID = acu.ID)
         Catch ex As Exception
-            ' Rethrows with the original stack. Finally ends the operation on both paths.
+            ' The refused ACU leaves the site's list. Rethrows with the original stack. Finally
+            ' ends the operation on both paths.
+            If acu IsNot Nothing Then site.GetSite.Panels.Remove(acu)
             Throw
         Finally
             currentUser?.EndBaseClassOperation()

@@ -773,7 +773,7 @@ Public Class AuroraPerson
             Try
                 fileCreds = Valvivio.MobileBLECredentialFile.DecryptMobileBLECredentialFile(mobileCredentialFile)
             Catch invalEx As IO.InvalidDataException
-                Throw New ArgumentException("Invalid mobile credential file: the file is not the correct format.", NameOf(mobileCredentialFile))
+                ex = New ArgumentException("Invalid mobile credential file: the file is not the correct format.", NameOf(mobileCredentialFile))
             Catch keyEx As Exception
                 ex = keyEx
             End Try
@@ -790,7 +790,7 @@ Public Class AuroraPerson
                         ex = keyEx
                     End Try
                 Else
-                    Throw New ArgumentException("You must have new mobile credentials available in your encrypted file.", NameOf(mobileCredentialFile))
+                    ex = New ArgumentException("You must have new mobile credentials available in your encrypted file.", NameOf(mobileCredentialFile))
                 End If
             End If
 
@@ -1061,8 +1061,10 @@ Public Class AuroraPerson
             user?.StartBaseClassOperation()
             Dim ex As Exception = Nothing
             Try
-                ' The inner object is rolled back first so each wrapper's Synchronize reads the
-                ' restored values.
+                ' Errors are cleared first: they described the rejected values, and a property with
+                ' an error would not take the restored value. The inner object is rolled back next
+                ' so each wrapper's Synchronize reads the restored values.
+                ClearErrors()
                 _person.RejectChanges()
                 If _credentials IsNot Nothing Then
                     For Each cred In _credentials
@@ -1084,9 +1086,6 @@ Public Class AuroraPerson
                 If _photos IsNot Nothing Then
                     _person.Photos.RejectChanges()
                 End If
-                ' Errors are cleared after the rollback so bindings re-read them against the
-                ' restored values.
-                ClearErrors()
                 _wasModified = False
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(WasModified)))
             Catch keyEx As Exception
@@ -1179,7 +1178,7 @@ Public Class AuroraPerson
         If String.IsNullOrEmpty(givenName) Then
             Throw New ArgumentException("You must supply a given name", NameOf(givenName))
         End If
-        If String.IsNullOrEmpty(givenName) Then
+        If String.IsNullOrEmpty(surname) Then
             Throw New ArgumentException("You must supply a surname", NameOf(surname))
         End If
         Dim newPerson As AuroraPerson = Nothing

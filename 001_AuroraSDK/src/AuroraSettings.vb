@@ -300,6 +300,7 @@ Public Class AuroraSettings
         ' starts False.
         _propertiesChanged = New List(Of String)
         _propertyErrors = New Dictionary(Of String, String)
+        AddHandler _appSettings.PropertyChanged, AddressOf ApplicationSettingPropertyChanged
     End Sub
 
     ''' <summary>
@@ -326,9 +327,11 @@ Public Class AuroraSettings
         ' messages per property.
         ApplyChanges()
 
-        ' If any property failed validation, all messages are thrown together and the
-        ' underlying Save is not called.
+        ' If any property failed validation, what was pushed is rejected again, all messages are
+        ' thrown together and the underlying Save is not called.
         If Not String.IsNullOrEmpty([Error]) Then
+            _appSettings.RejectChanges()
+            currentUser.EndBaseClassOperation()
             Throw New ValidationException([Error])
         End If
 
@@ -353,7 +356,9 @@ Public Class AuroraSettings
 
         Try
             ' Only the underlying object is reloaded here. The local fields change only
-            ' through ApplicationSettingPropertyChanged.
+            ' through ApplicationSettingPropertyChanged, which takes the reloaded values once
+            ' no local change is recorded.
+            If Not keepChanges Then _propertiesChanged.Clear()
             If _appSettings IsNot Nothing Then
                 _appSettings.Refresh(keepChanges)
             End If

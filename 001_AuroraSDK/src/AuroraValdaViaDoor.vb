@@ -439,8 +439,7 @@ Public Class AuroraValdaViaDoor
         Dim sendPropertyChanged As Boolean
 
         ' Base-door property names are mapped to this wrapper's names: ArmedStatus becomes Status,
-        ' ArmedStatusReason becomes StatusReason, and Status becomes AlarmStatus. LockDownStatus
-        ' changes are not mirrored here.
+        ' ArmedStatusReason becomes StatusReason, and Status becomes AlarmStatus.
         Select Case e.PropertyName
             Case "ArmedStatusReason"
                 If _armedStatusReason <> _valdaviaDoor.ArmedStatusReason Then
@@ -465,6 +464,12 @@ Public Class AuroraValdaViaDoor
                     _troubleStatus = _valdaviaDoor.TroubleStatus
 
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("TroubleStatus"))
+                End If
+            Case "LockDownStatus"
+                If _lockDownStatus <> _valdaviaDoor.LockDownStatus Then
+                    _lockDownStatus = _valdaviaDoor.LockDownStatus
+
+                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("LockDownStatus"))
                 End If
             Case Else
 

@@ -42,6 +42,12 @@ Partial Public Class AppSettings
         End Get
     End Property
 
+    Protected Overrides ReadOnly Property AnnouncesSetValues As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
     Public Property AutoGeneratePIN As Boolean
         Get
             Return GetValue(Of Boolean)("auto_generate_pin")

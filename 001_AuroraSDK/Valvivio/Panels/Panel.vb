@@ -393,6 +393,9 @@ Public Class PanelCommunication
 
     Friend Sub RaiseAll()
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(String.Empty))
+        For Each p In Me.GetType().GetProperties()
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(p.Name))
+        Next
     End Sub
 
     ''' <summary>The SDK's PanelCommunicationType number (Serial, Network, ReverseNetwork).</summary>

@@ -62,7 +62,7 @@ Public Class TransactionReport
 
     Public Property FromDate As Date
     Public Property ToDate As Date
-    ''' <summary>Only transactions whose time of day lies between FromDate's and ToDate's.</summary>
+    ''' <summary>Only transactions whose time of day lies between FromDate's and ToDate's (across midnight when FromDate's is later).</summary>
     Public Property SelectedTimeOnly As Boolean
     Public Property AllTransactions As Boolean = True
     Public Property AllPeople As Boolean = True
@@ -105,7 +105,8 @@ Public Class TransactionReport
             "coalesce(t.credential, '') AS ""Credential"", coalesce(t.person, '') AS ""Person"" FROM transaction_log t JOIN site s ON s.id = t.site_id " &
             "WHERE t.transaction_date BETWEEN @p0 AND @p1 AND t.site_id = ANY(@p2)")
         If SelectedTimeOnly Then
-            sql.Append(" AND t.transaction_date::time BETWEEN @p0::time AND @p1::time")
+            sql.Append(" AND CASE WHEN @p0::time <= @p1::time THEN t.transaction_date::time BETWEEN @p0::time AND @p1::time " &
+                       "ELSE t.transaction_date::time >= @p0::time OR t.transaction_date::time <= @p1::time END")
         End If
         If Not AllTransactions Then
             args.Add(TransactionFilters.Select(Function(f) f.TransactionType).ToArray())

@@ -353,7 +353,6 @@ Public Class TimeZone
         MyBase.AcceptChanges()
         _saved = CurrentPeriods()
         _periodsModified = False
-        OnPropertyChanged(NameOf(LastUpdate))
     End Sub
 
     ''' <summary>Writes the schedule inside the transaction of the site settings that hold it.</summary>
