@@ -200,4 +200,24 @@ Public Class SiteConfigurationTests
         Assert.Equal(schedule.ID, SiteOf(LoginAs(), siteId).ValdaViaGroupAccessLevels.Single().Schedule.ID)
     End Sub
 
+    <Fact>
+    Public Sub LevelsAreMadeForEachGroupAndRegisteredDeviceInOrderAndTheirSchedulesReadBack()
+        Dim siteId = SiteWithGroups(4)
+        Dim site = SiteOf(LoginAs(), siteId)
+        AuroraDoorControlUnit.CreateDoorControlUnit(site, Enums.PanelType.Door4, NewName("acu"), NewName("SN"), Enums.PanelCommunicationType.Network,
+                                                    AuroraCommunicationServer.CreateCommunicationServer(NewName("cs")), communicationIPAddress:="127.0.0.1")
+        site.CreateBank(3)
+        Dim schedule = SavedSchedule(site)
+        Assert.Equal((From g In {1, 2, 3, 4} From r In {1, 2, 3, 4} Select g & " Reader " & r), site.DoorGroupAccessLevels.Select(Function(l) l.Group.Number & " " & l.Reader.Name))
+        Assert.Equal((From g In {1, 2, 3, 4} From f In {1, 2, 3} Select g * 10 + f), site.ElevatorGroupAccessLevels.Select(Function(l) l.Group.Number * 10 + l.Floor.Number))
+        Assert.Equal(AuroraSchedule.NotApplicable.ID, site.DoorGroupAccessLevels(5).Schedule.ID)
+        site.DoorGroupAccessLevels(5).Schedule = schedule
+        site.ElevatorGroupAccessLevels(7).Schedule = schedule
+        site.SaveDoorGroupAccessLevels()
+        site.SaveElevatorGroupAccessLevels()
+        Dim again = SiteOf(LoginAs(), siteId)
+        Assert.Equal(schedule.ID, again.DoorGroupAccessLevels(5).Schedule.ID)
+        Assert.Equal(schedule.ID, again.ElevatorGroupAccessLevels(7).Schedule.ID)
+    End Sub
+
 End Class

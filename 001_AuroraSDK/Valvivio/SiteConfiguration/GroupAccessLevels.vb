@@ -88,8 +88,16 @@ Public MustInherit Class GroupAccessLevel
         Next
     End Sub
 
-    Protected Shared Function Rows(table As String, siteId As Guid) As IEnumerable(Of DataRow)
-        Return Db.Table("SELECT l.* FROM " & table & " l JOIN access_group g ON g.id = l.group_id WHERE l.site_id = @p0 ORDER BY g.number", siteId).Rows.Cast(Of DataRow)()
+    ''' <summary>
+    ''' The levels of a site, by group number and device. The missing levels of its active groups
+    ''' and devices (devices: id, parent name and number of each device of the site) are first
+    ''' made Not Applicable.
+    ''' </summary>
+    Protected Shared Function Rows(table As String, siteId As Guid, deviceColumn As String, devices As String) As IEnumerable(Of DataRow)
+        devices = "(" & devices & ") d (id, parent, number)"
+        Db.Execute("INSERT INTO " & table & " (id, site_id, group_id, " & deviceColumn & ", time_zone_id, last_update) SELECT gen_random_uuid(), @p0, g.id, d.id, @p1, clock_timestamp() FROM access_group g, " & devices &
+                   " WHERE g.site_id = @p0 AND g.active AND NOT EXISTS (SELECT 1 FROM " & table & " l WHERE l.group_id = g.id AND l." & deviceColumn & " = d.id)", siteId, Valvivio.TimeZone.NotApplicableID)
+        Return Db.Table("SELECT l.* FROM " & table & " l JOIN access_group g ON g.id = l.group_id LEFT JOIN " & devices & " ON d.id = l." & deviceColumn & " WHERE l.site_id = @p0 ORDER BY g.number, d.parent, d.number, l.id", siteId).Rows.Cast(Of DataRow)()
     End Function
 
 End Class
@@ -128,7 +136,7 @@ Public Class DoorGroupAccessLevel
     End Sub
 
     Friend Shared Function ForSite(site As Site) As EntityList(Of DoorGroupAccessLevel)
-        Return New EntityList(Of DoorGroupAccessLevel)(Function() From r In Rows("door_group_access_level", site.ID) Select New DoorGroupAccessLevel(site, r))
+        Return New EntityList(Of DoorGroupAccessLevel)(Function() From r In Rows("door_group_access_level", site.ID, "reader_id", "SELECT r.id, p.name, r.number FROM panel_device r JOIN panel p ON p.id = r.panel_id WHERE r.kind = 'reader' AND p.site_id = @p0") Select New DoorGroupAccessLevel(site, r))
     End Function
 
 End Class
@@ -168,7 +176,7 @@ Public Class ElevatorGroupAccessLevel
     End Sub
 
     Friend Shared Function ForSite(site As Site) As EntityList(Of ElevatorGroupAccessLevel)
-        Return New EntityList(Of ElevatorGroupAccessLevel)(Function() From r In Rows("elevator_group_access_level", site.ID) Select New ElevatorGroupAccessLevel(site, r))
+        Return New EntityList(Of ElevatorGroupAccessLevel)(Function() From r In Rows("elevator_group_access_level", site.ID, "floor_id", "SELECT f.id, b.name, f.number FROM floor f JOIN bank b ON b.id = f.bank_id WHERE b.site_id = @p0") Select New ElevatorGroupAccessLevel(site, r))
     End Function
 
 End Class
@@ -206,7 +214,7 @@ Public Class ValdaViaGroupAccessLevel
     End Sub
 
     Friend Shared Function ForSite(site As Site) As EntityList(Of ValdaViaGroupAccessLevel)
-        Return New EntityList(Of ValdaViaGroupAccessLevel)(Function() From r In Rows("valdavia_group_access_level", site.ID) Select New ValdaViaGroupAccessLevel(site, r))
+        Return New EntityList(Of ValdaViaGroupAccessLevel)(Function() From r In Rows("valdavia_group_access_level", site.ID, "valdavia_door_id", "SELECT v.id, dg.name, v.number FROM valdavia_door v JOIN door_group dg ON dg.id = v.door_group_id WHERE dg.site_id = @p0") Select New ValdaViaGroupAccessLevel(site, r))
     End Function
 
 End Class
