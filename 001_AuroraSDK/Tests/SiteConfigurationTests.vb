@@ -220,4 +220,16 @@ Public Class SiteConfigurationTests
         Assert.Equal(schedule.ID, again.ElevatorGroupAccessLevels(7).Schedule.ID)
     End Sub
 
+    <Fact>
+    Public Sub ElevatorLevelRefusesAValdaViaScheduleAndSaysWhy()
+        Dim siteId = SiteWithGroups(1)
+        Dim site = SiteOf(LoginAs(), siteId)
+        site.CreateBank(1)
+        Dim level = site.ElevatorGroupAccessLevels.Single()
+        level.Schedule = SavedSchedule(site, Enums.ScheduleTypes.ValdaViaSchedule)
+        Assert.True(level.HasErrors)
+        Assert.Contains("is not a Valvivio schedule", level("Schedule"))
+        Assert.Contains("is not a Valvivio schedule", Assert.Throws(Of ValidationException)(Sub() site.SaveElevatorGroupAccessLevels()).Message)
+    End Sub
+
 End Class

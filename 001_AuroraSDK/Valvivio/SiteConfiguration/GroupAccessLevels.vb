@@ -37,15 +37,18 @@ Public MustInherit Class GroupAccessLevel
         End Set
     End Property
 
-    ''' <summary>Adds the broken rules of the schedule: it must exist in the store and be of the right type.</summary>
+    ''' <summary>
+    ''' Adds the broken rules of the schedule: it must exist in the store and be of the right type.
+    ''' A schedule that exists is the instance of its error, under Schedule, as the SDK shows it.
+    ''' </summary>
     Protected Sub ValidateTimeZone(errors As List(Of ValvivioValidationError), ParamArray allowed As Enums.ScheduleTypes())
         Dim tz = TimeZone
         If tz Is Nothing OrElse tz.WasDeleted Then
             errors.Add(New ValvivioValidationError(Me, "The schedule of the group access level no longer exists.", NameOf(TimeZone)))
         ElseIf tz.IsNew Then
-            errors.Add(New ValvivioValidationError(Me, String.Format("The schedule '{0}' must be saved before it is given to a group access level.", tz.Name), NameOf(TimeZone)))
+            errors.Add(New ValvivioValidationError(tz, String.Format("The schedule '{0}' must be saved before it is given to a group access level.", tz.Name), "Schedule"))
         ElseIf Not allowed.Contains(tz.Type) AndAlso Not tz.Equals(Valvivio.TimeZone.NotApplicable) Then
-            errors.Add(New ValvivioValidationError(Me, String.Format("The schedule '{0}' is not a {1}.", tz.Name, If(allowed(0) = Enums.ScheduleTypes.ValdaViaSchedule, "ValdaVia schedule", "Valvivio schedule")), NameOf(TimeZone)))
+            errors.Add(New ValvivioValidationError(tz, String.Format("The schedule '{0}' is not a {1}.", tz.Name, If(allowed(0) = Enums.ScheduleTypes.ValdaViaSchedule, "ValdaVia schedule", "Valvivio schedule")), "Schedule"))
         End If
     End Sub
 
@@ -209,7 +212,7 @@ Public Class ValdaViaGroupAccessLevel
         If errors.Count > before OrElse TimeZone.Equals(Valvivio.TimeZone.NotApplicable) Then Return
         Dim door = ValdaViaDoor
         If door IsNot Nothing AndAlso door.Parent IsNot Nothing AndAlso Not door.Parent.Schedules.Any(Function(s) s.TimeZone.ID = TimeZone.ID) Then
-            errors.Add(New ValvivioValidationError(Me, String.Format("The schedule '{0}' does not belong to the door group '{1}' of the ValdaVia door '{2}'.", TimeZone.Name, door.Parent.Name, door.Name), NameOf(TimeZone)))
+            errors.Add(New ValvivioValidationError(TimeZone, String.Format("The schedule '{0}' does not belong to the door group '{1}' of the ValdaVia door '{2}'.", TimeZone.Name, door.Parent.Name, door.Name), "Schedule"))
         End If
     End Sub
 
