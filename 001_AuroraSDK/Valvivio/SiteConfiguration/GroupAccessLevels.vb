@@ -37,15 +37,18 @@ Public MustInherit Class GroupAccessLevel
         End Set
     End Property
 
-    ''' <summary>Adds the broken rules of the schedule: it must exist in the store and be of the right type.</summary>
+    ''' <summary>
+    ''' Adds the broken rules of the schedule: it must exist in the store and be of the right type.
+    ''' A schedule that exists is the instance of its error, under Schedule, as the SDK shows it.
+    ''' </summary>
     Protected Sub ValidateTimeZone(errors As List(Of ValvivioValidationError), ParamArray allowed As Enums.ScheduleTypes())
         Dim tz = TimeZone
         If tz Is Nothing OrElse tz.WasDeleted Then
             errors.Add(New ValvivioValidationError(Me, "The schedule of the group access level no longer exists.", NameOf(TimeZone)))
         ElseIf tz.IsNew Then
-            errors.Add(New ValvivioValidationError(Me, String.Format("The schedule '{0}' must be saved before it is given to a group access level.", tz.Name), NameOf(TimeZone)))
+            errors.Add(New ValvivioValidationError(tz, String.Format("The schedule '{0}' must be saved before it is given to a group access level.", tz.Name), "Schedule"))
         ElseIf Not allowed.Contains(tz.Type) AndAlso Not tz.Equals(Valvivio.TimeZone.NotApplicable) Then
-            errors.Add(New ValvivioValidationError(Me, String.Format("The schedule '{0}' is not a {1}.", tz.Name, If(allowed(0) = Enums.ScheduleTypes.ValdaViaSchedule, "ValdaVia schedule", "Valvivio schedule")), NameOf(TimeZone)))
+            errors.Add(New ValvivioValidationError(tz, String.Format("The schedule '{0}' is not a {1}.", tz.Name, If(allowed(0) = Enums.ScheduleTypes.ValdaViaSchedule, "ValdaVia schedule", "Valvivio schedule")), "Schedule"))
         End If
     End Sub
 
@@ -88,8 +91,16 @@ Public MustInherit Class GroupAccessLevel
         Next
     End Sub
 
-    Protected Shared Function Rows(table As String, siteId As Guid) As IEnumerable(Of DataRow)
-        Return Db.Table("SELECT l.* FROM " & table & " l JOIN access_group g ON g.id = l.group_id WHERE l.site_id = @p0 ORDER BY g.number", siteId).Rows.Cast(Of DataRow)()
+    ''' <summary>
+    ''' The levels of a site, by group number and device. The missing levels of its active groups
+    ''' and devices (devices: id, parent name and number of each device of the site) are first
+    ''' made Not Applicable.
+    ''' </summary>
+    Protected Shared Function Rows(table As String, siteId As Guid, deviceColumn As String, devices As String) As IEnumerable(Of DataRow)
+        devices = "(" & devices & ") d (id, parent, number)"
+        Db.Execute("INSERT INTO " & table & " (id, site_id, group_id, " & deviceColumn & ", time_zone_id, last_update) SELECT gen_random_uuid(), @p0, g.id, d.id, @p1, clock_timestamp() FROM access_group g, " & devices &
+                   " WHERE g.site_id = @p0 AND g.active AND NOT EXISTS (SELECT 1 FROM " & table & " l WHERE l.group_id = g.id AND l." & deviceColumn & " = d.id)", siteId, Valvivio.TimeZone.NotApplicableID)
+        Return Db.Table("SELECT l.* FROM " & table & " l JOIN access_group g ON g.id = l.group_id LEFT JOIN " & devices & " ON d.id = l." & deviceColumn & " WHERE l.site_id = @p0 ORDER BY g.number, d.parent, d.number, l.id", siteId).Rows.Cast(Of DataRow)()
     End Function
 
 End Class
@@ -128,7 +139,7 @@ Public Class DoorGroupAccessLevel
     End Sub
 
     Friend Shared Function ForSite(site As Site) As EntityList(Of DoorGroupAccessLevel)
-        Return New EntityList(Of DoorGroupAccessLevel)(Function() From r In Rows("door_group_access_level", site.ID) Select New DoorGroupAccessLevel(site, r))
+        Return New EntityList(Of DoorGroupAccessLevel)(Function() From r In Rows("door_group_access_level", site.ID, "reader_id", "SELECT r.id, p.name, r.number FROM panel_device r JOIN panel p ON p.id = r.panel_id WHERE r.kind = 'reader' AND p.site_id = @p0") Select New DoorGroupAccessLevel(site, r))
     End Function
 
 End Class
@@ -168,7 +179,7 @@ Public Class ElevatorGroupAccessLevel
     End Sub
 
     Friend Shared Function ForSite(site As Site) As EntityList(Of ElevatorGroupAccessLevel)
-        Return New EntityList(Of ElevatorGroupAccessLevel)(Function() From r In Rows("elevator_group_access_level", site.ID) Select New ElevatorGroupAccessLevel(site, r))
+        Return New EntityList(Of ElevatorGroupAccessLevel)(Function() From r In Rows("elevator_group_access_level", site.ID, "floor_id", "SELECT f.id, b.name, f.number FROM floor f JOIN bank b ON b.id = f.bank_id WHERE b.site_id = @p0") Select New ElevatorGroupAccessLevel(site, r))
     End Function
 
 End Class
@@ -201,12 +212,12 @@ Public Class ValdaViaGroupAccessLevel
         If errors.Count > before OrElse TimeZone.Equals(Valvivio.TimeZone.NotApplicable) Then Return
         Dim door = ValdaViaDoor
         If door IsNot Nothing AndAlso door.Parent IsNot Nothing AndAlso Not door.Parent.Schedules.Any(Function(s) s.TimeZone.ID = TimeZone.ID) Then
-            errors.Add(New ValvivioValidationError(Me, String.Format("The schedule '{0}' does not belong to the door group '{1}' of the ValdaVia door '{2}'.", TimeZone.Name, door.Parent.Name, door.Name), NameOf(TimeZone)))
+            errors.Add(New ValvivioValidationError(TimeZone, String.Format("The schedule '{0}' does not belong to the door group '{1}' of the ValdaVia door '{2}'.", TimeZone.Name, door.Parent.Name, door.Name), "Schedule"))
         End If
     End Sub
 
     Friend Shared Function ForSite(site As Site) As EntityList(Of ValdaViaGroupAccessLevel)
-        Return New EntityList(Of ValdaViaGroupAccessLevel)(Function() From r In Rows("valdavia_group_access_level", site.ID) Select New ValdaViaGroupAccessLevel(site, r))
+        Return New EntityList(Of ValdaViaGroupAccessLevel)(Function() From r In Rows("valdavia_group_access_level", site.ID, "valdavia_door_id", "SELECT v.id, dg.name, v.number FROM valdavia_door v JOIN door_group dg ON dg.id = v.door_group_id WHERE dg.site_id = @p0") Select New ValdaViaGroupAccessLevel(site, r))
     End Function
 
 End Class
