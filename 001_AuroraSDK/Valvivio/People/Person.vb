@@ -333,23 +333,14 @@ Partial Public Class Person
         _commonFields?.RejectChanges()
         _visits?.RejectChanges()
         RejectCredentials()
-        OnValuesChanged()
-    End Sub
-
-    ''' <summary>Tells listeners, name by name, that every value may have changed.</summary>
-    Private Sub OnValuesChanged()
-        For Each propertyName In {NameOf(GivenName), NameOf(MiddleName), NameOf(Surname), NameOf(Name), NameOf(Type), NameOf(Email), NameOf(Comment),
-                                  NameOf(IsActive), NameOf(Accessibility), NameOf(CustomUniqueIdentifier), NameOf(SID), NameOf(ADlink), NameOf(SecurityLevel),
-                                  NameOf(IsDeleted), NameOf(DefaultPhoto), NameOf(IsNew), NameOf(LastUpdate), NameOf(LastRefreshed), NameOf(WasModified)}
-            OnPropertyChanged(propertyName)
-        Next
+        RaiseValuesChanged()
     End Sub
 
     Public Overrides Sub Refresh(keepChanges As Boolean)
         MyBase.Refresh(keepChanges)
         If IsNew Then Return
         _type = Nothing
-        OnValuesChanged()
+        RaiseValuesChanged()
         If _enrolledSites IsNot Nothing Then
             _enrolledSites.Refresh(keepChanges)
             OnPropertyChanged(NameOf(EnrolledSites))
@@ -367,7 +358,7 @@ Partial Public Class Person
                 Throw New ValvivioConcurrencyException("The person was deleted by another user.")
             End If
             MyBase.Refresh(False)
-            OnValuesChanged()
+            RaiseValuesChanged()
         Else
             WasDeleted = True
         End If
