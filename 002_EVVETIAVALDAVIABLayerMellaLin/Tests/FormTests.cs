@@ -97,6 +97,8 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin.Tests
             Set("comboBoxRFStatecmd0029", 1);
 
             Assert.Equal("0029" + "001A" + "0102" + "A1B2C3000000" + "00015180" + "05" + "01" + "01" + "00000007" + "00000000" + "0003" + "01", Serialize());
+            Set("comboBoxListOfMessages", 7);
+            Assert.Equal("00000007", Serialize().Substring(38, 8));
         }
 
         [Fact]

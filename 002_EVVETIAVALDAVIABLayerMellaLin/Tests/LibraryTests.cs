@@ -165,6 +165,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin.Tests
         {
             ValdaViaException e = new ValdaViaException("door offline");
             Assert.Equal("door offline", e.Message);
+            Assert.Equal("door offline", ((Exception)e).Message);
         }
     }
 

@@ -1,5 +1,7 @@
 using System;
+using System.IO;
 using System.Linq;
+using System.Text;
 using Xunit;
 
 namespace EVVETIA.VALDAVIA.BLayer.MellaLin.Tests
@@ -30,6 +32,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin.Tests
                 byte[] bytes = MURemoteSerialization.SerializeBytes(typeof(CLoginInfo), Login());
                 Assert.Equal(!compression, bytes[0] == (byte)'<');
                 string text = MURemoteSerialization.Serialize(typeof(CLoginInfo), Login());
+                if (compression)
+                {
+                    // XML longer than the writer's buffer: the stream's buffer then has room to spare
+                    CLoginInfo longer = Login();
+                    longer.OperatorName = new string('a', 3000);
+                    string packed = MURemoteSerialization.Serialize(typeof(CLoginInfo), longer);
+                    byte[] xml = null;
+                    new StreamZipCompress.StreamCompress().Inflate(new MemoryStream(Encoding.GetEncoding("iso-8859-1").GetBytes(packed)), ref xml, TimeSpan.MaxValue);
+                    Assert.EndsWith("</CLoginInfo>", Encoding.ASCII.GetString(xml), StringComparison.Ordinal);
+                }
                 foreach (object o in new[] { MURemoteSerialization.Deserialize(typeof(CLoginInfo), bytes),
                                              MURemoteSerialization.Deserialize(typeof(CLoginInfo), text) })
                 {
@@ -64,8 +76,10 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin.Tests
         [Fact]
         public void StripsTimeZoneOffsets()
         {
-            string xml = "<a>2007-07-10T00:00:00-04:00</a><b>2007-07-10T01:02:03.1234567+02:00</b><c>2007-07-10T00:00:00Z</c>";
-            Assert.Equal("<a>2007-07-10T00:00:00</a><b>2007-07-10T01:02:03.123</b><c>2007-07-10T00:00:00Z</c>",
+            string xml = "<a>2007-07-10T00:00:00-04:00</a><b>2007-07-10T01:02:03.1234567+02:00</b><c>2007-07-10T00:00:00Z</c>" +
+                "<d>2007-07-10T01:02:03.1-05:00</d><e>2007-07-10T01:02:03.12+01:00</e>";
+            Assert.Equal("<a>2007-07-10T00:00:00</a><b>2007-07-10T01:02:03.123</b><c>2007-07-10T00:00:00Z</c>" +
+                "<d>2007-07-10T01:02:03.1</d><e>2007-07-10T01:02:03.12</e>",
                 MURemoteSerialization.ConvertWithoutDateTimeTZ(xml));
         }
     }

@@ -94,7 +94,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
                 if (bUsingCompression)
                 {
                     StreamZipCompress.StreamCompress compress = new StreamZipCompress.StreamCompress();
-                    MemoryStream CompressedMemStream = compress.Deflate(memStream.GetBuffer());
+                    MemoryStream CompressedMemStream = compress.Deflate(memStream.ToArray());
                     // null bytes are causing problems even with Base 64 encoding of URL-unsafe chars, so a one-char-per-byte encoding (Latin-1) is used instead
                     MsgToSend = System.Text.Encoding.GetEncoding("iso-8859-1").GetString(CompressedMemStream.GetBuffer(), 0, (int)CompressedMemStream.Length);
                 }
@@ -238,7 +238,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 
             //strip off the offset after the datetime
             if (resultString.Length > 25)
-                returnString = resultString.Substring(0, 23);
+                returnString = resultString.Substring(0, Math.Min(23, resultString.Length - 6));
             else if (resultString.Length > 19)
                 returnString = resultString.Substring(0, 19);
 

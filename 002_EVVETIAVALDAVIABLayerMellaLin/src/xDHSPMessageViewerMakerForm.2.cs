@@ -405,6 +405,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 								GatewayRouterIdentification.DeviceType = eDeviceTypes.Unknown;
 								break;
 						}
+						GatewayRouterIdentification.DeviceID = Convert.ToUInt32(textBoxMessageDeviceID.Text);
 						GatewayRouterIdentification.TransactionID = Convert.ToUInt32(textBoxTransactionIDcmd0020.Text);
 						int DataSizecmd0020;
 						Byte[] Data_Pre_Parsed_cmd0020;
