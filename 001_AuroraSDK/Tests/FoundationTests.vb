@@ -46,6 +46,10 @@ Public Class FoundationTests
         Db.Execute("DELETE FROM user_site WHERE user_id = @p0 AND site_id = @p1", userId, a)
         user.RefreshUserSites()
         Assert.Equal({b, c}.OrderBy(Function(g) g), user.Sites.Select(Function(s) s.ID).OrderBy(Function(g) g))
+        Dim all = LoginAs(name, "pw")
+        Assert.Empty(all.CurrentSites)
+        all.RemoveCurrentSite(all.Sites.First(Function(s) s.ID = b))
+        Assert.Equal({c}, all.CurrentSites.Select(Function(s) s.ID))
         Assert.Contains(LoginAs().Sites, Function(s) s.ID = a)
     End Sub
 
@@ -54,9 +58,13 @@ Public Class FoundationTests
         LoginAs()
         Dim settings = AuroraSettings.GetApplicationSettings()
         Dim minutes = (settings.AutoLogoutTime + 1) Mod 100
+        Dim told = -1
+        AddHandler settings.PropertyChanged, Sub(s, e) If e.PropertyName = "AutoLogoutTime" Then told = settings.AutoLogoutTime
         settings.AutoLogoutTime = minutes
+        Assert.Equal(minutes, told)
         settings.Save()
         Assert.Equal(minutes, CInt(Db.Scalar("SELECT auto_logout_time FROM app_settings")))
+        Assert.False(settings.WasModified)
         Dim name = NewName("other")
         CreateUser(name, "pw", {})
         LoginAs(name, "pw")
@@ -68,6 +76,15 @@ Public Class FoundationTests
         Assert.Throws(Of ValidationException)(Sub() rejected.Save())
         Assert.IsType(Of AuroraUser)(Thread.CurrentPrincipal)
         Assert.Equal(attempts, AuroraSettings.GetApplicationSettings().AllowedLoginAttempts)
+        rejected.Dispose()
+        Assert.ThrowsAny(Of Exception)(Sub() rejected.Save())
+        Assert.IsType(Of AuroraUser)(Thread.CurrentPrincipal)
+        Thread.CurrentPrincipal = ValvivioPrincipal.Login(name, "pw")
+        Dim plain = AuroraSettings.GetApplicationSettings()
+        plain.AllowedLoginAttempts = attempts + 2
+        plain.Save()
+        plain.Refresh(False)
+        Assert.Equal(attempts + 2, CInt(Db.Scalar("SELECT allowed_login_attempts FROM app_settings")))
     End Sub
 
     <Fact>
@@ -100,6 +117,14 @@ Public Class FoundationTests
         server.Refresh()
         Assert.Equal(4003, server.ListenPort)
         Assert.Equal(4003, earlier.Single(Function(s) s.ID = server.ID).ListenPort)
+        Db.Execute("UPDATE communication_server SET udp_remote_port = 5001, udp_local_port = 5002 WHERE id = @p0", server.ID)
+        server.Refresh()
+        Assert.Equal(5001, server.UDPRemotePort)
+        Assert.Equal(5002, server.UDPLocalPort)
+        Db.Execute("UPDATE communication_server SET udp_remote_port = NULL, udp_local_port = NULL WHERE id = @p0", server.ID)
+        server.Refresh()
+        Assert.Null(server.UDPRemotePort)
+        Assert.Null(server.UDPLocalPort)
     End Sub
 
     <Fact>
@@ -118,6 +143,29 @@ Public Class FoundationTests
         server.Delete()
         Assert.Null(Db.Scalar("SELECT name FROM communication_server WHERE id = @p0", id))
         Assert.DoesNotContain(AuroraCommunicationServer.GetCommunicationServers(), Function(s) s.ID = id)
+    End Sub
+
+    <Fact>
+    Public Sub RegisteredDealerContactRefusesLockedEditsAndTakesTheStoredValuesOnRefresh()
+        LoginAs()
+        Dim contact = CType(GetType(AuroraDealerContact).GetConstructor(BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, Type.EmptyTypes, Nothing).Invoke(Nothing), AuroraDealerContact)
+        Dim stored = NewName("dealer")
+        Db.Execute("UPDATE application_contact SET is_registered = true, name = @p0 WHERE contact_type = 1", stored)
+        Try
+            contact.Refresh()
+            Assert.True(contact.IsRegistered)
+            Assert.Throws(Of InvalidOperationException)(Sub() contact.Name = NewName("edit"))
+            Assert.Equal(stored, contact.Name)
+            Assert.False(contact.WasModified)
+            Dim renamed = NewName("dealer"), site = NewName("web")
+            Db.Execute("UPDATE application_contact SET name = @p0, web_site = @p1 WHERE contact_type = 1", renamed, site)
+            contact.Refresh(True)
+            Assert.Equal(renamed, contact.Name)
+            Assert.Equal(site, contact.WebSite)
+        Finally
+            Db.Execute("UPDATE application_contact SET is_registered = false WHERE contact_type = 1")
+            contact.Refresh()
+        End Try
     End Sub
 
     <Fact>

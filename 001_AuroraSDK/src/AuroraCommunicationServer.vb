@@ -649,7 +649,7 @@ Public Class AuroraCommunicationServer
             End If
         End If
 
-        If _udpRemotePort <> _communicationServer.UDPRemotePort Then
+        If Not Nullable.Equals(_udpRemotePort, _communicationServer.UDPRemotePort) Then
             _udpRemotePort = _communicationServer.UDPRemotePort
 
             If Not _propertyErrors.ContainsKey(NameOf(UDPRemotePort)) Then
@@ -665,7 +665,7 @@ Public Class AuroraCommunicationServer
             End If
         End If
 
-        If _udpLocalPort <> _communicationServer.UDPLocalPort Then
+        If Not Nullable.Equals(_udpLocalPort, _communicationServer.UDPLocalPort) Then
             _udpLocalPort = _communicationServer.UDPLocalPort
 
             If Not _propertyErrors.ContainsKey(NameOf(UDPLocalPort)) Then
@@ -794,11 +794,11 @@ Public Class AuroraCommunicationServer
                 End If
             Case NameOf(UDPRemotePort)
                 If Not _wasModified AndAlso Not _
-                      _udpRemotePort = _communicationServer.UDPRemotePort Then
+                      Nullable.Equals(_udpRemotePort, _communicationServer.UDPRemotePort) Then
 
                     _udpRemotePort = _communicationServer.UDPRemotePort
                     propertyHasChanged = True
-                ElseIf Not _udpRemotePort = _communicationServer.UDPRemotePort Then
+                ElseIf Not Nullable.Equals(_udpRemotePort, _communicationServer.UDPRemotePort) Then
                     Me.UDPRemotePort = _udpRemotePort
                 End If
             Case NameOf(UDPLocalHost)
@@ -812,11 +812,11 @@ Public Class AuroraCommunicationServer
                 End If
             Case NameOf(UDPLocalPort)
                 If Not _wasModified AndAlso Not _
-                      _udpLocalPort = _communicationServer.UDPLocalPort Then
+                      Nullable.Equals(_udpLocalPort, _communicationServer.UDPLocalPort) Then
 
                     _udpLocalPort = _communicationServer.UDPLocalPort
                     propertyHasChanged = True
-                ElseIf Not _udpLocalPort = _communicationServer.UDPLocalPort Then
+                ElseIf Not Nullable.Equals(_udpLocalPort, _communicationServer.UDPLocalPort) Then
                     Me.UDPLocalPort = _udpLocalPort
                 End If
         End Select

@@ -75,14 +75,15 @@ Public MustInherit Class AuroraContact
 			' as an edit. Nothing and an empty string compare as different, so replacing one
 			' with the other also counts as an edit and raises events.
 			If String.Compare(_name, Value) <> 0 Then
-				_name = Value
-				ClearError("Name")
-				AddPropertyChange("Name")
-				' Name through Country are locked for a registered dealer. The customer
-				' contact and the contact-person fields have no such check.
+				' Name through Country are locked for a registered dealer, so the value is
+				' refused before it is stored. The customer contact and the contact-person
+				' fields have no such check.
 				If _isDealer AndAlso IsRegistered Then
 					Throw New InvalidOperationException("You can only apply contact changes for new registrations.")
 				End If
+				_name = Value
+				ClearError("Name")
+				AddPropertyChange("Name")
 			End If
 		End Set
 	End Property
@@ -99,12 +100,12 @@ Public MustInherit Class AuroraContact
 		End Get
 		Set(ByVal Value As String)
 			If String.Compare(_address, Value) <> 0 Then
-				_address = Value
-				ClearError("Address")
-				AddPropertyChange("Address")
 				If _isDealer AndAlso IsRegistered Then
 					Throw New InvalidOperationException("You can only apply contact changes for new registrations.")
 				End If
+				_address = Value
+				ClearError("Address")
+				AddPropertyChange("Address")
 			End If
 		End Set
 	End Property
@@ -120,12 +121,12 @@ Public MustInherit Class AuroraContact
 		End Get
 		Set(ByVal Value As String)
 			If String.Compare(_city, Value) <> 0 Then
-				_city = Value
-				ClearError("City")
-				AddPropertyChange("City")
 				If _isDealer AndAlso IsRegistered Then
 					Throw New InvalidOperationException("You can only apply contact changes for new registrations.")
 				End If
+				_city = Value
+				ClearError("City")
+				AddPropertyChange("City")
 			End If
 		End Set
 	End Property
@@ -141,12 +142,12 @@ Public MustInherit Class AuroraContact
 		End Get
 		Set(ByVal Value As String)
 			If String.Compare(_province, Value) <> 0 Then
-				_province = Value
-				ClearError("Province")
-				AddPropertyChange("Province")
 				If _isDealer AndAlso IsRegistered Then
 					Throw New InvalidOperationException("You can only apply contact changes for new registrations.")
 				End If
+				_province = Value
+				ClearError("Province")
+				AddPropertyChange("Province")
 			End If
 		End Set
 	End Property
@@ -162,12 +163,12 @@ Public MustInherit Class AuroraContact
 		End Get
 		Set(ByVal Value As String)
 			If String.Compare(_postalCode, Value) <> 0 Then
-				_postalCode = Value
-				ClearError("PostalCode")
-				AddPropertyChange("PostalCode")
 				If _isDealer AndAlso IsRegistered Then
 					Throw New InvalidOperationException("You can only apply contact changes for new registrations.")
 				End If
+				_postalCode = Value
+				ClearError("PostalCode")
+				AddPropertyChange("PostalCode")
 			End If
 		End Set
 	End Property
@@ -183,12 +184,12 @@ Public MustInherit Class AuroraContact
 		End Get
 		Set(ByVal Value As String)
 			If String.Compare(_country, Value) <> 0 Then
-				_country = Value
-				ClearError("Country")
-				AddPropertyChange("Country")
 				If _isDealer AndAlso IsRegistered Then
 					Throw New InvalidOperationException("You can only apply contact changes for new registrations.")
 				End If
+				_country = Value
+				ClearError("Country")
+				AddPropertyChange("Country")
 			End If
 		End Set
 	End Property
@@ -400,6 +401,10 @@ Public MustInherit Class AuroraContact
 	Protected Sub RefreshContactInfo(ByVal kContact As Valvivio.ApplicationContact)
 		'-- Only refresh properties that have not changed.
 		If _id.Equals(kContact.ID) Then
+			Dim originalRegStatus As Boolean = _isRegistered
+			' Cleared so the dealer lock in the setters does not throw while the stored values
+			' are taken, as in SetFromContactInfo. It is restored before the comparison below.
+			_isRegistered = False
 			If Not _propertiesChanged.Contains("Name") Then
 				Name = kContact.Name
 				' The setter has just recorded the refreshed value as an edit. Removing it
@@ -462,6 +467,7 @@ Public MustInherit Class AuroraContact
 					_propertiesChanged.Remove("WebSite")
 				End If
 			End If
+			_isRegistered = originalRegStatus
 			If _isRegistered <> kContact.IsRegistered Then
 				_isRegistered = kContact.IsRegistered
 				RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("IsRegistered"))

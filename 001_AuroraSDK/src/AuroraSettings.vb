@@ -49,7 +49,7 @@ Public Class AuroraSettings
     ''' <summary>
     ''' A name is recorded only once, so WasModified reflects distinct properties.
     ''' PropertyChanged is raised for the property and for WasModified on every call, including
-    ''' repeats.
+    ''' repeats. Callers assign the field first, so listeners read the new value.
     ''' </summary>
     Private Sub AddPropertyChange(propertyName As String)
         If Not _propertiesChanged.Contains(propertyName) Then
@@ -71,8 +71,8 @@ Public Class AuroraSettings
             ' While Kaba mode is on, sets are silently dropped and no change is recorded.
             ' EnableKabaIntegratedMode forces this value to True.
             If Not _kabaIntegratedMode Then
-                AddPropertyChange("AutoGeneratePIN")
                 _autoGeneratePIN = Value
+                AddPropertyChange("AutoGeneratePIN")
             End If
         End Set
     End Property
@@ -86,8 +86,8 @@ Public Class AuroraSettings
             Return _passwordExpiration
         End Get
         Set
-            AddPropertyChange("PasswordExpiration")
             _passwordExpiration = Value
+            AddPropertyChange("PasswordExpiration")
         End Set
     End Property
 
@@ -107,8 +107,8 @@ Public Class AuroraSettings
     ''' </summary>
     Public Sub EnableComplexPasswords()
         ' Only enabling is offered. This class provides no way to turn complex passwords off.
-        AddPropertyChange("ComplexPasswordsEnabled")
         _complexPasswordsEnabled = True
+        AddPropertyChange("ComplexPasswordsEnabled")
     End Sub
 
     ''' <summary>
@@ -121,8 +121,8 @@ Public Class AuroraSettings
             Return _allowedLoginAttempts
         End Get
         Set
-            AddPropertyChange("AllowedLoginAttempts")
             _allowedLoginAttempts = Value
+            AddPropertyChange("AllowedLoginAttempts")
         End Set
     End Property
 
@@ -135,8 +135,8 @@ Public Class AuroraSettings
             Return _autoClearDays
         End Get
         Set
-            AddPropertyChange("AutoAlarmClearDays")
             _autoClearDays = Value
+            AddPropertyChange("AutoAlarmClearDays")
         End Set
     End Property
 
@@ -149,11 +149,11 @@ Public Class AuroraSettings
             Return _autoClearAll
         End Get
         Set
-            AddPropertyChange("AutoClearAllAlarms")
             Try
                 _autoClearAll = Value
             Catch ex As Exception
             End Try
+            AddPropertyChange("AutoClearAllAlarms")
 
         End Set
     End Property
@@ -179,14 +179,14 @@ Public Class AuroraSettings
         ' Kaba mode is set first, then AutoGeneratePIN and the expiry action are forced. The
         ' fields are written directly because the public setters ignore writes once Kaba mode
         ' is on.
-        AddPropertyChange("KabaIntegratedMode")
         _kabaIntegratedMode = True
+        AddPropertyChange("KabaIntegratedMode")
 
-        AddPropertyChange("AutoGeneratePIN")
         _autoGeneratePIN = True
+        AddPropertyChange("AutoGeneratePIN")
 
-        AddPropertyChange("CredentialExpiryAction")
         _autoDeleteOnExpiry = Enums.AutoDeleteOnExpiryType.ToMasterUsers
+        AddPropertyChange("CredentialExpiryAction")
 
     End Sub
 
@@ -199,8 +199,8 @@ Public Class AuroraSettings
             Return _largeCardMode
         End Get
         Set
-            AddPropertyChange("KeyscanCredentialsExtendedFormat")
             _largeCardMode = Value
+            AddPropertyChange("KeyscanCredentialsExtendedFormat")
         End Set
     End Property
 
@@ -220,11 +220,11 @@ Public Class AuroraSettings
             ' While Kaba mode is on, sets are silently dropped and no change is recorded.
             ' EnableKabaIntegratedMode forces ToMasterUsers.
             If Not _kabaIntegratedMode Then
-                AddPropertyChange("CredentialExpiryAction")
                 Try
                     _autoDeleteOnExpiry = Value
                 Catch ex As Exception
                 End Try
+                AddPropertyChange("CredentialExpiryAction")
 
             End If
         End Set
@@ -239,11 +239,11 @@ Public Class AuroraSettings
             Return _autoLogoutTime
         End Get
         Set
-            AddPropertyChange("AutoLogoutTime")
             Try
                 _autoLogoutTime = Value
             Catch ex As Exception
             End Try
+            AddPropertyChange("AutoLogoutTime")
 
         End Set
     End Property
@@ -261,11 +261,11 @@ Public Class AuroraSettings
             ' ExtendedPIN cannot be turned off there.
             If (Not _kabaIntegratedMode) OrElse
                 (Value = True AndAlso _kabaIntegratedMode = True) Then
-                AddPropertyChange("ExtendedPIN")
                 Try
                     _extendedPIN = Value
                 Catch ex As Exception
                 End Try
+                AddPropertyChange("ExtendedPIN")
 
             End If
         End Set
@@ -323,22 +323,25 @@ Public Class AuroraSettings
             currentUser.StartBaseClassOperation()
         End If
 
-        ' Pushes every differing local value to the underlying object and collects validation
-        ' messages per property.
-        ApplyChanges()
-
-        ' If any property failed validation, what was pushed is rejected again, all messages are
-        ' thrown together and the underlying Save is not called.
-        If Not String.IsNullOrEmpty([Error]) Then
-            _appSettings.RejectChanges()
-            currentUser.EndBaseClassOperation()
-            Throw New ValidationException([Error])
-        End If
-
         Try
+            ' Pushes every differing local value to the underlying object and collects validation
+            ' messages per property.
+            ApplyChanges()
+
+            ' If any property failed validation, what was pushed is rejected again, all messages are
+            ' thrown together and the underlying Save is not called.
+            If Not String.IsNullOrEmpty([Error]) Then
+                _appSettings.RejectChanges()
+                Throw New ValidationException([Error])
+            End If
+
             _appSettings.Save()
+            ' What was saved is no longer a pending change.
+            _propertiesChanged.Clear()
         Finally
-            currentUser.EndBaseClassOperation()
+            If currentUser IsNot Nothing Then
+                currentUser.EndBaseClassOperation()
+            End If
         End Try
     End Sub
 
@@ -363,7 +366,9 @@ Public Class AuroraSettings
                 _appSettings.Refresh(keepChanges)
             End If
         Finally
-            currentUser.EndBaseClassOperation()
+            If currentUser IsNot Nothing Then
+                currentUser.EndBaseClassOperation()
+            End If
         End Try
     End Sub
 
@@ -391,6 +396,16 @@ Public Class AuroraSettings
         'IMPORTANT: The order of these commands matters, for example setting
         'the ExtendedPINFormat true must happen BEFORE setting AutoGeneratePin, 
         'otherwise you'll run into 'invalid operation exceptions'
+
+        Try
+            If ExtendedPIN <> _appSettings.ExtendedPin Then
+                _appSettings.ExtendedPin = ExtendedPIN
+            End If
+        Catch ex As ValvivioValidationException
+            SetError("ExtendedPin", ex.Message)
+        Catch ex As ValidationException
+            SetError("ExtendedPin", ex.Message)
+        End Try
 
         Try
             If AutoGeneratePIN <> _appSettings.AutoGeneratePIN Then
@@ -491,16 +506,6 @@ Public Class AuroraSettings
             SetError("AutoLogoutTime", ex.Message)
         Catch ex As ValidationException
             SetError("AutoLogoutTime", ex.Message)
-        End Try
-
-        Try
-            If ExtendedPIN <> _appSettings.ExtendedPin Then
-                _appSettings.ExtendedPin = ExtendedPIN
-            End If
-        Catch ex As ValvivioValidationException
-            SetError("ExtendedPin", ex.Message)
-        Catch ex As ValidationException
-            SetError("ExtendedPin", ex.Message)
         End Try
 
     End Sub

@@ -19,15 +19,18 @@ Public Class AuroraUser
 
     ''' <summary>
     ''' This lookup is shared by every thread and holds one AuroraUser per ValvivioPrincipal.ID.
-    ''' Dispose removes the entry.
+    ''' Dispose removes the entry. It is made, read and changed under _userLookupLock.
     ''' </summary>
     Private Shared _keyAurUsers As Dictionary(Of Guid, AuroraUser)    
+    Private Shared ReadOnly _userLookupLock As New Object
     Protected Friend Shared ReadOnly Property USER_LOOKUP As Dictionary(Of Guid, AuroraUser)
         Get
-            If _keyAurUsers Is Nothing Then
-                _keyAurUsers = New Dictionary(Of Guid, AuroraUser)
-            End If
-            Return _keyAurUsers
+            SyncLock _userLookupLock
+                If _keyAurUsers Is Nothing Then
+                    _keyAurUsers = New Dictionary(Of Guid, AuroraUser)
+                End If
+                Return _keyAurUsers
+            End SyncLock
         End Get
     End Property
 
@@ -166,6 +169,14 @@ Public Class AuroraUser
             Dim ex As Exception = Nothing
             System.Threading.Thread.CurrentPrincipal = _valvivioPrincipal
             Try
+                ' An empty list means every site is selected, so the other sites are listed
+                ' before this one leaves, as the principal keeps them selected.
+                If Me.CurrentSites.Count = 0 AndAlso Me.Sites.Contains(site) AndAlso
+                    (Me._valvivioPrincipal.Sites.Count = Me._valvivioPrincipal.EnrolledSites.Count) Then
+                    For Each aSite As AuroraSite In Me.Sites
+                        If Not aSite.Equals(site) Then Me.CurrentSites.Add(aSite)
+                    Next
+                End If
                 If Me.CurrentSites.Contains(site) Then
                     Me.CurrentSites.Remove(site)
                 End If
@@ -379,20 +390,22 @@ Public Class AuroraUser
 
             ' A live cached user is reused as it is, so the principal Login just returned is not
             ' wrapped. A disposed entry is replaced with a new wrapper.
-            If Not USER_LOOKUP.ContainsKey(id) Then
-                user = New AuroraUser(CType(valvivioPrincipal, ValvivioPrincipal))
-                USER_LOOKUP.Add(id, user)
-            Else
-                If USER_LOOKUP.ContainsKey(id) AndAlso Not USER_LOOKUP(id).disposedValue Then
-                    user = USER_LOOKUP(id)
-                Else
-                    If USER_LOOKUP.ContainsKey(id) Then
-                        USER_LOOKUP.Remove(id)
-                    End If
+            SyncLock _userLookupLock
+                If Not USER_LOOKUP.ContainsKey(id) Then
                     user = New AuroraUser(CType(valvivioPrincipal, ValvivioPrincipal))
                     USER_LOOKUP.Add(id, user)
+                Else
+                    If USER_LOOKUP.ContainsKey(id) AndAlso Not USER_LOOKUP(id).disposedValue Then
+                        user = USER_LOOKUP(id)
+                    Else
+                        If USER_LOOKUP.ContainsKey(id) Then
+                            USER_LOOKUP.Remove(id)
+                        End If
+                        user = New AuroraUser(CType(valvivioPrincipal, ValvivioPrincipal))
+                        USER_LOOKUP.Add(id, user)
+                    End If
                 End If
-            End If
+            End SyncLock
 
             System.Threading.Thread.CurrentPrincipal = user
             Return True
@@ -447,7 +460,9 @@ Public Class AuroraUser
             If aValvivioUser IsNot Nothing Then
                 ' The Dictionary indexer throws KeyNotFoundException if this principal's ID has no
                 ' entry in USER_LOOKUP.
-                aUser = USER_LOOKUP(aValvivioUser.ID)
+                SyncLock _userLookupLock
+                    aUser = USER_LOOKUP(aValvivioUser.ID)
+                End SyncLock
             End If
         End If
         Return aUser
@@ -483,9 +498,11 @@ Public Class AuroraUser
                 If Me._valvivioPrincipal IsNot Nothing Then
                     ' The lookup entry is removed before the principal is disposed and cleared,
                     ' because its ID is read from the principal.
-                    If _keyAurUsers IsNot Nothing Then
-                        _keyAurUsers.Remove(Me._valvivioPrincipal.ID)
-                    End If
+                    SyncLock _userLookupLock
+                        If _keyAurUsers IsNot Nothing Then
+                            _keyAurUsers.Remove(Me._valvivioPrincipal.ID)
+                        End If
+                    End SyncLock
                     ' Stopping the heartbeat and unhooking the event means ConnectionNoLongerValid
                     ' cannot call Dispose again once this runs.
                     Me._valvivioPrincipal.SoftwareConnection.StopHeartBeat()
