@@ -80,10 +80,13 @@ Public Class PeopleTests
         Assert.Equal("Ann", p.GivenName)
         Assert.False(p.WasModified)
         Dim other = Find(surname).Single()
+        Assert.True(Object.Equals(p, other))
+        Assert.Single({p, other}.Distinct())
         other.Comment = "second"
         other.Save()
         p.Refresh()
         Assert.Equal("second", p.Comment)
+        Assert.NotNull(p.LastRefreshed)
 
         LoginAs(userName, "pw")
         Dim seen = Find(surname).Single()
@@ -219,6 +222,10 @@ Public Class PeopleTests
         Dim user = LoginAs()
         Dim site = UserSite(user, siteID)
         Dim common = AuroraOptionalField.GetCommonOptionalFields().Single(Function(f) f.ID = commonID)
+        ' Another wrapper of the same field is equal through Object and hashes alike.
+        Dim commonAgain = AuroraOptionalField.GetCommonOptionalFields().Single(Function(f) f.ID = commonID)
+        Assert.True(Object.Equals(common, commonAgain))
+        Assert.Single({common, commonAgain}.Distinct())
         Dim siteField = site.OptionalFields.Single()
         Dim p = SavedPerson(NewName("Fields"))
         p.AddPersonOptionalField(common)
@@ -228,6 +235,11 @@ Public Class PeopleTests
         value.Value = "42"
         p.Save()
         Assert.Equal(42, AuroraPerson.GetPersonOptionalFieldInformationDirect(p.ID, New List(Of AuroraOptionalField) From {common}, Nothing)(common))
+        ' So is another person wrapper's value of the same field, also when passed as Object.
+        Dim valueAgain = Find(p.Surname).Single().CommonOptionalFields.Single()
+        Assert.True(value.Equals(CObj(valueAgain)))
+        Assert.True(Object.Equals(value, valueAgain))
+        Assert.Single({value, valueAgain}.Distinct())
         AuroraPerson.UpdatePersonOptionalFieldDirect(p.ID, common, "7")
         p.AddPersonToSite(site)
         p.Save()

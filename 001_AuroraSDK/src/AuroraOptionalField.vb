@@ -155,7 +155,7 @@ Public Class AuroraOptionalField
 
 #Region " IEquatable "
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
 
         ' Nothing compares as not equal.
         If other Is Nothing Then
@@ -170,6 +170,10 @@ Public Class AuroraOptionalField
 
         End If
 
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 
     Public Overloads Function Equals(other As AuroraOptionalField) As Boolean Implements IEquatable(Of AuroraOptionalField).Equals

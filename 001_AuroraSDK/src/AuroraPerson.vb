@@ -1325,8 +1325,9 @@ Public Class AuroraPerson
             Dim areUserSitesValid = True
             For Each site In sites
                 ' An empty CurrentSites list allows any site; otherwise every listed site must be
-                ' among them.
-                If user.CurrentSites.Count > 0 AndAlso Not user.CurrentSites.Contains(site) Then
+                ' among them. With no AuroraUser, every site must be among the principal's Sites.
+                If (user IsNot Nothing AndAlso user.CurrentSites.Count > 0 AndAlso Not user.CurrentSites.Contains(site)) OrElse
+                    (user Is Nothing AndAlso Not CType(Thread.CurrentPrincipal, Valvivio.ValvivioPrincipal).Sites.Contains(site.GetSite)) Then
                     areUserSitesValid = False
                     Exit For
                 End If
@@ -1840,7 +1841,7 @@ Public Class AuroraPerson
                     End If
                 End If
             Case NameOf(Valvivio.Person.LastRefreshed)
-                If _lastRefreshed <> _person.LastRefreshed Then
+                If Not Nullable.Equals(_lastRefreshed, _person.LastRefreshed) Then
                     hasChanged = True
                     _lastRefreshed = _person.LastRefreshed
                 End If
@@ -2038,7 +2039,7 @@ Public Class AuroraPerson
         Return Me.ID.Equals(other)
     End Function
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then
             Return MyBase.Equals(other)
         End If
@@ -2049,6 +2050,10 @@ Public Class AuroraPerson
 
         ' other.ID is read late-bound, and the boxed Guids are compared by value.
         Return Object.Equals(Me.ID, other.ID)
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 
     ''' <summary>
@@ -2125,9 +2130,14 @@ Public Class AuroraPerson
             user?.StartBaseClassOperation()
             Dim ex As Exception = Nothing
             ' This is not a pure read. Validation may add errors and raise PropertyChanged, and an
-            ' exception from validation is rethrown after the principal is restored.
-            Dim hasErr As Boolean = CheckForErrors(ex)
-            user?.EndBaseClassOperation(principal)
+            ' exception from validation leaves CheckForErrors itself; the Finally restores the
+            ' principal before it propagates.
+            Dim hasErr As Boolean
+            Try
+                hasErr = CheckForErrors(ex)
+            Finally
+                user?.EndBaseClassOperation(principal)
+            End Try
             If ex IsNot Nothing Then
                 Throw ex
             End If

@@ -157,7 +157,7 @@ Public Class AuroraPersonOptionalField
 
     End Sub
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then
             Return MyBase.Equals(other)
         End If
@@ -166,8 +166,14 @@ Public Class AuroraPersonOptionalField
         If Not (TypeOf (other) Is AuroraPersonOptionalField OrElse TypeOf (other) Is Valvivio.PersonOptionalField) Then
             Return False
         End If
-        ' Object.Equals compares the boxed Guids by value, not by reference.
-        Return Object.Equals(ID, other.ID)
+        ' Object.Equals compares the boxed Guids by value, not by reference. A wrapper's ID is
+        ' private, which late binding cannot reach, so it is read through the class.
+        Return Object.Equals(ID, If(TypeOf other Is AuroraPersonOptionalField, CType(other, AuroraPersonOptionalField).ID, other.ID))
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        ' _id holds the record's ID from the start and stays readable after Dispose.
+        Return _id.GetHashCode()
     End Function
 
     Public Overloads Function Equals(other As AuroraPersonOptionalField) As Boolean Implements IEquatable(Of AuroraPersonOptionalField).Equals
@@ -211,12 +217,16 @@ Public Class AuroraPersonOptionalField
             Dim user = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
             If user IsNot Nothing Then user.StartBaseClassOperation()
             Dim ex As Exception = Nothing
-            CheckForErrors(ex)
-            If user IsNot Nothing Then user.EndBaseClassOperation()
+            Dim hasErr As Boolean
+            Try
+                hasErr = CheckForErrors(ex)
+            Finally
+                If user IsNot Nothing Then user.EndBaseClassOperation()
+            End Try
             If ex IsNot Nothing Then Throw ex
-            ' Includes setter errors still recorded as well as validation failures added by
-            ' CheckForErrors.
-            Return _propertyErrors.Count > 0
+            ' Includes setter errors still recorded as well as every validation failure found by
+            ' CheckForErrors, also one whose property name this class does not have.
+            Return hasErr
         End Get
     End Property
 
