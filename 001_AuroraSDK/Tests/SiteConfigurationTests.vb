@@ -97,6 +97,35 @@ Public Class SiteConfigurationTests
         Assert.Equal(1, again.Schedule.DefaultHolidayOffTimes.Single().HolidayNumber)
         Assert.Equal(7, AuroraSchedule.AllDay.WeeklyTimePeriods.Count)
 
+        ' Equal periods keep a wrapper each, when added and when later changes of the zone arrive.
+        again.Schedule.CreateTimePeriod(DayOfWeek.Monday, 8, 0, 17, 30)
+        again.Schedule.CreateHolidayTimePeriod(2, 9, 0, 12, 0)
+        Assert.Equal({8, 22, 8}, again.Schedule.WeeklyTimePeriods.Select(Function(p) p.StartHour))
+        Assert.Equal(2, again.Schedule.Holiday2TimePeriods.Count)
+        read.SaveSchedules()
+        Dim third = SiteOf(LoginAs(), siteId).Schedules.Single()
+        Dim weekly = third.Schedule.WeeklyTimePeriods
+        Dim holiday = third.Schedule.Holiday2TimePeriods
+        third.Schedule.CreateTimePeriod(DayOfWeek.Monday, 8, 0, 12, 0)
+        third.Schedule.CreateHolidayTimePeriod(2, 9, 0, 10, 0)
+        Assert.Equal({17, 6, 17, 12}, weekly.Select(Function(p) p.EndHour))
+        Assert.Equal({12, 12, 10}, holiday.Select(Function(p) p.EndHour))
+        ' A shared start does not make two periods equal.
+        Assert.False(weekly(0).Equals(weekly(3)))
+        Assert.False(holiday(0).Equals(holiday(2)))
+        Assert.True(third.Schedule.DefaultOffTimes.Single().Equals(CObj(again.Schedule.DefaultOffTimes.Single())))
+        Assert.True(third.Schedule.DefaultHolidayOffTimes.Single().Equals(CObj(again.Schedule.DefaultHolidayOffTimes.Single())))
+        weekly(2).EndHour = 18
+        Assert.Equal({17, 6, 18, 12}, weekly.Select(Function(p) p.EndHour))
+        ' Undo gives the wrappers the zone's new periods, whose changes then reach bound views.
+        third.Undo()
+        Assert.Equal({17, 6, 17}, weekly.Select(Function(p) p.EndHour))
+        Assert.Equal({12, 12}, holiday.Select(Function(p) p.EndHour))
+        Dim changed As New List(Of String)
+        AddHandler holiday(1).PropertyChanged, Sub(sender, e) changed.Add(e.PropertyName)
+        holiday(1).EndHour = 11
+        Assert.Contains("EndHour", changed)
+
         read.DeleteSchedule(again)
         Assert.Empty(read.Schedules)
         Assert.Equal(0L, CLng(Db.Scalar("SELECT count(*) FROM time_zone WHERE id = @p0", schedule.ID)))
@@ -112,6 +141,11 @@ Public Class SiteConfigurationTests
         Assert.Throws(Of ValidationException)(Sub() site.SaveSchedules())
         site.Schedules(0).Undo()
         Assert.Equal(17, schedule.WeeklyTimePeriods(0).EndHour)
+        ' The undone period's wrapper holds the zone's new period, and its edits reach bound views.
+        Dim changed As New List(Of String)
+        AddHandler schedule.WeeklyTimePeriods(0).PropertyChanged, Sub(sender, e) changed.Add(e.PropertyName)
+        schedule.WeeklyTimePeriods(0).EndHour = 16
+        Assert.Contains("EndHour", changed)
 
         schedule.GlobalMessage = True
         Dim other = SiteOf(LoginAs(), siteId)
@@ -153,6 +187,14 @@ Public Class SiteConfigurationTests
         level.Schedule = schedule
         site.SaveDoorGroupAccessLevels()
         Assert.Equal(schedule.ID, SiteOf(LoginAs(), siteId).DoorGroupAccessLevels.Single().Schedule.ID)
+
+        ' A schedule that another user deleted meanwhile cannot be stored, and the save says so.
+        Dim gone = SavedSchedule(site)
+        level.Schedule = gone
+        Dim other = SiteOf(LoginAs(), siteId)
+        other.DeleteSchedule(other.Schedules.Single(Function(s) s.Schedule.ID = gone.ID))
+        Assert.Throws(Of Valvivio.ValvivioDatabaseException)(Sub() site.SaveDoorGroupAccessLevels())
+        Assert.Equal(schedule.ID, SiteOf(LoginAs(), siteId).DoorGroupAccessLevels.Single().Schedule.ID)
     End Sub
 
     <Fact>
@@ -165,6 +207,13 @@ Public Class SiteConfigurationTests
         Assert.Throws(Of ValidationException)(Sub() site.SaveDoorGroupAccessLevels())
         site.UndoChangesToDoorGroupAccessLevels()
         Assert.Equal(AuroraSchedule.NotApplicable.ID, level.Schedule.ID)
+
+        ' A disposed site no longer follows the layer's list of levels.
+        Dim layerSite = CType(GetType(AuroraSite).GetField("_site", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(site), Valvivio.Site)
+        site.Dispose()
+        Db.Execute("DELETE FROM door_group_access_level WHERE site_id = @p0", siteId)
+        layerSite.DoorGroupAccessLevels.Refresh(False)
+        Assert.Empty(layerSite.DoorGroupAccessLevels)
     End Sub
 
     <Fact>
@@ -180,6 +229,13 @@ Public Class SiteConfigurationTests
         Assert.Equal(floorId, level.Floor.ID)
         level.Schedule = schedule
         site.SaveElevatorGroupAccessLevels()
+        Assert.Equal(schedule.ID, SiteOf(LoginAs(), siteId).ElevatorGroupAccessLevels.Single().Schedule.ID)
+
+        Dim gone = SavedSchedule(site)
+        level.Schedule = gone
+        Dim other = SiteOf(LoginAs(), siteId)
+        other.DeleteSchedule(other.Schedules.Single(Function(s) s.Schedule.ID = gone.ID))
+        Assert.Throws(Of Valvivio.ValvivioDatabaseException)(Sub() site.SaveElevatorGroupAccessLevels())
         Assert.Equal(schedule.ID, SiteOf(LoginAs(), siteId).ElevatorGroupAccessLevels.Single().Schedule.ID)
     End Sub
 
@@ -204,8 +260,8 @@ Public Class SiteConfigurationTests
     Public Sub LevelsAreMadeForEachGroupAndRegisteredDeviceInOrderAndTheirSchedulesReadBack()
         Dim siteId = SiteWithGroups(4)
         Dim site = SiteOf(LoginAs(), siteId)
-        AuroraDoorControlUnit.CreateDoorControlUnit(site, Enums.PanelType.Door4, NewName("acu"), NewName("SN"), Enums.PanelCommunicationType.Network,
-                                                    AuroraCommunicationServer.CreateCommunicationServer(NewName("cs")), communicationIPAddress:="127.0.0.1")
+        Dim acu = AuroraDoorControlUnit.CreateDoorControlUnit(site, Enums.PanelType.Door4, NewName("acu"), NewName("SN"), Enums.PanelCommunicationType.Network,
+                                                              AuroraCommunicationServer.CreateCommunicationServer(NewName("cs")), communicationIPAddress:="127.0.0.1")
         site.CreateBank(3)
         Dim schedule = SavedSchedule(site)
         Assert.Equal((From g In {1, 2, 3, 4} From r In {1, 2, 3, 4} Select g & " Reader " & r), site.DoorGroupAccessLevels.Select(Function(l) l.Group.Number & " " & l.Reader.Name))
@@ -218,6 +274,9 @@ Public Class SiteConfigurationTests
         Dim again = SiteOf(LoginAs(), siteId)
         Assert.Equal(schedule.ID, again.DoorGroupAccessLevels(5).Schedule.ID)
         Assert.Equal(schedule.ID, again.ElevatorGroupAccessLevels(7).Schedule.ID)
+        ' The unit's state of the schedule compares through Equals(Object) as through the typed one.
+        Dim status = acu.SchedulesStatus.Single()
+        Assert.True(status.Equals(CObj(status)))
     End Sub
 
     <Fact>

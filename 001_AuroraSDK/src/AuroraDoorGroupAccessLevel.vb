@@ -270,10 +270,14 @@ Public Class AuroraDoorGroupAccessLevel
                 currentUser.StartBaseClassOperation()
             End If
             Dim caughtEx As Exception = Nothing
-            Dim result As Boolean = CheckForErrors(caughtEx)
-            If currentUser IsNot Nothing Then
-                currentUser.EndBaseClassOperation()
-            End If
+            Dim result As Boolean
+            Try
+                result = CheckForErrors(caughtEx)
+            Finally
+                If currentUser IsNot Nothing Then
+                    currentUser.EndBaseClassOperation()
+                End If
+            End Try
             If caughtEx IsNot Nothing Then
                 Throw caughtEx
             End If

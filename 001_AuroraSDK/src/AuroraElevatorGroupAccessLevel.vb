@@ -297,10 +297,14 @@ Public Class AuroraElevatorGroupAccessLevel
                 user.StartBaseClassOperation()
             End If
             Dim ex As Exception = Nothing
-            Dim result As Boolean = CheckForErrors(ex)
-            If user IsNot Nothing Then
-                user.EndBaseClassOperation()
-            End If
+            Dim result As Boolean
+            Try
+                result = CheckForErrors(ex)
+            Finally
+                If user IsNot Nothing Then
+                    user.EndBaseClassOperation()
+                End If
+            End Try
             If ex IsNot Nothing Then
                 Throw ex
             End If

@@ -157,11 +157,12 @@ Public Class AuroraHolidayTimePeriod
     End Sub
 
     ''' <summary>
-    ''' Swaps in a new period and raises PropertyChanged only for the parts that differ, so
-    ''' bound controls refresh just the fields that moved.
+    ''' Swaps in a new period, moving the handler onto it, and raises PropertyChanged only for
+    ''' the parts that differ, so bound controls refresh just the fields that moved.
     ''' </summary>
     Friend Sub SetTimePeriod(ByVal tp As Valvivio.TimePeriod)
         Dim oldTp As Valvivio.TimePeriod = _timePeriod
+        RemoveHandler oldTp.PropertyChanged, AddressOf Me.TimePeriodPropertyChanged
         Me._timePeriod = tp
         If oldTp.StartTime.Hours <> Me._timePeriod.StartTime.Hours Then
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("StartHour"))
@@ -198,6 +199,7 @@ Public Class AuroraHolidayTimePeriod
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("EndDay"))
             End If
         End If
+        AddHandler Me._timePeriod.PropertyChanged, AddressOf Me.TimePeriodPropertyChanged
     End Sub
 
     Friend Function GetTimePeriod() As Valvivio.TimePeriod
@@ -239,8 +241,8 @@ Public Class AuroraHolidayTimePeriod
 #Region "Implements IEquatable(Of AuroraHolidayTimePeriod)"
 
     ''' <summary>
-    ''' Two holidays are equal when their numbers match and either the start or the end time
-    ''' matches. Both times need not match. A null other gives False.
+    ''' Two holidays are equal when their numbers match and both the start and the end time
+    ''' match. A null other gives False.
     ''' </summary>
     Public Overloads Function Equals(ByVal other As AuroraHolidayTimePeriod) As Boolean _
     Implements IEquatable(Of AuroraHolidayTimePeriod).Equals
@@ -248,7 +250,7 @@ Public Class AuroraHolidayTimePeriod
             Return MyBase.Equals(other)
         Else
             Return Me.HolidayNumber = other.HolidayNumber AndAlso _
-                            ((Me.StartTime = other.StartTime) Or _
+                            ((Me.StartTime = other.StartTime) AndAlso _
                             (Me.EndTime = other.EndTime))
         End If
     End Function
@@ -267,13 +269,13 @@ Public Class AuroraHolidayTimePeriod
             Return False
         ElseIf TypeOf other Is AuroraHolidayTimePeriod Then
             Return (Me.HolidayNumber = CType(other, AuroraHolidayTimePeriod).HolidayNumber AndAlso _
-            (Me.StartTime = CType(other, AuroraHolidayTimePeriod).StartTime Or _
+            (Me.StartTime = CType(other, AuroraHolidayTimePeriod).StartTime AndAlso _
             Me.EndTime = CType(other, AuroraHolidayTimePeriod).EndTime))
         Else
             ' Against a raw TimePeriod, its Day is compared with the zero-based holiday index,
             ' so holiday 3 matches a period whose Day is 2.
             Return (Me.HolidayNumber - 1) = CType(other, Valvivio.TimePeriod).Day AndAlso _
-            (Me.StartTime = CType(other, Valvivio.TimePeriod).StartTime Or _
+            (Me.StartTime = CType(other, Valvivio.TimePeriod).StartTime AndAlso _
             Me.EndTime = CType(other, Valvivio.TimePeriod).EndTime)
         End If
 

@@ -953,7 +953,7 @@ Public Class AuroraSchedule
                 'Update TimePeriods as necessary
                 For Each tp As TimePeriod In _timeZone.TimeZoneTimePeriods
                     Dim t As TimePeriod = tp 'Local variable for query to persist
-                    If _weeklyTimePeriods.FirstOrDefault(Function(tza) tza.Equals(t)) Is Nothing Then
+                    If _weeklyTimePeriods.FirstOrDefault(Function(tza) tza.GetTimePeriod() Is t OrElse (tza.Equals(t) AndAlso Not _timeZone.TimeZoneTimePeriods.Contains(tza.GetTimePeriod()))) Is Nothing Then
                         ' A zone period with no wrapper reuses the first unmatched wrapper through
                         ' SetTimePeriod instead of adding one, so an edited period keeps its
                         ' wrapper. Example: wrappers A,B and zone A,C give B retargeted to C,
@@ -965,15 +965,18 @@ Public Class AuroraSchedule
                             _weeklyTimePeriods.Add(New AuroraWeekdayTimePeriod(t, Me))
                         End If
                     Else
-                        ' Every wrapper matching this period is pointed at the zone's own
-                        ' instance, so wrappers always hold the object the zone currently stores.
-                        For Each match As AuroraWeekdayTimePeriod In _weeklyTimePeriods.Where(Function(tza) tza.Equals(t)).Select(Function(times) times)
+                        ' The wrapper that holds this period, or else the first equal wrapper
+                        ' still holding a period the zone no longer stores, is pointed at the
+                        ' zone's own instance, so each period of the zone has a wrapper of its own,
+                        ' also when the zone holds equal periods.
+                        For Each match As AuroraWeekdayTimePeriod In _weeklyTimePeriods.Where(Function(tza) tza.GetTimePeriod() Is t OrElse (tza.Equals(t) AndAlso Not _timeZone.TimeZoneTimePeriods.Contains(tza.GetTimePeriod()))).Select(Function(times) times)
                             match.SetTimePeriod(tp)
+                            Exit For
                         Next
                     End If
                 Next
                 ' Wrappers that Equals matches more than once are queued as well, so the last pass
-                ' can drop the extras.
+                ' can drop those of them that the zone no longer holds.
                 For Each tza As AuroraWeekdayTimePeriod In _weeklyTimePeriods
                     Dim tzaTp As AuroraWeekdayTimePeriod = tza 'Local variable so query below persists
                     If _weeklyTimePeriods.Where(Function(tp) tp.Equals(tzaTp)).Select(Function(tp) tp).Count > 1 Then
@@ -983,12 +986,12 @@ Public Class AuroraSchedule
                         toAdd.Add(tzaTp)
                     End If
                 Next
-                ' All removals happen here, after the enumerations above have finished. Wrappers
-                ' left unused in toAdd are dropped only if an equal wrapper is still in the
-                ' collection.
+                ' All removals happen here, after the enumerations above have finished. A queued
+                ' wrapper is dropped only if the period it holds is no longer in the zone, so equal
+                ' periods that the zone still holds keep their wrappers.
                 For Each intv As AuroraWeekdayTimePeriod In toAdd
                     Dim t As AuroraWeekdayTimePeriod = intv 'Local variable so query below persists
-                    If _weeklyTimePeriods.FirstOrDefault(Function(x) x.Equals(t)) IsNot Nothing Then
+                    If Not _timeZone.TimeZoneTimePeriods.Contains(t.GetTimePeriod()) Then
                         _weeklyTimePeriods.Remove(intv)
                     End If
                 Next
@@ -1016,7 +1019,7 @@ Public Class AuroraSchedule
                 For listIndex As Integer = 0 To _timeZone.HolidayTimePeriods.Count - 1
                     For Each tp As TimePeriod In _timeZone.HolidayTimePeriods(listIndex)
                         Dim t As TimePeriod = tp 'Local variable for query to persist
-                        If _holidayTimePeriods(listIndex).FirstOrDefault(Function(tza) tza.Equals(t)) Is Nothing Then
+                        If _holidayTimePeriods(listIndex).FirstOrDefault(Function(tza) tza.GetTimePeriod() Is t OrElse (tza.Equals(t) AndAlso Not _timeZone.HolidayTimePeriods.Any(Function(l) l.Contains(tza.GetTimePeriod())))) Is Nothing Then
                             If toAdd(listIndex).Count > 0 Then
                                 toAdd(listIndex)(0).SetTimePeriod(t)
                                 toAdd(listIndex).RemoveAt(0)
@@ -1024,8 +1027,10 @@ Public Class AuroraSchedule
                                 _holidayTimePeriods(listIndex).Add(New AuroraHolidayTimePeriod(tp, Me, listIndex))
                             End If
                         Else
-                            For Each match As AuroraHolidayTimePeriod In _holidayTimePeriods(listIndex).Where(Function(tza) tza.Equals(t)).Select(Function(times) times)
+                            ' As for the weekly periods: one wrapper for each period of the set.
+                            For Each match As AuroraHolidayTimePeriod In _holidayTimePeriods(listIndex).Where(Function(tza) tza.GetTimePeriod() Is t OrElse (tza.Equals(t) AndAlso Not _timeZone.HolidayTimePeriods.Any(Function(l) l.Contains(tza.GetTimePeriod())))).Select(Function(times) times)
                                 match.SetTimePeriod(tp)
+                                Exit For
                             Next
                         End If
                     Next
@@ -1044,7 +1049,7 @@ Public Class AuroraSchedule
                 For listIndex As Integer = 0 To _timeZone.HolidayTimePeriods.Count - 1
                     For Each intv As AuroraHolidayTimePeriod In toAdd(listIndex)
                         Dim t As AuroraHolidayTimePeriod = intv 'Local variable so query below persists
-                        If _holidayTimePeriods(listIndex).FirstOrDefault(Function(x) x.Equals(t)) IsNot Nothing Then
+                        If Not _timeZone.HolidayTimePeriods(listIndex).Contains(t.GetTimePeriod()) Then
                             _holidayTimePeriods(listIndex).Remove(intv)
                         End If
                     Next
@@ -1213,10 +1218,14 @@ Public Class AuroraSchedule
             End If
             Dim exIn As Exception = Nothing
             ' Validation runs before the count, so errors the zone reports are merged in first.
-            CheckForErrors(exIn)
-            If tempUser IsNot Nothing Then
-                tempUser.EndBaseClassOperation()
-            End If
+            ' When it throws, Finally still ends the base class operation.
+            Try
+                CheckForErrors(exIn)
+            Finally
+                If tempUser IsNot Nothing Then
+                    tempUser.EndBaseClassOperation()
+                End If
+            End Try
             If exIn IsNot Nothing Then
                 Throw exIn
             End If

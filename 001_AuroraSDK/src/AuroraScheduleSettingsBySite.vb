@@ -268,8 +268,11 @@ Public Class AuroraScheduleSettingsBySite
             Dim cu As AuroraUser = TryCast(System.Threading.Thread.CurrentPrincipal, AuroraUser)
             If cu IsNot Nothing Then cu.StartBaseClassOperation()
             Dim exToThrow As Exception = Nothing
-            CheckForErrors(exToThrow)
-            If cu IsNot Nothing Then cu.EndBaseClassOperation()
+            Try
+                CheckForErrors(exToThrow)
+            Finally
+                If cu IsNot Nothing Then cu.EndBaseClassOperation()
+            End Try
             If exToThrow IsNot Nothing Then Throw exToThrow
             Return _propertyErrors.Count > 0
         End Get

@@ -207,7 +207,7 @@ Public Class AuroraScheduleStatus
         If TypeOf other Is AuroraScheduleStatus Then
 
             If _panel Is Nothing OrElse CType(other, AuroraScheduleStatus)._panel Is Nothing OrElse _scheduleSettingsBySite Is Nothing OrElse CType(other, AuroraScheduleStatus)._scheduleSettingsBySite Is Nothing Then Return False
-            Return _panel.Equals(other._panel) AndAlso _scheduleSettingsBySite.Equals(CType(other, AuroraScheduleStatus)._scheduleSettingsBySite)
+            Return _panel.Equals(CType(other, AuroraScheduleStatus)._panel) AndAlso _scheduleSettingsBySite.Equals(CType(other, AuroraScheduleStatus)._scheduleSettingsBySite)
         Else
             If _panel IsNot Nothing AndAlso CType(other, Valvivio.TimeZoneStatus).Parent IsNot Nothing AndAlso _scheduleSettingsBySite IsNot Nothing AndAlso CType(other, Valvivio.TimeZoneStatus).TimeZoneSetting IsNot Nothing Then
                 Return _panel.Equals(CType(other, Valvivio.TimeZoneStatus).Parent) AndAlso _scheduleSettingsBySite.Equals(CType(other, Valvivio.TimeZoneStatus).TimeZoneSetting)

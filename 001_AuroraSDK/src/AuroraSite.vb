@@ -755,6 +755,7 @@ Public Class AuroraSite
                         ' the other user's.
                         Throw New Valvivio.ValvivioConcurrencyException(String.Format("Could not save the group access levels. Another user has made modifications to some or all of the door group access levels that you have also modified. Please refresh the door group access levels and indicate if you want to keep your changes or take the other user's changes."))
                     Catch keValvivioDatabaseException As Valvivio.ValvivioDatabaseException
+                        Throw
                     End Try
                 Else
                     ' Example message: "Could not save the group access levels. ", a newline,
@@ -821,6 +822,7 @@ Public Class AuroraSite
                         ' refresh the elevator levels.
                         Throw New Valvivio.ValvivioConcurrencyException(String.Format("Could not save the group access levels. Another user has made modifications to some or all of the elevator group access levels that you have also modified. Please refresh the elevator group access levels and indicate if you want to keep your changes or take the other user's changes."))
                     Catch keValvivioDatabaseException As Valvivio.ValvivioDatabaseException
+                        Throw
                     End Try
                 Else
                     Throw New ValidationException(String.Format("Could not save the group access levels. {0}Please correct the following validation errors and try again: {0}{1}", Environment.NewLine, sb))
@@ -1583,6 +1585,10 @@ Public Class AuroraSite
                     AuroraDoorGroupAccessLevel.GCCollect()
                     _doorGroupAccessLevels.Clear()
                     _doorGroupAccessLevels = Nothing
+
+                    If _site IsNot Nothing Then
+                        RemoveHandler _site.DoorGroupAccessLevels.CollectionChanged, AddressOf DoorGroupAccessLevelsCollectionChangedHandler
+                    End If
                 End If
 
                 If _elevatorGroupAccessLevels IsNot Nothing Then
@@ -1592,6 +1598,10 @@ Public Class AuroraSite
                     AuroraElevatorGroupAccessLevel.GCCollect()
                     _elevatorGroupAccessLevels.Clear()
                     _elevatorGroupAccessLevels = Nothing
+
+                    If _site IsNot Nothing Then
+                        RemoveHandler _site.ElevatorGroupAccessLevels.CollectionChanged, AddressOf ElevatorGroupAccessLevelsCollectionChangedHandler
+                    End If
                 End If
 
                 If _valdaViaGroupAccessLevels IsNot Nothing Then
@@ -1600,6 +1610,10 @@ Public Class AuroraSite
                     Next
                     _valdaViaGroupAccessLevels.Clear()
                     _valdaViaGroupAccessLevels = Nothing
+
+                    If _site IsNot Nothing Then
+                        RemoveHandler _site.ValdaViaGroupAccessLevels.CollectionChanged, AddressOf ValdaViaGroupAccessLevelsCollectionChangedHandler
+                    End If
                 End If
 
                 ' The site-level PropertyChanged subscription made in the constructor is the

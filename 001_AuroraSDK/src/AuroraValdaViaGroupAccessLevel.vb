@@ -212,8 +212,11 @@ Public Class AuroraValdaViaGroupAccessLevel
             Dim CurrentUser As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
             If CurrentUser IsNot Nothing Then CurrentUser.StartBaseClassOperation()
             Dim caughtEx As Exception = Nothing
-            CheckForErrors(caughtEx)
-            If CurrentUser IsNot Nothing Then CurrentUser.EndBaseClassOperation()
+            Try
+                CheckForErrors(caughtEx)
+            Finally
+                If CurrentUser IsNot Nothing Then CurrentUser.EndBaseClassOperation()
+            End Try
 
             If caughtEx IsNot Nothing Then Throw caughtEx
             Return _propertyErrors.Count > 0

@@ -164,10 +164,12 @@ Public Class AuroraWeekdayTimePeriod
     ''' time period to be the cached time period without triggering the time period event that updates the controller
     ''' </remarks>
     Friend Sub SetTimePeriod(tp As Valvivio.TimePeriod)
-        ' The field is replaced rather than passed to ResetTimePeriod. Listeners learn of the
+        ' The field is replaced rather than passed to ResetTimePeriod, and the handler moves to
+        ' the new period at the end, so its later changes reach listeners. Listeners learn of this
         ' change only through the per-field comparisons below, and only for fields whose value
         ' differs.
         Dim oldTimePeriod = _timePeriod
+        RemoveHandler oldTimePeriod.PropertyChanged, AddressOf TimePeriodPropertyChanged
         _timePeriod = tp
         If Not oldTimePeriod.StartTime.Hours = _timePeriod.StartTime.Hours Then RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("StartHour"))
         If Not oldTimePeriod.StartTime.Minutes = _timePeriod.StartTime.Minutes Then RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("StartMinute"))
@@ -197,6 +199,7 @@ Public Class AuroraWeekdayTimePeriod
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("EndDay"))
             End If
         End If
+        AddHandler _timePeriod.PropertyChanged, AddressOf TimePeriodPropertyChanged
     End Sub
 
     Friend Function GetTimePeriod() As Valvivio.TimePeriod
@@ -227,14 +230,14 @@ Public Class AuroraWeekdayTimePeriod
 
     Public Overloads Function Equals(other As AuroraWeekdayTimePeriod) As Boolean Implements IEquatable(Of AuroraWeekdayTimePeriod).Equals
         If other Is Nothing Then Return MyBase.Equals(other)
-        Return Me.StartTime = other.StartTime Or Me.EndTime = other.EndTime
+        Return Me.StartTime = other.StartTime AndAlso Me.EndTime = other.EndTime
     End Function
 
     Public Overloads Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
         If Not TypeOf other Is AuroraWeekdayTimePeriod AndAlso Not TypeOf other Is Valvivio.TimePeriod Then Return False
         If TypeOf other Is AuroraWeekdayTimePeriod Then Return Equals(DirectCast(other, AuroraWeekdayTimePeriod))
-        Return Me.StartTime = other.StartTime Or Me.EndTime = other.EndTime
+        Return Me.StartTime = other.StartTime AndAlso Me.EndTime = other.EndTime
     End Function
 
     Private disposedValue As Boolean

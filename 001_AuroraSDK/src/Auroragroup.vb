@@ -328,8 +328,11 @@ Public Class AuroraGroup
             Dim currentUser = TryCast(Thread.CurrentPrincipal, AuroraUser)
             If currentUser IsNot Nothing Then currentUser.StartBaseClassOperation()
             Dim operationEx As Exception = Nothing
-            Me.CheckForErrors(operationEx)
-            If currentUser IsNot Nothing Then currentUser.EndBaseClassOperation()
+            Try
+                Me.CheckForErrors(operationEx)
+            Finally
+                If currentUser IsNot Nothing Then currentUser.EndBaseClassOperation()
+            End Try
             If operationEx IsNot Nothing Then Throw operationEx
             Return _propertyErrors.Count > 0
         End Get
