@@ -71,6 +71,66 @@ Public Class PanelTests
         Assert.Equal(name, CStr(Db.Scalar("SELECT name FROM panel_device WHERE id = @p0", acu.Doors(0).ID)))
     End Sub
 
+    Private Shared Sub ViewFailsOnName(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+        If e.PropertyName = "Name" Then Throw New InvalidOperationException("The view failed.")
+    End Sub
+
+    ''' <summary>Reading HasErrors fails with the view's exception and leaves the user on the thread.</summary>
+    Private Shared Sub FailsAndLeavesTheUser(hasErrors As Func(Of Boolean))
+        Assert.Throws(Of InvalidOperationException)(Function() hasErrors())
+        Assert.IsType(Of AuroraUser)(System.Threading.Thread.CurrentPrincipal)
+    End Sub
+
+    <Fact>
+    Public Sub DevicesWithoutANameReportTheirErrors_AndAViewFailingOnThemLeavesTheUserOnTheThread()
+        Dim acu = NewUnit()
+        Db.Execute("UPDATE panel_device SET name = '' WHERE id IN (@p0, @p1, @p2)", acu.Inputs(0).ID, acu.Inputs(1).ID, acu.AuxiliaryOutputs(0).ID)
+        acu.Site.RefreshAccessControlUnits()
+        Assert.True(acu.Inputs(0).HasErrors)
+        Assert.Equal("The input must have a name.", acu.Inputs(0)("Name"))
+
+        AddHandler acu.Inputs(1).PropertyChanged, AddressOf ViewFailsOnName
+        FailsAndLeavesTheUser(Function() acu.Inputs(1).HasErrors)
+        AddHandler acu.AuxiliaryOutputs(0).PropertyChanged, AddressOf ViewFailsOnName
+        FailsAndLeavesTheUser(Function() acu.AuxiliaryOutputs(0).HasErrors)
+        acu.Doors(1).Name = ""
+        AddHandler acu.Doors(1).PropertyChanged, AddressOf ViewFailsOnName
+        FailsAndLeavesTheUser(Function() acu.Doors(1).HasErrors)
+        acu.Doors(0).Name = ""
+        AddHandler acu.Doors(0).PropertyChanged, AddressOf ViewFailsOnName
+        FailsAndLeavesTheUser(Function() acu.HasErrors)
+    End Sub
+
+    <Fact>
+    Public Sub ADisposedDoorLeavesItsReadersToTheUnit_AndADeletedUnitNoLongerFollowsItsPanel()
+        Dim acu = NewUnit()
+        Dim door = acu.Doors(0)
+        Assert.Contains(acu.Readers(0), door.AssignedReaders)
+        door.Dispose()
+        Db.Execute("UPDATE panel_device SET name = 'Lobby reader' WHERE id = @p0", acu.Readers(0).ID)
+        acu.Site.RefreshAccessControlUnits()
+        Assert.Equal("Lobby reader", acu.Readers(0).Name)
+
+        Dim panel = CType(GetType(AuroraDoorControlUnit).GetField("_acu", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).GetValue(acu), Valvivio.ACU)
+        acu.Delete()
+        panel.Communication.IP = "127.0.0.2"
+        Assert.Equal("127.0.0.2", panel.Communication.IP)
+    End Sub
+
+    <Fact>
+    Public Sub TwoWrappersOfOneUnitDeviceOrPackageAreOneAsObjectsAndInAHashedSet()
+        Dim acu = NewUnit()
+        Dim id = acu.Doors(0).Lock(1)
+        Dim again = LoginAs().Sites.First(Function(s) s.ID = acu.Site.ID).DoorControlUnits.Single(Function(u) u.ID = acu.ID)
+        Dim distinct = Function(a As Object, b As Object) New HashSet(Of Object)({a, b}).Count
+        Assert.Equal(1, distinct(acu.Inputs(0), again.Inputs(0)))
+        Assert.Equal(1, distinct(acu.IOCBInputs(0), again.IOCBInputs(0)))
+        Assert.Equal(1, distinct(acu.Doors(0), again.Doors(0)))
+        Assert.Equal(1, distinct(acu.AuxiliaryOutputs(0), again.AuxiliaryOutputs(0)))
+        Assert.Equal(1, distinct(acu, again))
+        Assert.Equal(1, distinct(AuroraServerPackage.GetServerPackage(id), AuroraServerPackage.GetServerPackage(id)))
+    End Sub
+
     <Fact>
     Public Sub RefusedCreatesLeaveNothingBehind()
         Dim acu = NewUnit()
@@ -177,6 +237,23 @@ Public Class PanelTests
         Assert.NotNull(package.Completed)
         acu.RefreshServerPackageHistory()
         Assert.Contains(acu.ServerPackageHistory, Function(p) p.ID = id AndAlso p.Status = ServerPackageStatus.Successful)
+
+        ' Packages that the server is still processing, followed as they complete.
+        Dim finished = Guid.NewGuid(), dated = Guid.NewGuid()
+        For Each pid In {finished, dated}
+            Db.Execute("INSERT INTO pending_package (id, package_type, panel_id, status, date_created, last_update) VALUES (@p0, @p1, @p2, @p3, @p4, clock_timestamp())",
+                       pid, CInt(ServerPackageType.DoorLock), acu.ID, CInt(ServerPackageStatus.Processing), Date.Now)
+        Next
+        acu.RefreshServerPackageHistory()
+        Dim told As New List(Of String)
+        For Each p In acu.ServerPackageHistory.Where(Function(x) x.ID = finished OrElse x.ID = dated)
+            AddHandler p.PropertyChanged, Sub(sender, e) told.Add(e.PropertyName & " " & CType(sender, AuroraServerPackage).ID.ToString())
+        Next
+        Db.Execute("UPDATE pending_package SET status = @p1, date_completed = @p2, last_update = clock_timestamp() WHERE id = @p0", finished, CInt(ServerPackageStatus.Successful), Date.Now)
+        Db.Execute("UPDATE pending_package SET date_completed = @p1, last_update = clock_timestamp() WHERE id = @p0", dated, Date.Now)
+        acu.RefreshServerPackageHistory()
+        Assert.Contains("Completed " & finished.ToString(), told)
+        Assert.Contains("Completed " & dated.ToString(), told)
     End Sub
 
 End Class

@@ -542,6 +542,10 @@ Public Class AuroraAuxiliaryOutput
         End If
     End Function
 
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
+    End Function
+
 #End Region
 
 #Region " Implements IDataErrorInfo "
@@ -583,9 +587,13 @@ Public Class AuroraAuxiliaryOutput
 
             Dim thrownException As Exception = Nothing
 
-            CheckForErrors(thrownException)
-
-            If (Not currentUser Is Nothing) Then currentUser.EndBaseClassOperation()
+            ' CheckForErrors throws an exception from validation itself; Finally ends the
+            ' operation first.
+            Try
+                CheckForErrors(thrownException)
+            Finally
+                If (Not currentUser Is Nothing) Then currentUser.EndBaseClassOperation()
+            End Try
             If (Not thrownException Is Nothing) Then Throw thrownException
 
             ' Entries are only added by CheckForErrors and removed only by ClearErrors. The count

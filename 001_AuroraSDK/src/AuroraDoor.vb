@@ -657,6 +657,9 @@ Public Class AuroraDoor
             Return Object.Equals(ID, DirectCast(other, AuroraDoor).ID)
         End If
     End Function
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
+    End Function
 #Region "IDataErrorInfo Support"
     ''' <summary>
     ''' One line per property error, each prefixed with the door name. Returns an empty string when
@@ -694,8 +697,11 @@ Public Class AuroraDoor
             Dim userObj As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
             If userObj IsNot Nothing Then userObj.StartBaseClassOperation()
             Dim caughtEx As Exception = Nothing
-            CheckForErrors(caughtEx)
-            If userObj IsNot Nothing Then userObj.EndBaseClassOperation()
+            Try
+                CheckForErrors(caughtEx)
+            Finally
+                If userObj IsNot Nothing Then userObj.EndBaseClassOperation()
+            End Try
             If caughtEx IsNot Nothing Then Throw caughtEx
             Return _propertyErrors.Count > 0
         End Get
@@ -751,10 +757,8 @@ Public Class AuroraDoor
         If Not Me.disposedValue Then
             If disposing Then
                 If _assignedReaders IsNot Nothing Then
+                    ' The reader wrappers belong to the parent ACU, which disposes them.
                     If _door IsNot Nothing Then RemoveHandler _door.AssignedReaders.CollectionChanged, AddressOf AssignedReadersListChangedHandler
-                    For Each reader In _assignedReaders
-                        reader.Dispose()
-                    Next
                     _assignedReaders.Clear()
                     _assignedReaders = Nothing
                 End If

@@ -1269,14 +1269,17 @@ Public Class AuroraDoorControlUnit
     Public Overloads Function Equals(other As Guid) As Boolean Implements IEquatable(Of Guid).Equals
         Return Object.Equals(Me.ID, other)
     End Function
-    'Overload of Equals(System.Object)
-    Public Overloads Function Equals(other As Object) As Boolean
+    'Override of Equals(System.Object)
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
         'Use the base object-type comparison unless the other object is also an AuroraDoorControlUnit or ACU
         If Not TypeOf other Is AuroraDoorControlUnit AndAlso Not TypeOf other Is Valvivio.ACU Then Return False
         ' other is typed Object, so ID is resolved at run time. The check above guarantees that it
         ' exists.
         Return Object.Equals(Me.ID, other.ID)
+    End Function
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 #End Region
 
@@ -1328,8 +1331,12 @@ Public Class AuroraDoorControlUnit
             Dim currentUser = TryCast(System.Threading.Thread.CurrentPrincipal, AuroraUser)
             currentUser?.StartBaseClassOperation()
             Dim caughtEx As Exception = Nothing
-            Dim errorsFound As Boolean = CheckForErrors(caughtEx)
-            currentUser?.EndBaseClassOperation()
+            Dim errorsFound As Boolean
+            Try
+                errorsFound = CheckForErrors(caughtEx)
+            Finally
+                currentUser?.EndBaseClassOperation()
+            End Try
             If caughtEx IsNot Nothing Then Throw caughtEx
             Return errorsFound
         End Get
@@ -1468,6 +1475,7 @@ Public Class AuroraDoorControlUnit
                 'Release the underlying panel and unsubscribe
                 If _acu IsNot Nothing Then
                     RemoveHandler _acu.PropertyChanged, AddressOf ACUPropertyChanged
+                    RemoveHandler _acu.Communication.PropertyChanged, AddressOf ACUCommunicationsPropertyChanged
                     _acu = Nothing
                 End If
             End If

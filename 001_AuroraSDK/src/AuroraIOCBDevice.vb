@@ -284,7 +284,7 @@ Public MustInherit Class AuroraIOCBDevice
         Return Me.ID.Equals(other)
     End Function
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
 
         ' A raw Valvivio.IOCB with the same ID counts as equal. other.ID is a late-bound call
@@ -292,6 +292,10 @@ Public MustInherit Class AuroraIOCBDevice
         If TypeOf other IsNot AuroraIOCBDevice AndAlso TypeOf other IsNot Valvivio.IOCB Then Return False
 
         Return ID.Equals(other.ID)
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 #End Region
 

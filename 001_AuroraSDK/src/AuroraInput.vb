@@ -373,7 +373,7 @@ Public Class AuroraInput
         Return Object.Equals(Me.ID, other)
     End Function
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then
             Return MyBase.Equals(other)
         End If
@@ -382,6 +382,10 @@ Public Class AuroraInput
             Return False
         End If
         Return Object.Equals(Me.ID, other.ID)
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 
 #Region "IDataErrorInfo Support - Supports only Properties"
@@ -415,10 +419,13 @@ Public Class AuroraInput
 
             Dim exception As System.Exception = Nothing
             ' Validation runs again on every read. Errors are only ever added, never removed here,
-            ' so they accumulate until ClearErrors is called.
-            CheckForErrors(exception)
-
-            If user IsNot Nothing Then user.EndBaseClassOperation()
+            ' so they accumulate until ClearErrors is called. An exception from validation is
+            ' thrown by CheckForErrors itself; Finally ends the operation first.
+            Try
+                CheckForErrors(exception)
+            Finally
+                If user IsNot Nothing Then user.EndBaseClassOperation()
+            End Try
             If exception IsNot Nothing Then Throw exception
 
             Return _propertyErrors.Count > 0
@@ -436,9 +443,9 @@ Public Class AuroraInput
                 If errors.Count > 0 Then errorsFound = True
 
                 For Each err As Valvivio.ValvivioValidationError In errors
-                    ' Only errors whose instance is a Valvivio.AuxiliaryOutput are recorded. The
+                    ' Only errors whose instance is a Valvivio.Input are recorded. The
                     ' return value, however, is True for an error of any type.
-                    If err.Instance.GetType = GetType(Valvivio.AuxiliaryOutput) Then
+                    If err.Instance.GetType = GetType(Valvivio.Input) Then
                         For Each errProp In err.PropertyNames
                             ErrorDetected(errProp, err.ErrorMessage)
                         Next

@@ -134,7 +134,7 @@ Public Class AuroraServerPackage
             Case = "DateCompleted"
                 'Complete Date will change after changes to Status is updated
                 'Status is always the First package property to trigger
-                If _completed <> _serverPackage.DateCompleted Then
+                If Not Nullable.Equals(_completed, _serverPackage.DateCompleted) Then
                     _completed = _serverPackage.DateCompleted
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Completed)))
                     raisePropertyChanged = False
@@ -144,9 +144,12 @@ Public Class AuroraServerPackage
                 'Raise PropertyChanged at the end of this function
                 If _status <> _serverPackage.Status Then
                     _status = _serverPackage.Status
-                    ' Completed is refreshed here but not raised, so the later DateCompleted
-                    ' notification finds equal values and raises nothing further.
-                    _completed = _serverPackage.DateCompleted
+                    ' Completed is refreshed and raised here when it changed, so the later
+                    ' DateCompleted notification finds equal values and raises nothing further.
+                    If Not Nullable.Equals(_completed, _serverPackage.DateCompleted) Then
+                        _completed = _serverPackage.DateCompleted
+                        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Completed)))
+                    End If
                     raisePropertyChanged = True
                 End If
 
@@ -168,7 +171,7 @@ Public Class AuroraServerPackage
 #End Region
 
 #Region " IEquatable Implementation "
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         'Same as AuroraServerPackage Type or Valvivio.PendingPackage
         If other Is Nothing Then
             ' Comparing with Nothing always gives False.
@@ -182,6 +185,10 @@ Public Class AuroraServerPackage
         ' other.ID is resolved at run time, so any accepted type must expose an ID member; both
         ' wrapper and PendingPackage do.
         Return Object.Equals(ID, other.ID) 'Both have compatible ID types
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 
     Public Overloads Function Equals(other As AuroraServerPackage) As Boolean Implements IEquatable(Of AuroraServerPackage).Equals

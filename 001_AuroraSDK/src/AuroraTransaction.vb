@@ -53,13 +53,15 @@ Public Class AuroraTransaction
 
     Public ReadOnly Property CredentialNumber As String
         Get
-            Return _transaction.Item("Credential")
+            ' A null Credential column comes back as an empty string.
+            Return If(Not IsDBNull(_transaction.Item("Credential")), _transaction.Item("Credential"), String.Empty)
         End Get
     End Property
 
     Public ReadOnly Property Person As String
         Get
-            Return _transaction.Item("Person")
+            ' A null Person column comes back as an empty string.
+            Return If(Not IsDBNull(_transaction.Item("Person")), _transaction.Item("Person"), String.Empty)
         End Get
     End Property
 

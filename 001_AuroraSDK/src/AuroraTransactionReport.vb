@@ -276,7 +276,7 @@ Public Class AuroraTransactionReport
 
             Next
 
-            Throw New System.ComponentModel.DataAnnotations.ValidationException("The report was invalid: please see error property for details")
+            exEncountered = New System.ComponentModel.DataAnnotations.ValidationException("The report was invalid: please see error property for details")
         Catch ex As Exception
             exEncountered = ex
         End Try
@@ -367,10 +367,12 @@ Public Class AuroraTransactionReport
     End Property
 
     ''' <summary>
-    ''' Re-checks the date order and the site list, then adds the TransactionReport's own validation
-    ''' messages. Returns True when any error was recorded before that validation ran.
+    ''' Clears the errors of the last run, re-checks the date order and the site list, then adds the
+    ''' TransactionReport's own validation messages. Returns True when any error was recorded before
+    ''' that validation ran.
     ''' </summary>
     Private Function CheckForErrors(ByVal transReport As Valvivio.TransactionReport) As Boolean
+        _propertyErrors.Clear()
 
         If Me.ToDate < Me.FromDate Then
             If Not _propertyErrors.ContainsKey("FromDate") Then
