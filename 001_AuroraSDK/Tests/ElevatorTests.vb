@@ -43,6 +43,11 @@ Public Class ElevatorTests
         bank.Name = "undone"
         bank.Undo()
         Assert.Equal(name, bank.Name)
+        ' A refresh that keeps no changes drops a pending name as well.
+        bank.Name = "discarded"
+        bank.Refresh()
+        Assert.Equal(name, bank.Name)
+        Assert.False(bank.WasModified)
         Dim listed = site.ElevatorBanks.First(Function(b) b.ID = bank.ID)
         Db.Execute("UPDATE bank SET name = 'elsewhere', last_update = clock_timestamp() WHERE id = @p0", bank.ID)
         site.RefreshBanks()
@@ -84,7 +89,12 @@ Public Class ElevatorTests
     Public Sub BankAndOneECUAreLockedDownAndReleased()
         Dim siteId = CreateSite(NewName("site"))
         Dim bank = BankWithECU(LoginAs(), siteId, 2)
+        ' The panel is found locked down: its state is read before anything else asks.
+        Db.Execute("UPDATE panel SET lockdown_status = @p1 WHERE site_id = @p0", siteId, CInt(LockDownStatus.LockedDown))
         Dim ecu = bank.ElevatorControlUnits.Single()
+        Assert.Equal(LockDownStatus.LockedDown, ecu.LockDownStatus)
+        bank.DisableLockDown(1)
+        Assert.Equal(LockDownStatus.NotLockedDown, ecu.LockDownStatus)
         bank.EnableLockDown(1)
         Assert.Equal(LockDownStatus.LockedDown, ecu.LockDownStatus)
         Assert.Equal(2L, CLng(Db.Scalar("SELECT count(*) FROM floor WHERE bank_id = @p0 AND armed_status = @p1", bank.ID, CInt(FloorStatus.Secured))))
@@ -94,6 +104,11 @@ Public Class ElevatorTests
         Assert.Equal(LockDownStatus.LockedDown, ecu.LockDownStatus)
         ecu.DisableLockDown(1)
         Assert.Equal(LockDownStatus.NotLockedDown, ecu.LockDownStatus)
+
+        ' Another session's wrappers of the same bank and unit are equal to these, also as objects.
+        Dim again = LoginAs().Sites.First(Function(s) s.ID = siteId).ElevatorBanks.First(Function(b) b.ID = bank.ID)
+        Assert.True(New HashSet(Of Object)({bank}).Contains(again))
+        Assert.True(New HashSet(Of Object)({ecu}).Contains(again.ElevatorControlUnits.Single()))
     End Sub
 
 End Class
@@ -132,6 +147,11 @@ Public Class ValdaViaTests
         Dim schedule = group.Schedules.Single()
         Assert.Equal(AuroraSchedule.Always, schedule.Schedule)
         Assert.Equal(PassageMode.Auto, schedule.PassageMode)
+        ' Another session's wrappers of the same group, lock and schedule are equal to these, also as objects.
+        Dim again = LoginAs().Sites.First(Function(s) s.ID = group.Site.ID).ValdaViaDoorGroups.Single()
+        Assert.True(New HashSet(Of Object)({group}).Contains(again))
+        Assert.True(New HashSet(Of Object)({group.Doors(0)}).Contains(again.Doors(0)))
+        Assert.True(New HashSet(Of Object)({schedule}).Contains(again.Schedules.Single()))
         group.LockAll(0)
         Assert.Equal("Locked Locked Unknown", String.Join(" ", group.Doors.Select(Function(d) d.Status)))
         group.UnlockAll(0)
@@ -142,6 +162,28 @@ Public Class ValdaViaTests
         Assert.Equal(DoorStatus.Locked, group.Doors(0).Status)
         group.DisableLockdown(1)
         Assert.All(group.Doors, Sub(d) Assert.Equal(LockDownStatus.NotLockedDown, d.LockDownStatus))
+
+        ' A schedule that is none of the site's still describes itself; letting a wrapper go leaves
+        ' the shared Always schedule usable.
+        Dim zoneId = Guid.NewGuid()
+        Db.Execute("INSERT INTO time_zone (id, name, schedule_type, last_update) VALUES (@p0, @p1, 1, clock_timestamp())", zoneId, NewName("tz"))
+        Db.Execute("INSERT INTO door_group_schedule (id, door_group_id, time_zone_id, last_update) VALUES (@p0, @p1, @p2, clock_timestamp())", Guid.NewGuid(), group.ID, zoneId)
+        group.Refresh()
+        Dim unmatched = group.Schedules.Single(Function(s) s.Schedule Is Nothing)
+        Assert.StartsWith("Door Group: '" & group.Name & "', Schedule: '', ", unmatched.ToString(True))
+        schedule.Dispose()
+        Assert.Equal("Always", AuroraSchedule.Always.Name)
+
+        ' The caller takes a lock out of the list: the next read builds it again. Once the group is
+        ' let go, a lock added to its stored group reaches none of its handlers.
+        group.Doors.RemoveAt(2)
+        Assert.Equal({"Lock 1", "Lock 2", "Lock 3"}, group.Doors.Select(Function(d) d.Name))
+        Dim groupId = group.ID
+        Dim stored As Object = GetType(AuroraValdaViaDoorGroup).GetField("_doorGroup", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(group)
+        group.Dispose()
+        Db.Execute("INSERT INTO valdavia_door (id, door_group_id, number, name, last_update) VALUES (@p0, @p1, 4, 'Lock 4', clock_timestamp())", Guid.NewGuid(), groupId)
+        stored.Refresh(False)
+        Assert.Equal(4, stored.AssignedDoors.Count)
     End Sub
 
     <Fact>

@@ -76,8 +76,8 @@ Public Class AuroraElevatorControlUnit
 
     Public ReadOnly Property LockDownStatus As Enums.LockDownStatus
         Get
-            ' Not loaded lazily. This returns the default value until Status has been read or a
-            ' lockdown method has run LoadStatus.
+            ' Loaded from the panel on first use, together with Status, as that getter does.
+            LoadStatus()
             Return _lockdownStatus
         End Get
     End Property
@@ -551,8 +551,8 @@ Public Class AuroraElevatorControlUnit
                 _serialNumber = _ecu.SerialNumber
                 updateABC = True
             Case "Status"
-                ' Ignored until LoadStatus has run, because the Status getter reads the live value
-                ' itself on first use.
+                ' Ignored until LoadStatus has run, because the Status and LockDownStatus getters
+                ' read the live values themselves on first use.
                 If _statusIsLoaded = False Then Return
                 If _ecuStatus = _ecu.Status Then Return
                 _ecuStatus = _ecu.Status
@@ -705,7 +705,7 @@ Public Class AuroraElevatorControlUnit
         Return Equals(Me.ID, other)
     End Function
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
 
         ' If the passed object is a AuroraElevatorControlUnit or Valvivio.ECU then compare the ID
@@ -714,6 +714,10 @@ Public Class AuroraElevatorControlUnit
         End If
 
         Return False
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 
 #End Region
@@ -756,13 +760,15 @@ Public Class AuroraElevatorControlUnit
                 au.StartBaseClassOperation()
             End If
 
-            ' CheckForErrors throws its own failures. It only adds entries and never removes them,
-            ' so HasErrors stays True until ClearErrors runs.
-            hasErrs = CheckForErrors(caughtEx)
-
-            If au IsNot Nothing Then
-                au.EndBaseClassOperation()
-            End If
+            ' CheckForErrors throws its own failures, so the operation is ended in Finally. It only
+            ' adds entries and never removes them, so HasErrors stays True until ClearErrors runs.
+            Try
+                hasErrs = CheckForErrors(caughtEx)
+            Finally
+                If au IsNot Nothing Then
+                    au.EndBaseClassOperation()
+                End If
+            End Try
             If caughtEx IsNot Nothing Then Throw caughtEx
 
             Return hasErrs

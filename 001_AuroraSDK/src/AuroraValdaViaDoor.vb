@@ -495,7 +495,7 @@ Public Class AuroraValdaViaDoor
         Return Object.Equals(Me.ID, other)
     End Function
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         ' With a null argument MyBase.Equals compares against Nothing, so the result is False.
         If other Is Nothing Then
             Return MyBase.Equals(other)
@@ -506,6 +506,10 @@ Public Class AuroraValdaViaDoor
         End If
 
         Return False
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 #End Region
 
@@ -547,9 +551,12 @@ Public Class AuroraValdaViaDoor
 
             Dim ex As Exception = Nothing
 
-            CheckForErrors(ex)
-
-            If _user IsNot Nothing Then _user.EndBaseClassOperation()
+            ' CheckForErrors throws its own failures, so the operation is ended in Finally.
+            Try
+                CheckForErrors(ex)
+            Finally
+                If _user IsNot Nothing Then _user.EndBaseClassOperation()
+            End Try
 
             If ex IsNot Nothing Then Throw ex
 

@@ -41,6 +41,14 @@ Public Class AuroraValdaViaDoorGroup
                     ' Reloads the group and drops local changes before the wrappers are built, so
                     ' they match the stored door list.
                     _doorGroup.Refresh(False)
+                    ' A rebuild first disposes the wrappers it replaces and detaches the handler
+                    ' attached by the previous build, so only one stays attached.
+                    If _valdaviaDoors IsNot Nothing Then
+                        For Each oldDoor In _valdaviaDoors
+                            oldDoor.Dispose()
+                        Next
+                        RemoveHandler _doorGroup.AssignedDoors.CollectionChanged, AddressOf DoorListChangedHandler
+                    End If
                     _valdaviaDoors = New ObservableCollection(Of AuroraValdaViaDoor)(From d In _doorGroup.AssignedDoors Select New AuroraValdaViaDoor(Me, d))
                     ' Later adds and removes on the model's list are mirrored by
                     ' DoorListChangedHandler. Dispose detaches it.
@@ -398,7 +406,7 @@ Public Class AuroraValdaViaDoorGroup
     ''' Accepts either a wrapper or a raw Valvivio.DoorGroup and compares IDs, so a wrapper can be
     ''' found from the model object. Every other type gives False.
     ''' </summary>
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then
             Return MyBase.Equals(other)
         Else
@@ -408,6 +416,10 @@ Public Class AuroraValdaViaDoorGroup
                 Return Equals(Me.ID, other.ID)
             End If
         End If
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 
 #Region "IDataErrorInfo Implementation"
@@ -457,8 +469,8 @@ Public Class AuroraValdaViaDoorGroup
     End Property
 
     ''' <summary>
-    ''' Runs validation, which can record new errors and raise PropertyChanged as a side effect. Any
-    ''' exception is rethrown only after EndBaseClassOperation.
+    ''' Runs validation, which can record new errors and raise PropertyChanged as a side effect.
+    ''' CheckForErrors throws its own failures; Finally runs EndBaseClassOperation before they leave.
     ''' </summary>
     Public ReadOnly Property HasErrors As Boolean
         Get
@@ -466,8 +478,12 @@ Public Class AuroraValdaViaDoorGroup
             Dim currentUser As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
             If currentUser IsNot Nothing Then currentUser.StartBaseClassOperation()
             Dim ex As Exception = Nothing
-            Dim result As Boolean = CheckForErrors(ex)
-            If currentUser IsNot Nothing Then currentUser.EndBaseClassOperation()
+            Dim result As Boolean
+            Try
+                result = CheckForErrors(ex)
+            Finally
+                If currentUser IsNot Nothing Then currentUser.EndBaseClassOperation()
+            End Try
             If ex IsNot Nothing Then Throw ex
             Return result
         End Get

@@ -143,7 +143,7 @@ Public Class AuroraValdaViaDoorGroupScheduleSettings
     ''' Accepts either another wrapper or a raw DoorGroupSchedule. Both cases compare against
     ''' the wrapped schedule, and any other type returns False.
     ''' </summary>
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         Dim returnValue As Boolean = False
         If other Is Nothing Then
             Return MyBase.Equals(other)
@@ -163,6 +163,10 @@ Public Class AuroraValdaViaDoorGroupScheduleSettings
             End If
             Return returnValue
         End If
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return _doorGroupSchedule.GetHashCode()
     End Function
 #End Region
 #Region "Error Handling"
@@ -208,9 +212,12 @@ Public Class AuroraValdaViaDoorGroupScheduleSettings
 
             'make sure everything is validated
             Dim ex As Exception = Nothing
-            CheckForErrors(ex)
-
-            If currentAuroraSDKUser IsNot Nothing Then currentAuroraSDKUser.EndBaseClassOperation()
+            ' CheckForErrors throws its own failures, so the operation is ended in Finally.
+            Try
+                CheckForErrors(ex)
+            Finally
+                If currentAuroraSDKUser IsNot Nothing Then currentAuroraSDKUser.EndBaseClassOperation()
+            End Try
 
             'throw if there was an error
             If ex IsNot Nothing Then Throw ex
@@ -310,8 +317,8 @@ Public Class AuroraValdaViaDoorGroupScheduleSettings
     Public Overloads Function ToString(provideDetails As Boolean) As String
         If provideDetails Then
             ' The placeholder indexes are out of order on purpose: {3}, the door group name,
-            ' appears first in the output.
-            Return String.Format("Door Group: '{3}', Schedule: '{0}', On Mode: '{1}', Passage Mode: '{2}' ", Schedule.Name, ScheduleOnMode.ToString, PassageMode.ToString, _doorGroup.Name)
+            ' appears first in the output. With no matching site schedule the name is empty.
+            Return String.Format("Door Group: '{3}', Schedule: '{0}', On Mode: '{1}', Passage Mode: '{2}' ", Schedule?.Name, ScheduleOnMode.ToString, PassageMode.ToString, _doorGroup.Name)
         Else
             Return ToString()
         End If
@@ -330,7 +337,9 @@ Public Class AuroraValdaViaDoorGroupScheduleSettings
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _timeZone IsNot Nothing Then _timeZone.Dispose()
+                ' The schedule is shared (a built-in instance or one of the site's list), so it is
+                ' only let go here, not disposed.
+                If _timeZone IsNot Nothing Then _timeZone = Nothing
                 ' Detaches from the wrapped schedule so its changes stop reaching this object.
                 RemoveHandler _doorGroupSchedule.PropertyChanged, AddressOf DoorGroupSchedulePropertyChanged
             End If
