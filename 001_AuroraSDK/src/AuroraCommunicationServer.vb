@@ -866,7 +866,7 @@ Public Class AuroraCommunicationServer
     ''' <summary>
     ''' Also matches a CommunicationServer with the same ID. other.ID is resolved at run time.
     ''' </summary>
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then
             Return MyBase.Equals(other)
         ElseIf TypeOf (other) IsNot AuroraCommunicationServer AndAlso
@@ -876,6 +876,10 @@ Public Class AuroraCommunicationServer
         Else
             Return Object.Equals(Me.ID, other.ID)
         End If
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 
 #End Region
@@ -932,11 +936,14 @@ Public Class AuroraCommunicationServer
                 currentUser.StartBaseClassOperation()
             End If
 
-            CheckForErrors(caughtEx)
-
-            If currentUser IsNot Nothing Then
-                currentUser.EndBaseClassOperation()
-            End If
+            ' CheckForErrors throws its own failures, so the operation is ended in Finally.
+            Try
+                CheckForErrors(caughtEx)
+            Finally
+                If currentUser IsNot Nothing Then
+                    currentUser.EndBaseClassOperation()
+                End If
+            End Try
 
             If caughtEx IsNot Nothing Then
                 Throw caughtEx

@@ -362,7 +362,7 @@ Public Class AuroraDoorGroupAccessLevel
         Return False
     End Function
 
-    Public Overloads Function Equals(other As Object) As Boolean Implements IEquatable(Of Object).Equals
+    Public Overloads Overrides Function Equals(other As Object) As Boolean Implements IEquatable(Of Object).Equals
         ' A bare Valvivio.DoorGroupAccessLevel can also compare equal to this wrapper.
         If other Is Nothing OrElse Not (TypeOf other Is AuroraDoorGroupAccessLevel Or TypeOf other Is Valvivio.DoorGroupAccessLevel) Then
             Return False
@@ -375,6 +375,10 @@ Public Class AuroraDoorGroupAccessLevel
                 Return False
             End If
         End If
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return _doorGroupAccessLevel.GetHashCode()
     End Function
 #End Region
 

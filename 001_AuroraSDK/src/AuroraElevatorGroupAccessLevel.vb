@@ -378,7 +378,7 @@ Public Class AuroraElevatorGroupAccessLevel
     ''' Two wrappers are equal when they wrap equal base objects. A wrapper whose base is Nothing
     ''' never equals anything.
     ''' </summary>
-    Public Shadows Function Equals(other As AuroraElevatorGroupAccessLevel) As Boolean Implements IEquatable(Of AuroraElevatorGroupAccessLevel).Equals
+    Public Overloads Function Equals(other As AuroraElevatorGroupAccessLevel) As Boolean Implements IEquatable(Of AuroraElevatorGroupAccessLevel).Equals
         If other Is Nothing Then
             Return False
         ElseIf other._elevatorGroupAccessLevel IsNot Nothing Then
@@ -391,7 +391,7 @@ Public Class AuroraElevatorGroupAccessLevel
     ''' <summary>
     ''' Shadows, not Overrides: a call through an Object-typed reference still uses Object.Equals.
     ''' </summary>
-    Public Shadows Function Equals(other As Object) As Boolean Implements IEquatable(Of Object).Equals
+    Public Overloads Overrides Function Equals(other As Object) As Boolean Implements IEquatable(Of Object).Equals
         If other Is Nothing OrElse Not (TypeOf other Is AuroraElevatorGroupAccessLevel Or TypeOf other Is ElevatorGroupAccessLevel) Then
             Return False
         ElseIf TypeOf other Is AuroraElevatorGroupAccessLevel Then
@@ -406,6 +406,10 @@ Public Class AuroraElevatorGroupAccessLevel
         Else
             Return False
         End If
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return _elevatorGroupAccessLevel.GetHashCode()
     End Function
 
 #Region "IDisposable Support"

@@ -169,11 +169,15 @@ Public Class AuroraFloor
         Return Object.Equals(Me.ID, other)
     End Function
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
         ' Accepts a wrapper or a raw Valvivio.Floor and compares the IDs.
         If TypeOf other Is AuroraFloor OrElse TypeOf other Is Valvivio.Floor Then Return Object.Equals(Me.ID, other.ID)
         Return False
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 #End Region
 
@@ -205,9 +209,12 @@ Public Class AuroraFloor
             If user IsNot Nothing Then user.StartBaseClassOperation()
             Dim ex As Exception = Nothing
 
-            Dim ret As Boolean = CheckForErrors(ex)
-
-            If user IsNot Nothing Then user.EndBaseClassOperation()
+            Dim ret As Boolean
+            Try
+                ret = CheckForErrors(ex)
+            Finally
+                If user IsNot Nothing Then user.EndBaseClassOperation()
+            End Try
             If ex IsNot Nothing Then Throw ex
             Return ret
         End Get

@@ -92,11 +92,15 @@ Public Class AuroraGateway
         Return Object.Equals(Me.ID, other)
     End Function
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
         ' Accepts a wrapper or a raw Valvivio.Gateway and compares the IDs.
         If TypeOf other Is AuroraGateway OrElse TypeOf other Is Valvivio.Gateway Then Return Object.Equals(Me.ID, other.ID)
         Return False
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 #End Region
 

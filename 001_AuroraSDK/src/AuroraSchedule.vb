@@ -902,7 +902,7 @@ Public Class AuroraSchedule
         Return Object.Equals(ID, other)
     End Function
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then
             Return False
         End If
@@ -918,6 +918,10 @@ Public Class AuroraSchedule
             Dim tz As TimeZone = CType(other, TimeZone)
             Return Object.Equals(ID, tz.ID)
         End If
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 
 #End Region

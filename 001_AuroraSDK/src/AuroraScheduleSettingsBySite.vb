@@ -208,7 +208,7 @@ Public Class AuroraScheduleSettingsBySite
         Return Me.GetTimeZoneSettingsBySite.Equals(other.GetTimeZoneSettingsBySite)
     End Function
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
         '  a ScheduleSettingsBySite may be compared to another ScheduleSettingsBySite or to a TimeZoneSettingsBySite
         If Not TypeOf other Is AuroraScheduleSettingsBySite AndAlso Not TypeOf other Is Valvivio.TimeZoneSettingsBySite Then Return False
@@ -217,6 +217,10 @@ Public Class AuroraScheduleSettingsBySite
         Else
             Return Me.GetTimeZoneSettingsBySite.Equals(other)
         End If
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return GetTimeZoneSettingsBySite.GetHashCode()
     End Function
 
 #Region " Validation Support "

@@ -1470,7 +1470,7 @@ Public Class AuroraSite
 
 #Region "Equality and Disposal"
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         ' For Nothing this defers to Object.Equals, which returns False.
         If other Is Nothing Then Return MyBase.Equals(other)
         ' A wrapper and a raw Valvivio.Site compare equal when their IDs match. other.ID is
@@ -1480,6 +1480,10 @@ Public Class AuroraSite
         Else
             Return False
         End If
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 
     Public Overloads Function Equals(other As AuroraSite) As Boolean Implements IEquatable(Of AuroraSDK.AuroraSite).Equals

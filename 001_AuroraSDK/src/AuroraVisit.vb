@@ -276,7 +276,7 @@ Public Class AuroraVisit
     ''' <summary> 
     ''' checks objectId of multiple types
     ''' </summary> 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
 
         If Not TypeOf (other) Is AuroraVisit _
@@ -289,6 +289,10 @@ Public Class AuroraVisit
             ' A raw Valvivio.Visit counts as equal when its ID matches.
             Return Object.Equals(ID, CType(other, Valvivio.Visit).ID)
         End If
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 
     Private _propertyErrors As New Dictionary(Of String, String)

@@ -275,11 +275,15 @@ Public Class AuroraGroup
 
     End Sub
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
         If other Is Nothing Then Return MyBase.Equals(other)
         ' other.ID is resolved late-bound. A Valvivio.Group with the same ID counts as equal,
         ' and any other type never does.
         Return If(Not (TypeOf other Is AuroraGroup) AndAlso Not (TypeOf other Is Valvivio.Group), False, Equals(Me.ID, other.ID))
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 
     Public Overloads Function Equals(other As AuroraGroup) As Boolean Implements IEquatable(Of AuroraGroup).Equals
