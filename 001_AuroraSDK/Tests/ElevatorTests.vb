@@ -63,6 +63,15 @@ Public Class ElevatorTests
         bank.Name = ""
         Assert.Throws(Of ValidationException)(Sub() bank.Save())
         Assert.Throws(Of ArgumentException)(Sub() bank.SecureAllFloors(31))
+        ' A view failing on a blank name's error leaves the user on the thread, for a bank and a floor.
+        Dim viewed = site.CreateBank(1)
+        viewed.Name = ""
+        AddHandler viewed.PropertyChanged, ViewFailsOn("Name")
+        FailsAndLeavesTheUser(Function() viewed.HasErrors)
+        Dim floor = viewed.Floors(0)
+        floor.Name = ""
+        AddHandler floor.PropertyChanged, ViewFailsOn("Name")
+        FailsAndLeavesTheUser(Function() floor.HasErrors)
     End Sub
 
     <Fact>
@@ -105,10 +114,17 @@ Public Class ElevatorTests
         ecu.DisableLockDown(1)
         Assert.Equal(LockDownStatus.NotLockedDown, ecu.LockDownStatus)
 
-        ' Another session's wrappers of the same bank and unit are equal to these, also as objects.
+        ' Another session's wrappers of the same bank, unit and floor are equal to these, also as objects.
         Dim again = LoginAs().Sites.First(Function(s) s.ID = siteId).ElevatorBanks.First(Function(b) b.ID = bank.ID)
         Assert.True(New HashSet(Of Object)({bank}).Contains(again))
         Assert.True(New HashSet(Of Object)({ecu}).Contains(again.ElevatorControlUnits.Single()))
+        Assert.True(New HashSet(Of Object)({bank.Floors(0)}).Contains(again.Floors(0)))
+
+        ' A unit stored without a name: a view failing on that error leaves the user on the thread.
+        Db.Execute("UPDATE panel SET name = '' WHERE site_id = @p0", siteId)
+        Dim unnamed = LoginAs().Sites.First(Function(s) s.ID = siteId).ElevatorBanks.First(Function(b) b.ID = bank.ID).ElevatorControlUnits.Single()
+        AddHandler unnamed.PropertyChanged, ViewFailsOn("Name")
+        FailsAndLeavesTheUser(Function() unnamed.HasErrors)
     End Sub
 
 End Class
@@ -147,11 +163,12 @@ Public Class ValdaViaTests
         Dim schedule = group.Schedules.Single()
         Assert.Equal(AuroraSchedule.Always, schedule.Schedule)
         Assert.Equal(PassageMode.Auto, schedule.PassageMode)
-        ' Another session's wrappers of the same group, lock and schedule are equal to these, also as objects.
+        ' Another session's wrappers of the same group, lock, schedule and gateway are equal to these, also as objects.
         Dim again = LoginAs().Sites.First(Function(s) s.ID = group.Site.ID).ValdaViaDoorGroups.Single()
         Assert.True(New HashSet(Of Object)({group}).Contains(again))
         Assert.True(New HashSet(Of Object)({group.Doors(0)}).Contains(again.Doors(0)))
         Assert.True(New HashSet(Of Object)({schedule}).Contains(again.Schedules.Single()))
+        Assert.True(New HashSet(Of Object)({group.Doors(0).Gateway}).Contains(again.Doors(0).Gateway))
         group.LockAll(0)
         Assert.Equal("Locked Locked Unknown", String.Join(" ", group.Doors.Select(Function(d) d.Status)))
         group.UnlockAll(0)
@@ -184,6 +201,17 @@ Public Class ValdaViaTests
         Db.Execute("INSERT INTO valdavia_door (id, door_group_id, number, name, last_update) VALUES (@p0, @p1, 4, 'Lock 4', clock_timestamp())", Guid.NewGuid(), groupId)
         stored.Refresh(False)
         Assert.Equal(4, stored.AssignedDoors.Count)
+
+        ' A group and a lock stored without a name: a view failing on their errors leaves the user
+        ' on the thread.
+        Dim unnamed = DoorGroupOf(LoginAs())
+        Db.Execute("UPDATE door_group SET name = '' WHERE id = @p0", unnamed.ID)
+        Db.Execute("UPDATE valdavia_door SET name = '' WHERE door_group_id = @p0", unnamed.ID)
+        unnamed = LoginAs().Sites.First(Function(s) s.ID = unnamed.Site.ID).ValdaViaDoorGroups.Single()
+        AddHandler unnamed.Doors(0).PropertyChanged, ViewFailsOn("Name")
+        FailsAndLeavesTheUser(Function() unnamed.Doors(0).HasErrors)
+        AddHandler unnamed.PropertyChanged, ViewFailsOn("Name")
+        FailsAndLeavesTheUser(Function() unnamed.HasErrors)
     End Sub
 
     <Fact>

@@ -50,6 +50,8 @@ Public Class FoundationTests
         Assert.Empty(all.CurrentSites)
         all.RemoveCurrentSite(all.Sites.First(Function(s) s.ID = b))
         Assert.Equal({c}, all.CurrentSites.Select(Function(s) s.ID))
+        ' Two wrappers of one site, listed for two logins, are one in a hashed set.
+        Assert.Single(New HashSet(Of Object)({user.Sites.First(Function(s) s.ID = b), all.Sites.First(Function(s) s.ID = b)}))
         Assert.Contains(LoginAs().Sites, Function(s) s.ID = a)
     End Sub
 
@@ -139,10 +141,21 @@ Public Class FoundationTests
         server.Name = ""
         Assert.Throws(Of ValidationException)(Sub() server.Save())
         server.Undo()
+        ' A second wrapper of the server, read from the list, is one with it in a hashed set.
+        Assert.Single(New HashSet(Of Object)({server, AuroraCommunicationServer.GetCommunicationServers().Single(Function(s) s.ID = server.ID)}))
         Dim id = server.ID
         server.Delete()
         Assert.Null(Db.Scalar("SELECT name FROM communication_server WHERE id = @p0", id))
         Assert.DoesNotContain(AuroraCommunicationServer.GetCommunicationServers(), Function(s) s.ID = id)
+        ' A view failing on the blank name's error leaves the user on the thread.
+        Dim viewed = AuroraCommunicationServer.CreateCommunicationServer(NewName("cs"))
+        Dim view = ViewFailsOn("Name")
+        viewed.Name = ""
+        AddHandler viewed.PropertyChanged, view
+        FailsAndLeavesTheUser(Function() viewed.HasErrors)
+        RemoveHandler viewed.PropertyChanged, view
+        viewed.Undo()
+        viewed.Delete()
     End Sub
 
     <Fact>

@@ -71,16 +71,6 @@ Public Class PanelTests
         Assert.Equal(name, CStr(Db.Scalar("SELECT name FROM panel_device WHERE id = @p0", acu.Doors(0).ID)))
     End Sub
 
-    Private Shared Sub ViewFailsOnName(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
-        If e.PropertyName = "Name" Then Throw New InvalidOperationException("The view failed.")
-    End Sub
-
-    ''' <summary>Reading HasErrors fails with the view's exception and leaves the user on the thread.</summary>
-    Private Shared Sub FailsAndLeavesTheUser(hasErrors As Func(Of Boolean))
-        Assert.Throws(Of InvalidOperationException)(Function() hasErrors())
-        Assert.IsType(Of AuroraUser)(System.Threading.Thread.CurrentPrincipal)
-    End Sub
-
     <Fact>
     Public Sub DevicesWithoutANameReportTheirErrors_AndAViewFailingOnThemLeavesTheUserOnTheThread()
         Dim acu = NewUnit()
@@ -89,15 +79,15 @@ Public Class PanelTests
         Assert.True(acu.Inputs(0).HasErrors)
         Assert.Equal("The input must have a name.", acu.Inputs(0)("Name"))
 
-        AddHandler acu.Inputs(1).PropertyChanged, AddressOf ViewFailsOnName
+        AddHandler acu.Inputs(1).PropertyChanged, ViewFailsOn("Name")
         FailsAndLeavesTheUser(Function() acu.Inputs(1).HasErrors)
-        AddHandler acu.AuxiliaryOutputs(0).PropertyChanged, AddressOf ViewFailsOnName
+        AddHandler acu.AuxiliaryOutputs(0).PropertyChanged, ViewFailsOn("Name")
         FailsAndLeavesTheUser(Function() acu.AuxiliaryOutputs(0).HasErrors)
         acu.Doors(1).Name = ""
-        AddHandler acu.Doors(1).PropertyChanged, AddressOf ViewFailsOnName
+        AddHandler acu.Doors(1).PropertyChanged, ViewFailsOn("Name")
         FailsAndLeavesTheUser(Function() acu.Doors(1).HasErrors)
         acu.Doors(0).Name = ""
-        AddHandler acu.Doors(0).PropertyChanged, AddressOf ViewFailsOnName
+        AddHandler acu.Doors(0).PropertyChanged, ViewFailsOn("Name")
         FailsAndLeavesTheUser(Function() acu.HasErrors)
     End Sub
 

@@ -127,6 +127,11 @@ Public Class PeopleTests
         Assert.Throws(Of ArgumentException)(Sub() p.CustomUniqueIdentifier = "ID-1")
         Assert.Throws(Of Valvivio.ValvivioValidationException)(Sub() AuroraPerson.CreatePersonDirect("Ann", p.Surname, p.Type, customUniqueIdentifier:="ID-1"))
         Assert.Throws(Of Valvivio.ValvivioValidationException)(Sub() AuroraPerson.CreatePersonDirect("Ann", p.Surname, p.Type, middleName:="M"))
+        ' A view failing on the address's error leaves the user on the thread.
+        Dim viewed = SavedPerson(NewName("Rule"))
+        viewed.Email = "not-an-address"
+        AddHandler viewed.PropertyChanged, ViewFailsOn("Email")
+        FailsAndLeavesTheUser(Function() viewed.HasErrors)
     End Sub
 
     <Fact>
@@ -251,6 +256,12 @@ Public Class PeopleTests
         Assert.Equal("7", seen.CommonOptionalFields.Single().Value)
         Assert.Equal("South", seen.EnrolledSites.Single().SiteOptionalFields.Single().Value)
         Assert.Throws(Of ArgumentException)(Sub() AuroraPerson.UpdatePersonSiteOptionalFieldDirect(p.ID, common, site, "1"))
+        ' A view failing on a refused value's error leaves the user on the thread.
+        Dim viewed = SavedPerson(NewName("Fields"))
+        viewed.AddPersonOptionalField(common)
+        viewed.CommonOptionalFields.Single().Value = "many"
+        AddHandler viewed.CommonOptionalFields.Single().PropertyChanged, ViewFailsOn("Value")
+        FailsAndLeavesTheUser(Function() viewed.CommonOptionalFields.Single().HasErrors)
     End Sub
 
     <Fact>
@@ -271,6 +282,8 @@ Public Class PeopleTests
         Assert.Equal("Review", seen.Comment)
         Assert.Equal(AuroraSDK.Enums.VisitStatus.Expected, seen.Status)
         Assert.Equal({guest1.ID, guest2.ID}.OrderBy(Function(g) g), seen.Attendees.Select(Function(a) a.ID).OrderBy(Function(g) g))
+        ' The visit read again is one with the scheduled one in a hashed set.
+        Assert.Single(New HashSet(Of Object)({visit, seen}))
     End Sub
 
 End Class

@@ -48,6 +48,8 @@ Public Class SiteConfigurationTests
         Dim other = SiteOf(LoginAs(), siteId)
         other.Groups.First(Function(g) g.Number = 1).IsVisitor = True
         other.SaveGroups()
+        ' Another login's wrapper of the group is one with it in a hashed set.
+        Assert.Single(New HashSet(Of Object)({group, other.Groups.First(Function(g) g.Number = 1)}))
         site.RefreshGroups()
         Assert.True(group.IsVisitor)
         group.Name = "kept"
@@ -67,6 +69,11 @@ Public Class SiteConfigurationTests
         other.Groups(0).Name = NewName("theirs")
         other.SaveGroups()
         Assert.Throws(Of Valvivio.ValvivioConcurrencyException)(Sub() site.SaveGroups())
+        ' A view failing on the blank name's error leaves the user on the thread.
+        Dim viewed = SiteOf(LoginAs(), siteId).Groups(0)
+        viewed.Name = " "
+        AddHandler viewed.PropertyChanged, ViewFailsOn("Name")
+        FailsAndLeavesTheUser(Function() viewed.HasErrors)
     End Sub
 
     <Fact>
@@ -89,6 +96,9 @@ Public Class SiteConfigurationTests
         Dim read = SiteOf(LoginAs(), siteId)
         Dim again = read.Schedules.Single()
         Assert.Equal(schedule.Name, again.Schedule.Name)
+        ' Another login's wrappers of the schedule and its settings are one with these in a hashed set.
+        Assert.Single(New HashSet(Of Object)({schedule, again.Schedule}))
+        Assert.Single(New HashSet(Of Object)({settings, again}))
         Assert.Equal({8, 22}, again.Schedule.WeeklyTimePeriods.Select(Function(p) p.StartHour))
         Assert.Equal(DayOfWeek.Saturday, again.Schedule.WeeklyTimePeriods(1).EndDay)
         Assert.Equal(9, again.Schedule.Holiday2TimePeriods.Single().StartHour)
@@ -157,6 +167,18 @@ Public Class SiteConfigurationTests
         site.RefreshSchedules(True)
         Dim ex = Assert.Throws(Of ValidationException)(Sub() site.SaveSchedules())
         Assert.Contains("deleted by another user", ex.Message)
+
+        ' A view failing on a blank name's error leaves the user on the thread, whether the
+        ' schedule or its settings are asked.
+        Dim viewed = SiteOf(LoginAs(), siteId)
+        Dim unnamed = viewed.CreateSchedule().Schedule
+        unnamed.Name = ""
+        AddHandler unnamed.PropertyChanged, ViewFailsOn("Name")
+        FailsAndLeavesTheUser(Function() unnamed.HasErrors)
+        Dim unnamedSettings = viewed.CreateSchedule()
+        unnamedSettings.Schedule.Name = ""
+        AddHandler unnamedSettings.Schedule.PropertyChanged, ViewFailsOn("Name")
+        FailsAndLeavesTheUser(Function() unnamedSettings.HasErrors)
     End Sub
 
     <Fact>
@@ -187,6 +209,8 @@ Public Class SiteConfigurationTests
         level.Schedule = schedule
         site.SaveDoorGroupAccessLevels()
         Assert.Equal(schedule.ID, SiteOf(LoginAs(), siteId).DoorGroupAccessLevels.Single().Schedule.ID)
+        ' Another login's wrapper of the level is one with it in a hashed set.
+        Assert.Single(New HashSet(Of Object)({level, SiteOf(LoginAs(), siteId).DoorGroupAccessLevels.Single()}))
 
         ' A schedule that another user deleted meanwhile cannot be stored, and the save says so.
         Dim gone = SavedSchedule(site)
@@ -195,6 +219,15 @@ Public Class SiteConfigurationTests
         other.DeleteSchedule(other.Schedules.Single(Function(s) s.Schedule.ID = gone.ID))
         Assert.Throws(Of Valvivio.ValvivioDatabaseException)(Sub() site.SaveDoorGroupAccessLevels())
         Assert.Equal(schedule.ID, SiteOf(LoginAs(), siteId).DoorGroupAccessLevels.Single().Schedule.ID)
+
+        ' A view failing on the error of a schedule not yet saved leaves the user on the thread.
+        Dim viewed = SiteOf(LoginAs(), siteId)
+        Dim unsaved = viewed.CreateSchedule().Schedule
+        unsaved.Name = NewName("sched")
+        Dim viewedLevel = viewed.DoorGroupAccessLevels.Single()
+        viewedLevel.Schedule = unsaved
+        AddHandler viewedLevel.PropertyChanged, ViewFailsOn("Schedule")
+        FailsAndLeavesTheUser(Function() viewedLevel.HasErrors)
     End Sub
 
     <Fact>
@@ -230,6 +263,8 @@ Public Class SiteConfigurationTests
         level.Schedule = schedule
         site.SaveElevatorGroupAccessLevels()
         Assert.Equal(schedule.ID, SiteOf(LoginAs(), siteId).ElevatorGroupAccessLevels.Single().Schedule.ID)
+        ' Another login's wrapper of the level is one with it in a hashed set.
+        Assert.Single(New HashSet(Of Object)({level, SiteOf(LoginAs(), siteId).ElevatorGroupAccessLevels.Single()}))
 
         Dim gone = SavedSchedule(site)
         level.Schedule = gone
@@ -254,6 +289,13 @@ Public Class SiteConfigurationTests
         level.Schedule = schedule
         site.SaveValdaViaGroupAccessLevels()
         Assert.Equal(schedule.ID, SiteOf(LoginAs(), siteId).ValdaViaGroupAccessLevels.Single().Schedule.ID)
+        ' A level stored with a schedule that is none of the door group's: a view failing on that
+        ' error leaves the user on the thread.
+        Dim outside = SavedSchedule(site, Enums.ScheduleTypes.ValdaViaSchedule)
+        Db.Execute("UPDATE valdavia_group_access_level SET time_zone_id = @p0 WHERE site_id = @p1", outside.ID, siteId)
+        Dim viewed = SiteOf(LoginAs(), siteId).ValdaViaGroupAccessLevels.Single()
+        AddHandler viewed.PropertyChanged, ViewFailsOn("Schedule")
+        FailsAndLeavesTheUser(Function() viewed.HasErrors)
     End Sub
 
     <Fact>
@@ -289,6 +331,12 @@ Public Class SiteConfigurationTests
         Assert.True(level.HasErrors)
         Assert.Contains("is not a Valvivio schedule", level("Schedule"))
         Assert.Contains("is not a Valvivio schedule", Assert.Throws(Of ValidationException)(Sub() site.SaveElevatorGroupAccessLevels()).Message)
+        ' A view failing on that error leaves the user on the thread.
+        Dim viewed = SiteOf(LoginAs(), siteId)
+        Dim viewedLevel = viewed.ElevatorGroupAccessLevels.Single()
+        viewedLevel.Schedule = SavedSchedule(viewed, Enums.ScheduleTypes.ValdaViaSchedule)
+        AddHandler viewedLevel.PropertyChanged, ViewFailsOn("Schedule")
+        FailsAndLeavesTheUser(Function() viewedLevel.HasErrors)
     End Sub
 
 End Class

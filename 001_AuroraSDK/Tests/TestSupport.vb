@@ -47,4 +47,17 @@ Public Module TestSupport
         Return id
     End Function
 
+    ''' <summary>A bound view whose handler fails when it is told that the given property changed.</summary>
+    Public Function ViewFailsOn(propertyName As String) As System.ComponentModel.PropertyChangedEventHandler
+        Return Sub(sender, e)
+                   If e.PropertyName = propertyName Then Throw New InvalidOperationException("The view failed.")
+               End Sub
+    End Function
+
+    ''' <summary>Reading HasErrors fails with the view's exception and leaves the user on the thread.</summary>
+    Public Sub FailsAndLeavesTheUser(hasErrors As Func(Of Boolean))
+        Assert.Throws(Of InvalidOperationException)(Function() hasErrors())
+        Assert.IsType(Of AuroraSDK.AuroraUser)(Thread.CurrentPrincipal)
+    End Sub
+
 End Module
