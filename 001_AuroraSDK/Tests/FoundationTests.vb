@@ -162,6 +162,7 @@ Public Class FoundationTests
     Public Sub RegisteredDealerContactRefusesLockedEditsAndTakesTheStoredValuesOnRefresh()
         LoginAs()
         Dim contact = CType(GetType(AuroraDealerContact).GetConstructor(BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, Type.EmptyTypes, Nothing).Invoke(Nothing), AuroraDealerContact)
+        Dim before = Db.Table("SELECT name, web_site FROM application_contact WHERE contact_type = 1").Rows(0)
         Dim stored = NewName("dealer")
         Db.Execute("UPDATE application_contact SET is_registered = true, name = @p0 WHERE contact_type = 1", stored)
         Try
@@ -176,7 +177,7 @@ Public Class FoundationTests
             Assert.Equal(renamed, contact.Name)
             Assert.Equal(site, contact.WebSite)
         Finally
-            Db.Execute("UPDATE application_contact SET is_registered = false WHERE contact_type = 1")
+            Db.Execute("UPDATE application_contact SET is_registered = false, name = @p0, web_site = @p1 WHERE contact_type = 1", before("name"), before("web_site"))
             contact.Refresh()
         End Try
     End Sub
