@@ -67,9 +67,35 @@ Public Class CredentialTests
         Dim info = AuroraCredentialSettingsBySite.GetCredentialSiteSettingsInformationDirect(cred.ID, site.ID, New List(Of String) From {"IsTemporary", "ValidTo"})
         Assert.True(CBool(info("IsTemporary")))
         Assert.Equal(Date.Today.AddDays(7), CDate(info("ValidTo")))
+        ' Undo brings back a stored end date and no limit, from and to no value.
+        settings.LimitedUses = 3
+        settings.ValidTo = Nothing
+        cred.Undo()
+        Assert.Null(settings.LimitedUses)
+        Assert.Equal(Date.Today.AddDays(7), settings.ValidTo.Value)
+        ' The stored temporary group moves from one group to another.
+        settings.TemporaryGroup = site.Groups(0)
+        person.Save()
+        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim stored = CType(GetType(AuroraCredentialSettingsBySite).GetField("_credentialSettings", flags).GetValue(settings), Valvivio.CredentialSettingsBySite)
+        stored.TemporaryGroup = CType(GetType(AuroraGroup).GetMethod("GetGroup", flags).Invoke(site.Groups(1), Nothing), Valvivio.Group)
+        Assert.Equal(site.Groups(1).ID, settings.TemporaryGroup.ID)
+        stored.RejectChanges()
+        ' A user who sees only one of the credential's sites can undo it.
+        Dim other = CreateSite(NewName("CredSite"))
+        Assert.NotNull(cred.AddToSite(LoginAs().Sites.First(Function(x) x.ID = other)))
+        person.Save()
+        Dim userName = NewName("credUser")
+        CreateUser(userName, "pw", {}, site.ID)
+        LoginAs(userName, "pw")
+        Dim seen = AuroraPerson.FindPeople(New AuroraPersonSearchCriteria With {.Surname = person.Surname}).Single(Function(x) x.ID = person.ID).Credentials.Single()
+        Assert.Single(seen.SettingsBySite)
+        seen.Undo()
+        Assert.Single(seen.SettingsBySite)
+        LoginAs()
         Assert.True(cred.RemoveFromSite(site))
         person.Save()
-        Assert.Empty(AuroraCredential.GetAssignedSiteIDs(cred.ID))
+        Assert.Equal({other}, AuroraCredential.GetAssignedSiteIDs(cred.ID))
     End Sub
 
     <Fact>
@@ -173,6 +199,11 @@ Public Class CredentialTests
         Dim same = second.AddCredential(CredentialType.Standard26, card)
         Assert.Throws(Of ValidationException)(Sub() second.Save())
         Assert.NotEmpty(same("CredentialNumber"))
+        ' Corrected on the credential, the number is shown and its error is gone.
+        Dim corrected = Number()
+        CType(GetType(AuroraCredential).GetField("_credential", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(same), Valvivio.Credential).CardNumber = corrected
+        Assert.Equal(corrected, same.CardNumber)
+        Assert.Empty(same("CredentialNumber"))
         same.Delete()
         second.AddCredential(CredentialType.H10304, card)
         second.Save()

@@ -390,7 +390,7 @@ Public Class AuroraCredential
                             sitesetting = New AuroraCredentialSettingsBySite(Me, matchedSite, sbs)
                             AddHandler sitesetting.MarkedForDeletionChanged, AddressOf SettingsBySiteMarkedForDeletionChanged
                             Me._settingsBySite.Add(sitesetting)
-                        Else
+                        ElseIf sitesetting IsNot Nothing Then
                             sitesetting.Synchronize()
                         End If
                     End If
@@ -1163,42 +1163,42 @@ Public Class AuroraCredential
         Dim pd As PropertyDescriptor
         Select Case e.PropertyName
             Case "CardNumber"
-                ' While any card-related error is recorded, the mirrored card, batch and
-                ' credential number fields are left unchanged.
-                If Not Me._propertyErrors.ContainsKey("CardNumber") And Not Me._propertyErrors.ContainsKey("BatchNumber") And Not Me._propertyErrors.ContainsKey("CredentialNumber") Then
-                    If Me._credentialNumber <> Me._credential.CardNumber Then
-                        wasModified = True
-                        Me._credentialNumber = Me._credential.CardNumber
+                ' The mirrored card, batch and credential number fields always follow the raw
+                ' number, so correcting it also clears a card error recorded for the old one.
+                If Me._credentialNumber <> Me._credential.CardNumber Then
+                    wasModified = True
+                    Me._credentialNumber = Me._credential.CardNumber
 
-                        Me._name = Me._credential.Name
-                        If Me._credential.CardNumber IsNot Nothing Then
-                            ' This repeats the constructor's split so all derived fields follow
-                            ' the new raw value. "AB-1234" gives batch "AB" and card number
-                            ' "1234".
-                            Dim index As Integer = _credential.CardNumber.IndexOf("-")
-                            If index > 0 Then
-                                Dim st As Integer = If(_credential.CardNumber.StartsWith("."), 1, 0)
-                                Dim Sub1 As Integer = If(_credential.CardNumber.StartsWith("."), 1, 0)
-                                Me._batch = If(_credential.CardNumber.Substring(st, index - Sub1).Length > 0, _credential.CardNumber.Substring(st, index - Sub1), "")
-                                Me._cardNumber = If(_credential.CardNumber.Substring(index + 1).Length > 0, _credential.CardNumber.Substring(index + 1), "")
+                    Me._name = Me._credential.Name
+                    If Me._credential.CardNumber IsNot Nothing Then
+                        ' This repeats the constructor's split so all derived fields follow
+                        ' the new raw value. "AB-1234" gives batch "AB" and card number
+                        ' "1234".
+                        Dim index As Integer = _credential.CardNumber.IndexOf("-")
+                        If index > 0 Then
+                            Dim st As Integer = If(_credential.CardNumber.StartsWith("."), 1, 0)
+                            Dim Sub1 As Integer = If(_credential.CardNumber.StartsWith("."), 1, 0)
+                            Me._batch = If(_credential.CardNumber.Substring(st, index - Sub1).Length > 0, _credential.CardNumber.Substring(st, index - Sub1), "")
+                            Me._cardNumber = If(_credential.CardNumber.Substring(index + 1).Length > 0, _credential.CardNumber.Substring(index + 1), "")
+                        Else
+                            If Me._credential.CardNumber.StartsWith(".") Then
+                                Me._cardNumber = Me._credential.CardNumber.Substring(1)
                             Else
-                                If Me._credential.CardNumber.StartsWith(".") Then
-                                    Me._cardNumber = Me._credential.CardNumber.Substring(1)
-                                Else
-                                    Me._cardNumber = Me._credential.CardNumber
-                                End If
+                                Me._cardNumber = Me._credential.CardNumber
                             End If
                         End If
-                        If Me._propertyErrors.ContainsKey("CardNumber") Or Me._propertyErrors.ContainsKey("BatchNumber") Or Me._propertyErrors.ContainsKey("CredentialNumber") Then
-                            Me._propertyErrors.Remove(e.PropertyName)
-                        End If
-                        ' One raw card number feeds four properties (card, batch, credential
-                        ' number and name), so each is announced.
-                        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CardNumber"))
-                        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("BatchNumber"))
-                        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CredentialNumber"))
-                        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Name"))
                     End If
+                    If Me._propertyErrors.ContainsKey("CardNumber") Or Me._propertyErrors.ContainsKey("BatchNumber") Or Me._propertyErrors.ContainsKey("CredentialNumber") Then
+                        Me._propertyErrors.Remove("CardNumber")
+                        Me._propertyErrors.Remove("BatchNumber")
+                        Me._propertyErrors.Remove("CredentialNumber")
+                    End If
+                    ' One raw card number feeds four properties (card, batch, credential
+                    ' number and name), so each is announced.
+                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CardNumber"))
+                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("BatchNumber"))
+                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CredentialNumber"))
+                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Name"))
                 End If
 
             Case "PINNumber"
@@ -1242,12 +1242,12 @@ Public Class AuroraCredential
                     Me._isNew = Me._credential.IsNew
                 End If
             Case "LastRefreshed"
-                If Me._lastRefreshed <> Me._credential.LastRefreshed Then
+                If Not Nullable.Equals(Me._lastRefreshed, Me._credential.LastRefreshed) Then
                     wasModified = True
                     Me._lastRefreshed = Me._credential.LastRefreshed
                 End If
             Case "LastUpdate"
-                If Me._lastUpdate <> Me._credential.LastUpdate Then
+                If Not Nullable.Equals(Me._lastUpdate, Me._credential.LastUpdate) Then
                     wasModified = True
                     Me._lastUpdate = Me._credential.LastUpdate
                 End If
@@ -1346,7 +1346,7 @@ Public Class AuroraCredential
         Return Guid.Equals(Me.ID, other)
     End Function
 
-    Public Overloads Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
 
         If other Is Nothing Then
             Return MyBase.Equals(other)
@@ -1362,6 +1362,10 @@ Public Class AuroraCredential
             Return Guid.Equals(Me.ID, DirectCast(other, Valvivio.Credential).ID)
         End If
 
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return ID.GetHashCode()
     End Function
 
 #End Region 'Shared Functions
@@ -1406,8 +1410,11 @@ Public Class AuroraCredential
             Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
             If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
             Dim te As Exception = Nothing
-            CheckForErrors(te)
-            If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
+            Try
+                CheckForErrors(te)
+            Finally
+                If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
+            End Try
             If te IsNot Nothing Then Throw te
             ' The result counts only this credential's own errors. Errors recorded on the site
             ' settings wrappers are not included.

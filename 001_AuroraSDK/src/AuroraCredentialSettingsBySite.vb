@@ -319,7 +319,7 @@ Public Class AuroraCredentialSettingsBySite
             RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("IsTemporary"))
         End If
 
-        If _limitedUses <> _credentialSettings.LimitedUses Then
+        If Not Nullable.Equals(_limitedUses, _credentialSettings.LimitedUses) Then
             _limitedUses = _credentialSettings.LimitedUses
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("LimitedUses"))
         End If
@@ -330,17 +330,17 @@ Public Class AuroraCredentialSettingsBySite
             _markedForDeletion = _credentialSettings.MarkedForDeletion
         End If
 
-        If _originalLimitedUses <> _credentialSettings.OriginalLimitedUses Then
+        If Not Nullable.Equals(_originalLimitedUses, _credentialSettings.OriginalLimitedUses) Then
             _originalLimitedUses = _credentialSettings.OriginalLimitedUses
             RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("OriginalLimitedUses"))
         End If
 
-        If _validFrom <> _credentialSettings.ValidFrom Then
+        If Not Nullable.Equals(_validFrom, _credentialSettings.ValidFrom) Then
             _validFrom = _credentialSettings.ValidFrom
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("ValidFrom"))
         End If
 
-        If _validTo <> _credentialSettings.ValidTo Then
+        If Not Nullable.Equals(_validTo, _credentialSettings.ValidTo) Then
             _validTo = _credentialSettings.ValidTo
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("ValidTo"))
         End If
@@ -359,8 +359,7 @@ Public Class AuroraCredentialSettingsBySite
                 ' the same instance as the site's group.
                 _temporaryGroup = New AuroraGroup(_credentialSettings.TemporaryGroup)
             End If
-            ' A temporary-group change is reported to bound views under the IsTemporary name.
-            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("IsTemporary"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("TemporaryGroup"))
         End If
     End Sub
 
@@ -376,12 +375,13 @@ Public Class AuroraCredentialSettingsBySite
             Select Case e.PropertyName
                 Case "TemporaryGroup"
                     ' AndAlso binds tighter than OrElse, so the pending-error check guards
-                    ' only the first case. The two cases where one side is Nothing are taken
-                    ' even while an error is pending.
+                    ' only the first case. The cases where one side is Nothing, or where the
+                    ' data layer now holds another group, are taken even while an error is pending.
                     If Not _propertyErrors.ContainsKey("TemporaryGroup") AndAlso
                         (_credentialSettings.TemporaryGroup IsNot Nothing AndAlso _temporaryGroup IsNot Nothing AndAlso _temporaryGroup.Equals(_credentialSettings.TemporaryGroup)) OrElse
                         (_credentialSettings.TemporaryGroup Is Nothing And _temporaryGroup IsNot Nothing) OrElse
-                        (_credentialSettings.TemporaryGroup IsNot Nothing And _temporaryGroup Is Nothing) Then
+                        (_credentialSettings.TemporaryGroup IsNot Nothing And _temporaryGroup Is Nothing) OrElse
+                        (_credentialSettings.TemporaryGroup IsNot Nothing AndAlso _temporaryGroup IsNot Nothing AndAlso Not _temporaryGroup.Equals(_credentialSettings.TemporaryGroup)) Then
                         'either the save failed and we want to reset it to the settings value, OR the save succeeded and the Property Changed is being thrown...either way, we need to set it to what it already is
                         fireEvent = True
                         If _credentialSettings.TemporaryGroup IsNot Nothing Then
@@ -419,28 +419,28 @@ Public Class AuroraCredentialSettingsBySite
                     End If
                 Case "LimitedUses"
                     If Not _propertyErrors.ContainsKey("LimitedUses") Then
-                        If _limitedUses <> _credentialSettings.LimitedUses Then
+                        If Not Nullable.Equals(_limitedUses, _credentialSettings.LimitedUses) Then
                             _limitedUses = _credentialSettings.LimitedUses
                             fireEvent = True
                         End If
                     End If
                 Case "OriginalLimitedUses"
                     If Not _propertyErrors.ContainsKey("OriginalLimitedUses") Then
-                        If _originalLimitedUses <> _credentialSettings.OriginalLimitedUses Then
+                        If Not Nullable.Equals(_originalLimitedUses, _credentialSettings.OriginalLimitedUses) Then
                             _originalLimitedUses = CType(_credentialSettings.OriginalLimitedUses, Integer?)
                             fireEvent = True
                         End If
                     End If
                 Case "ValidFrom"
                     If Not _propertyErrors.ContainsKey("ValidFrom") Then
-                        If _validFrom <> _credentialSettings.ValidFrom Then
+                        If Not Nullable.Equals(_validFrom, _credentialSettings.ValidFrom) Then
                             _validFrom = _credentialSettings.ValidFrom
                             fireEvent = True
                         End If
                     End If
                 Case "ValidTo"
                     If Not _propertyErrors.ContainsKey("ValidTo") Then
-                        If _validTo <> _credentialSettings.ValidTo Then
+                        If Not Nullable.Equals(_validTo, _credentialSettings.ValidTo) Then
                             _validTo = _credentialSettings.ValidTo
                             fireEvent = True
                         End If
@@ -469,7 +469,7 @@ Public Class AuroraCredentialSettingsBySite
                     Dim grpId = grp.id
                     ' Groups already in the cache are skipped, so an add the cache already
                     ' holds does not create a duplicate entry.
-                    If (From x As AuroraGroup In _groups Where x.Equals(grpId)).FirstOrDefault Is Nothing Then _groups.Add((From x As AuroraGroup In _site.Groups Where x.ID = CType(grpId, Guid)).FirstOrDefault)
+                    If (From x As AuroraGroup In _groups Where x IsNot Nothing AndAlso x.Equals(grpId)).FirstOrDefault Is Nothing Then _groups.Add((From x As AuroraGroup In _site.Groups Where x.ID = CType(grpId, Guid)).FirstOrDefault)
                 Next
                 ' A successful add clears any pending AssignedGroups error. A remove leaves it
                 ' in place.
@@ -477,7 +477,7 @@ Public Class AuroraCredentialSettingsBySite
             Case NotifyCollectionChangedAction.Remove
                 For Each grp In e.OldItems
                     Dim grpId As Guid = CType(grp.id, Guid)
-                    Dim foundGroup As AuroraGroup = (From x As AuroraGroup In _groups Where x.Equals(grpId)).FirstOrDefault
+                    Dim foundGroup As AuroraGroup = (From x As AuroraGroup In _groups Where x IsNot Nothing AndAlso x.Equals(grpId)).FirstOrDefault
                     If foundGroup IsNot Nothing Then _groups.Remove(foundGroup)
                 Next
         End Select
@@ -491,7 +491,7 @@ Public Class AuroraCredentialSettingsBySite
         Return (Object.Equals(_credential.ID, other._credential.ID) AndAlso Object.Equals(Site.ID, other.Site.ID))
     End Function
 
-    Public Overloads Function Equals(ByVal other As Object) As Boolean
+    Public Overloads Overrides Function Equals(ByVal other As Object) As Boolean
         ' Object.Equals returns False for Nothing, so this always gives False.
         If other Is Nothing Then Return MyBase.Equals(other)
         If Not TypeOf other Is AuroraCredentialSettingsBySite AndAlso Not TypeOf other Is Valvivio.CredentialSettingsBySite Then Return False
@@ -507,6 +507,11 @@ Public Class AuroraCredentialSettingsBySite
             Case Else
                 Return False
         End Select
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        ' The same key as Equals: the credential and the site.
+        Return _credential.ID.GetHashCode() Xor Site.ID.GetHashCode()
     End Function
 
     Public ReadOnly Property [Error] As String Implements IDataErrorInfo.Error
@@ -541,8 +546,11 @@ Public Class AuroraCredentialSettingsBySite
             ' Every read runs the full data-layer validation. Because that rebuilds the error
             ' list, errors recorded by the setters are lost unless validation reports them
             ' again.
-            CheckForErrors(caughtEx)
-            If user IsNot Nothing Then user.EndBaseClassOperation(requesterPrincipal)
+            Try
+                CheckForErrors(caughtEx)
+            Finally
+                If user IsNot Nothing Then user.EndBaseClassOperation(requesterPrincipal)
+            End Try
             If caughtEx IsNot Nothing Then Throw caughtEx
             Return _propertyErrors.Count > 0
         End Get
