@@ -73,6 +73,14 @@ Public Class CredentialTests
         cred.Undo()
         Assert.Null(settings.LimitedUses)
         Assert.Equal(Date.Today.AddDays(7), settings.ValidTo.Value)
+        ' A view failing on a recorded error leaves the user on the thread.
+        Dim held = cred.SettingsBySite.Single()
+        held.LimitedUses = -1
+        Dim fails = ViewFailsOn("LimitedUses")
+        AddHandler held.PropertyChanged, fails
+        FailsAndLeavesTheUser(Function() held.HasErrors)
+        RemoveHandler held.PropertyChanged, fails
+        cred.Undo()
         ' The stored temporary group moves from one group to another.
         settings.TemporaryGroup = site.Groups(0)
         person.Save()
