@@ -89,6 +89,18 @@ Public Class CredentialTests
         stored.TemporaryGroup = CType(GetType(AuroraGroup).GetMethod("GetGroup", flags).Invoke(site.Groups(1), Nothing), Valvivio.Group)
         Assert.Equal(site.Groups(1).ID, settings.TemporaryGroup.ID)
         stored.RejectChanges()
+        ' Another user adds a group to the site and gives it to the credential; after a refresh
+        ' a group taken away here can be given back.
+        Dim added = Guid.NewGuid()
+        Db.Execute("INSERT INTO access_group (id, site_id, number, name, active, last_update) VALUES (@p0, @p1, 3, 'Group 3', true, clock_timestamp())", added, site.ID)
+        Db.Execute("INSERT INTO credential_site_group (settings_id, group_id) SELECT id, @p1 FROM credential_site WHERE credential_id = @p0", cred.ID, added)
+        site.RefreshGroups()
+        person.Refresh()
+        held = cred.SettingsBySite.Single()
+        Assert.Equal(3, held.AssignedGroups.Count)
+        held.RemoveGroup(site.Groups(1))
+        held.AddToGroup(site.Groups(1))
+        Assert.Contains(site.Groups(1), held.AssignedGroups)
         ' A user who sees only one of the credential's sites can undo it.
         Dim other = CreateSite(NewName("CredSite"))
         Assert.NotNull(cred.AddToSite(LoginAs().Sites.First(Function(x) x.ID = other)))
@@ -124,6 +136,15 @@ Public Class CredentialTests
         cred.Undo()
         Assert.Equal(pin, cred.PINNumber)
         Assert.False(cred.HasErrors)
+        ' While a refused PIN waits, a description and state stored meanwhile show after a
+        ' refresh that keeps it.
+        cred.PINNumber = "12ab"
+        AuroraCredential.UpdateCredentialDirect(cred.ID, New Dictionary(Of String, Object) From {{"Description", "Stored"}, {"IsActive", False}})
+        person.Refresh(True)
+        Assert.Equal("Stored", cred.Description)
+        Assert.False(cred.IsActive)
+        Assert.NotEmpty(cred("PINNumber"))
+        cred.Undo()
         cred.PINNumber = "4321"
         cred.Description = "Lobby"
         person.Save()
@@ -159,6 +180,12 @@ Public Class CredentialTests
             noMail.Save()
             Dim ex = Assert.Throws(Of Exception)(Sub() other.SendMobileCredential())
             Assert.Equal(Valvivio.Utils.GetResource("MobileBLENoEmail"), ex.Message)
+            Assert.Same(user, Threading.Thread.CurrentPrincipal)
+            ' A send refused for the address leaves the user on the thread too.
+            Dim typo = NewPerson("ann," & NewName("holder") & "@example.com")
+            Dim typoCred = typo.AddCredential(CredentialType.MobileBLE, MobileFile(key, Number() & vbTab & regKey & "y"))
+            typo.Save()
+            Assert.ThrowsAny(Of Exception)(Sub() typoCred.SendMobileCredential())
             Assert.Same(user, Threading.Thread.CurrentPrincipal)
             Assert.Throws(Of ArgumentException)(Sub() person.AddCredential(CredentialType.MobileBLE, New Byte() {1, 2, 3}))
             Assert.Same(user, Threading.Thread.CurrentPrincipal)
@@ -230,6 +257,10 @@ Public Class CredentialTests
             settings.ExtendedPin = True
             cred.PINNumber = "123456"
             Assert.False(cred.HasErrors)
+            ' A view failing on the recorded error leaves the user on the thread.
+            cred.PINNumber = "1234567"
+            AddHandler cred.PropertyChanged, ViewFailsOn("PINNumber")
+            FailsAndLeavesTheUser(Function() cred.HasErrors)
         Finally
             settings.RejectChanges()
         End Try

@@ -659,40 +659,44 @@ Public Class AuroraCredential
         Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
         Dim te As Exception = Nothing
-        If Me._person IsNot Nothing Then
-            ' The order of checks decides which message the caller gets. A missing person comes
-            ' first, then an unsaved credential, then a wrong type, then a missing e-mail address,
-            ' and a failed send comes last.
-            If Not Me._credential.IsNew AndAlso Me._credential.Type = Valvivio.Enums.CredentialType.MobileAccess Then
-                Dim email As String = Me._person.Email
-                If email IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(email) Then
-                    'we have what we need. Send away
-                    Dim subject As String = Utils.GetResource("MobileBLEEmailSubject")
-                    ' The body resource takes the person's name as {0} and the upper-cased
-                    ' registration key as {1}.
-                    Dim body As String = String.Format(Utils.GetResource("MobileBLEEmailBody"), Me._person.Name, Me._credential.RegistrationKey.ToUpper)
-                    Dim emails = New List(Of String)
+        Try
+            If Me._person IsNot Nothing Then
+                ' The order of checks decides which message the caller gets. A missing person comes
+                ' first, then an unsaved credential, then a wrong type, then a missing e-mail address,
+                ' and a failed send comes last.
+                If Not Me._credential.IsNew AndAlso Me._credential.Type = Valvivio.Enums.CredentialType.MobileAccess Then
+                    Dim email As String = Me._person.Email
                     If email IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(email) Then
-                        emails.Add(email)
+                        'we have what we need. Send away
+                        Dim subject As String = Utils.GetResource("MobileBLEEmailSubject")
+                        ' The body resource takes the person's name as {0} and the upper-cased
+                        ' registration key as {1}.
+                        Dim body As String = String.Format(Utils.GetResource("MobileBLEEmailBody"), Me._person.Name, Me._credential.RegistrationKey.ToUpper)
+                        Dim emails = New List(Of String)
+                        If email IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(email) Then
+                            emails.Add(email)
+                        End If
+                        ' When SendEmail returns False, that is turned into an exception. A successful
+                        ' send returns normally.
+                        If emails.Count > 0 AndAlso Not ApplicationSettings.SMTP.SendEmail(emails.ToArray, subject, body, Nothing, False) Then
+                            te = New Exception(Utils.GetResource("CouldNotSendEmail"))
+                        End If
+                    Else
+                        te = New Exception(Utils.GetResource("MobileBLENoEmail"))
                     End If
-                    ' When SendEmail returns False, that is turned into an exception. A successful
-                    ' send returns normally.
-                    If emails.Count > 0 AndAlso Not ApplicationSettings.SMTP.SendEmail(emails.ToArray, subject, body, Nothing, False) Then
-                        te = New Exception(Utils.GetResource("CouldNotSendEmail"))
-                    End If
-                Else
-                    te = New Exception(Utils.GetResource("MobileBLENoEmail"))
-                End If
 
-            ElseIf Me._credential.IsNew Then
-                te = New Exception(Utils.GetResource("PersonSaveRequired"))
-            ElseIf Me._credential.Type <> Valvivio.Enums.CredentialType.MobileAccess Then
-                te = New Exception(Utils.GetResource("MobileCredentialSendOnly"))
+                ElseIf Me._credential.IsNew Then
+                    te = New Exception(Utils.GetResource("PersonSaveRequired"))
+                ElseIf Me._credential.Type <> Valvivio.Enums.CredentialType.MobileAccess Then
+                    te = New Exception(Utils.GetResource("MobileCredentialSendOnly"))
+                End If
+            Else
+                te = New Exception(Utils.GetResource("PersonNoLongerExists"))
             End If
-        Else
-            te = New Exception(Utils.GetResource("PersonNoLongerExists"))
-        End If
-        If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
+        Finally
+            ' The operation is ended on every path, also when sending throws.
+            If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
+        End Try
         If te IsNot Nothing Then Throw te
     End Sub
 
@@ -1208,7 +1212,7 @@ Public Class AuroraCredential
                 End If
 
             Case "Description"
-                If Not Me._propertyErrors.ContainsKey("PINNumber") AndAlso Me._description <> Me._credential.Description Then
+                If Not Me._propertyErrors.ContainsKey("Description") AndAlso Me._description <> Me._credential.Description Then
                     wasModified = True
                     Me._description = Me._credential.Description
                 End If
@@ -1222,7 +1226,7 @@ Public Class AuroraCredential
                 Me._type = Me._credential.Type
 
             Case "IsActive"
-                If Not Me._propertyErrors.ContainsKey("PINNumber") AndAlso Me._isActive <> Me._credential.IsActive Then
+                If Not Me._propertyErrors.ContainsKey("IsActive") AndAlso Me._isActive <> Me._credential.IsActive Then
                     wasModified = True
                     Me._isActive = Me._credential.IsActive
                 End If
