@@ -100,7 +100,7 @@ Public Class AuroraImage
             End If
             ' The failure is held until EndBaseClassOperation has run in Finally and is then
             ' raised again, so a started operation is always ended.
-            Dim horror As Exception = Nothing
+            Dim caughtEx As Exception = Nothing
             Try
                 If TypeOf _keyscanImage.Parent Is Valvivio.Person Then
                     CType(_keyscanImage.Parent, Valvivio.Person).Photos.Remove(_keyscanImage)
@@ -110,13 +110,13 @@ Public Class AuroraImage
                     Throw New InvalidOperationException("You cannot delete photos for this type.")
                 End If
             Catch ex As Exception
-                horror = ex
+                caughtEx = ex
             Finally
                 If auser IsNot Nothing Then
                     auser.EndBaseClassOperation()
                 End If
-                If horror IsNot Nothing Then
-                    Throw horror
+                If caughtEx IsNot Nothing Then
+                    Throw caughtEx
                 End If
             End Try
         End If
@@ -143,7 +143,7 @@ Public Class AuroraImage
             If auser IsNot Nothing Then
                 auser.StartBaseClassOperation()
             End If
-            Dim horror As Exception = Nothing
+            Dim caughtEx As Exception = Nothing
             Try
                 If TypeOf _keyscanImage.Parent Is Valvivio.Person Then
                     ' Extension is assigned before Image. If assigning Image throws, the new
@@ -156,13 +156,13 @@ Public Class AuroraImage
                     Throw New InvalidOperationException("You cannot edit photos for this type.")
                 End If
             Catch ex As Exception
-                horror = ex
+                caughtEx = ex
             Finally
                 If auser IsNot Nothing Then
                     auser.EndBaseClassOperation()
                 End If
-                If horror IsNot Nothing Then
-                    Throw horror
+                If caughtEx IsNot Nothing Then
+                    Throw caughtEx
                 End If
             End Try
         End If
@@ -180,7 +180,7 @@ Public Class AuroraImage
             If auser IsNot Nothing Then
                 auser.StartBaseClassOperation()
             End If
-            Dim horror As Exception = Nothing
+            Dim caughtEx As Exception = Nothing
             Try
                 If TypeOf _keyscanImage.Parent Is Valvivio.Person Then
                     ' Unlike Delete and Edit, this method sets the flag only once the parent
@@ -195,13 +195,13 @@ Public Class AuroraImage
                     Throw New InvalidOperationException("You cannot set the default photo for this type.")
                 End If
             Catch ex As Exception
-                horror = ex
+                caughtEx = ex
             Finally
                 If auser IsNot Nothing Then
                     auser.EndBaseClassOperation()
                 End If
-                If horror IsNot Nothing Then
-                    Throw horror
+                If caughtEx IsNot Nothing Then
+                    Throw caughtEx
                 End If
             End Try
         End If
