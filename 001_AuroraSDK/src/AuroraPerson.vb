@@ -937,7 +937,6 @@ Public Class AuroraPerson
                     ' overwritten.
                     Dim tp = err.Instance.GetType
                     If tp Is GetType(Valvivio.Person) Then
-                        Dim kPerson = CType(err.Instance, Valvivio.Person)
                         For Each prop In err.PropertyNames
                             Dim propertyName As String = prop
                             ' The inner name Accessibility is stored under this class's
@@ -2215,7 +2214,6 @@ Public Class AuroraPerson
                     ' only names that are properties of this class are recorded.
                     Dim tp = err.Instance.GetType
                     If tp Is GetType(Valvivio.Person) Then
-                        Dim kPerson = CType(err.Instance, Valvivio.Person)
                         For Each prop In err.PropertyNames
                             Dim propertyName As String = prop
                             If prop = NameOf(Valvivio.Person.Accessibility) Then
