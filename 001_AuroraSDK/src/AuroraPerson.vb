@@ -1688,9 +1688,9 @@ Public Class AuroraPerson
         Dim user = AuroraUser.GetCurrentAuroraUser()
         user?.StartBaseClassOperation()
         Try
-            Dim kOptField As New List(Of Valvivio.OptionalField)(From opt In optionalFields Select opt.GetOptionalField)
+            Dim kOptFields As New List(Of Valvivio.OptionalField)(From opt In optionalFields Select opt.GetOptionalField)
             ' With no site given, Nothing is passed on as the site.
-            Dim props As Dictionary(Of Guid, Object) = Valvivio.PersonPool.GetPersonOptionalFieldDirect(personID, kOptField, site?.GetSite)
+            Dim props As Dictionary(Of Guid, Object) = Valvivio.PersonPool.GetPersonOptionalFieldDirect(personID, kOptFields, site?.GetSite)
             Dim returnVal As Dictionary(Of AuroraOptionalField, Object) = Nothing
             If props IsNot Nothing Then
                 returnVal = New Dictionary(Of AuroraOptionalField, Object)
