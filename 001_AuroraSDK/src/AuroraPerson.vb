@@ -937,7 +937,6 @@ Public Class AuroraPerson
                     ' overwritten.
                     Dim tp = err.Instance.GetType
                     If tp Is GetType(Valvivio.Person) Then
-                        Dim kPerson = CType(err.Instance, Valvivio.Person)
                         For Each prop In err.PropertyNames
                             Dim propertyName As String = prop
                             ' The inner name Accessibility is stored under this class's
@@ -1689,9 +1688,9 @@ Public Class AuroraPerson
         Dim user = AuroraUser.GetCurrentAuroraUser()
         user?.StartBaseClassOperation()
         Try
-            Dim kOptField As New List(Of Valvivio.OptionalField)(From opt In optionalFields Select opt.GetOptionalField)
+            Dim kOptFields As New List(Of Valvivio.OptionalField)(From opt In optionalFields Select opt.GetOptionalField)
             ' With no site given, Nothing is passed on as the site.
-            Dim props As Dictionary(Of Guid, Object) = Valvivio.PersonPool.GetPersonOptionalFieldDirect(personID, kOptField, site?.GetSite)
+            Dim props As Dictionary(Of Guid, Object) = Valvivio.PersonPool.GetPersonOptionalFieldDirect(personID, kOptFields, site?.GetSite)
             Dim returnVal As Dictionary(Of AuroraOptionalField, Object) = Nothing
             If props IsNot Nothing Then
                 returnVal = New Dictionary(Of AuroraOptionalField, Object)
@@ -2215,7 +2214,6 @@ Public Class AuroraPerson
                     ' only names that are properties of this class are recorded.
                     Dim tp = err.Instance.GetType
                     If tp Is GetType(Valvivio.Person) Then
-                        Dim kPerson = CType(err.Instance, Valvivio.Person)
                         For Each prop In err.PropertyNames
                             Dim propertyName As String = prop
                             If prop = NameOf(Valvivio.Person.Accessibility) Then
