@@ -324,11 +324,11 @@ Public Class AuroraDoorControlUnit
                 currentUser?.StartBaseClassOperation()
                 Dim caughtEx As Exception = Nothing
                 Try
-                    Dim IOCBInpuList As Valvivio.IOCBList = _acu.IOCBInputs
+                    Dim iocbInputList As Valvivio.IOCBList = _acu.IOCBInputs
 
                     ' When the ACU has no IOCB list, the property returns Nothing rather than an
                     ' empty collection, and the next read tries again. Callers test for Nothing.
-                    If IOCBInpuList IsNot Nothing Then _iocbInputs = New System.Collections.ObjectModel.ObservableCollection(Of AuroraIOCBInput)(IOCBInpuList.Select(Function(i) _
+                    If iocbInputList IsNot Nothing Then _iocbInputs = New System.Collections.ObjectModel.ObservableCollection(Of AuroraIOCBInput)(iocbInputList.Select(Function(i) _
                         New AuroraIOCBInput(i, Me)))
                 Catch ex As Exception
                     caughtEx = ex
@@ -349,9 +349,9 @@ Public Class AuroraDoorControlUnit
                 currentUser?.StartBaseClassOperation()
                 Dim caughtEx As Exception = Nothing
                 Try
-                    Dim iocbOuputList As Valvivio.IOCBList = _acu.IOCBOutputs
+                    Dim iocbOutputList As Valvivio.IOCBList = _acu.IOCBOutputs
 
-                    If iocbOuputList IsNot Nothing Then _iocbOutputs = New System.Collections.ObjectModel.ObservableCollection(Of AuroraIOCBOutput)(iocbOuputList.Select(Function(i) _
+                    If iocbOutputList IsNot Nothing Then _iocbOutputs = New System.Collections.ObjectModel.ObservableCollection(Of AuroraIOCBOutput)(iocbOutputList.Select(Function(i) _
                         New AuroraIOCBOutput(i, Me)))
                 Catch ex As Exception
                     caughtEx = ex
