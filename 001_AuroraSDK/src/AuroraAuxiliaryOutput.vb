@@ -462,8 +462,8 @@ Public Class AuroraAuxiliaryOutput
 
                     If Not AuroraSchedule.NotApplicable.Equals(_auxOutput.AssignedTimeZone) Then
 
-                        Dim siteMatch = _acu.Site
-                        Dim match = siteMatch.Schedules.FirstOrDefault(Function(x) x.Schedule.Equals(_auxOutput.AssignedTimeZone))
+                        Dim site = _acu.Site
+                        Dim match = site.Schedules.FirstOrDefault(Function(x) x.Schedule.Equals(_auxOutput.AssignedTimeZone))
                         If match IsNot Nothing Then
 
                             _assignedTimeZone = match.Schedule
@@ -473,9 +473,9 @@ Public Class AuroraAuxiliaryOutput
                             ' A schedule missing from the site list triggers one refresh of that
                             ' list and a second search. If it is still absent, NotApplicable is
                             ' used, so this path never leaves the field Nothing.
-                            siteMatch.RefreshSchedules()
+                            site.RefreshSchedules()
 
-                            match = siteMatch.Schedules.FirstOrDefault(Function(x) x.Schedule.Equals(_auxOutput.AssignedTimeZone))
+                            match = site.Schedules.FirstOrDefault(Function(x) x.Schedule.Equals(_auxOutput.AssignedTimeZone))
                             If match IsNot Nothing Then
 
                                 _assignedTimeZone = match.Schedule
@@ -680,9 +680,9 @@ Public Class AuroraAuxiliaryOutput
     Friend Sub ClearErrors()
         ' The keys are copied before Clear so every formerly failing property is notified. The
         ' notifications are raised after the dictionary is empty, so handlers see no error.
-        Dim listOfProperteies As List(Of String) = _propertyErrors.Keys.ToList
+        Dim propertyNames As List(Of String) = _propertyErrors.Keys.ToList
         _propertyErrors.Clear()
-        For Each propertyName In listOfProperteies
+        For Each propertyName In propertyNames
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
         Next
     End Sub
