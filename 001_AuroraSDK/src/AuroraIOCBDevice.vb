@@ -173,19 +173,19 @@ Public MustInherit Class AuroraIOCBDevice
         ' True means the incoming notice is re-raised under its own name at the end. Cases that
         ' raise a renamed notice set it to False to avoid a second notice; for Name and Timer,
         ' False means the value did not change.
-        Dim ignorePropertyChanged As Boolean = True
+        Dim forwardPropertyChanged As Boolean = True
 
         Select Case e.PropertyName
             Case "Name"
                 If String.Compare(_name, _iocb.Name) = 0 Then
-                    ignorePropertyChanged = False
+                    forwardPropertyChanged = False
                 Else
                     _name = _iocb.Name
                 End If
 
             Case "Timer"
                 If _timer = _iocb.Timer Then
-                    ignorePropertyChanged = False
+                    forwardPropertyChanged = False
                 Else
                     _timer = _iocb.Timer
                 End If
@@ -195,7 +195,7 @@ Public MustInherit Class AuroraIOCBDevice
                     _armedStatus = _iocb.ArmedStatus
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Status"))
 
-                    ignorePropertyChanged = False
+                    forwardPropertyChanged = False
                 End If
             Case "ArmedStatusLastUpdate"
                 If DateTime.Equals(_armedStatusUpdated, _iocb.ArmedStatusLastUpdate) Then
@@ -211,7 +211,7 @@ Public MustInherit Class AuroraIOCBDevice
                     _armedStatusReason = _iocb.ArmedStatusReason
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("StatusReason"))
 
-                    ignorePropertyChanged = False
+                    forwardPropertyChanged = False
                 End If
 
             Case "Status"
@@ -221,7 +221,7 @@ Public MustInherit Class AuroraIOCBDevice
                     _alarmStatus = _iocb.Status
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("AlarmStatus"))
 
-                    ignorePropertyChanged = False
+                    forwardPropertyChanged = False
                 End If
 
             Case "TroubleStatus"
@@ -231,7 +231,7 @@ Public MustInherit Class AuroraIOCBDevice
                     _troubleStatus = _iocb.TroubleStatus
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("TroubleStatus"))
 
-                    ignorePropertyChanged = False
+                    forwardPropertyChanged = False
                 End If
 
             Case "AssignedTimeZone"
@@ -271,7 +271,7 @@ Public MustInherit Class AuroraIOCBDevice
 
         ' GetProperties uses the runtime type, so subclass properties such as AlarmStatus count; a
         ' name with no matching property is dropped.
-        If ignorePropertyChanged AndAlso TypeDescriptor.GetProperties(Me)(e.PropertyName) IsNot Nothing Then RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(e.PropertyName))
+        If forwardPropertyChanged AndAlso TypeDescriptor.GetProperties(Me)(e.PropertyName) IsNot Nothing Then RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(e.PropertyName))
     End Sub
 
 #Region "Operator Overrides"
