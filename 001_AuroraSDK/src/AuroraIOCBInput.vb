@@ -54,7 +54,7 @@ Public Class AuroraIOCBInput
         If user IsNot Nothing Then user.StartBaseClassOperation()
 
         ' Held so EndBaseClassOperation runs before the exception is rethrown.
-        Dim _exception As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             Dim lastStatus As Enums.IOCBStatus = _armedStatus
 
@@ -68,12 +68,12 @@ Public Class AuroraIOCBInput
                 _iocb.RefreshStatus()
             End If
         Catch ex As Exception
-            _exception = ex
+            caughtEx = ex
         End Try
 
         If user IsNot Nothing Then user.EndBaseClassOperation()
 
-        If _exception IsNot Nothing Then Throw _exception
+        If caughtEx IsNot Nothing Then Throw caughtEx
 
         Return returnGUID
     End Function

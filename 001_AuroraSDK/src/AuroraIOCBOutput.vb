@@ -37,7 +37,7 @@ Public Class AuroraIOCBOutput
         If user IsNot Nothing Then user.StartBaseClassOperation()
 
         ' Held so EndBaseClassOperation runs before the exception is rethrown.
-        Dim _exception As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             Dim lastStatus As Enums.IOCBStatus = _armedStatus
 
@@ -51,12 +51,12 @@ Public Class AuroraIOCBOutput
                 _iocb.RefreshStatus()
             End If
         Catch ex As Exception
-            _exception = ex
+            caughtEx = ex
         End Try
 
         If user IsNot Nothing Then user.EndBaseClassOperation()
 
-        If _exception IsNot Nothing Then Throw _exception
+        If caughtEx IsNot Nothing Then Throw caughtEx
 
         Return returnGUID
     End Function
@@ -79,7 +79,7 @@ Public Class AuroraIOCBOutput
         Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
         If user IsNot Nothing Then user.StartBaseClassOperation()
 
-        Dim _exception As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             Dim lastStatus As Enums.IOCBStatus = _armedStatus
 
@@ -93,12 +93,12 @@ Public Class AuroraIOCBOutput
                 _iocb.RefreshStatus()
             End If
         Catch ex As Exception
-            _exception = ex
+            caughtEx = ex
         End Try
 
         If user IsNot Nothing Then user.EndBaseClassOperation()
 
-        If _exception IsNot Nothing Then Throw _exception
+        If caughtEx IsNot Nothing Then Throw caughtEx
 
         Return returnGUID
     End Function
@@ -123,7 +123,7 @@ Public Class AuroraIOCBOutput
         Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
         If user IsNot Nothing Then user.StartBaseClassOperation()
 
-        Dim _exception As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             returnGUID = _iocb.Pulse()
             ' Waits out the pulse as well: refresh wait plus the output's Timer, both in seconds.
@@ -131,12 +131,12 @@ Public Class AuroraIOCBOutput
             System.Threading.Thread.Sleep((refreshWaitTime * 1000) + (_iocb.Timer * 1000))
             _iocb.RefreshStatus()
         Catch ex As Exception
-            _exception = ex
+            caughtEx = ex
         End Try
 
         If user IsNot Nothing Then user.EndBaseClassOperation()
 
-        If _exception IsNot Nothing Then Throw _exception
+        If caughtEx IsNot Nothing Then Throw caughtEx
 
         Return returnGUID
     End Function
