@@ -668,8 +668,8 @@ Public Class AuroraDoor
     Public ReadOnly Property [Error] As String Implements IDataErrorInfo.Error
         Get
             Dim sb As New StringBuilder
-            For Each msg In _propertyErrors.Keys
-                sb.AppendLine($"({Me.Name}) {msg}: {_propertyErrors.Item(msg)}")
+            For Each propertyName In _propertyErrors.Keys
+                sb.AppendLine($"({Me.Name}) {propertyName}: {_propertyErrors.Item(propertyName)}")
             Next
             Return sb.ToString
         End Get
