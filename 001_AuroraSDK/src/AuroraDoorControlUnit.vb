@@ -1069,7 +1069,7 @@ Public Class AuroraDoorControlUnit
         currentUser?.StartBaseClassOperation()
         Dim caughtEx As Exception = Nothing
         Try
-            EnableLockDown = _acu.ChangeLockDownState(CType(2, Valvivio.Enums.LockDownStatus))
+            EnableLockDown = _acu.ChangeLockDownState(Valvivio.Enums.LockDownStatus.Enabled)
             '1) Refresh the status of the ACU so it updates all users
             _acu.RefreshLockDownStatus()
             System.Threading.Thread.Sleep(refreshWaitTime * 1000)
@@ -1103,7 +1103,7 @@ Public Class AuroraDoorControlUnit
         currentUser?.StartBaseClassOperation()
         Dim caughtEx As Exception = Nothing
         Try
-            DisableLockDown = _acu.ChangeLockDownState(CType(3, Valvivio.Enums.LockDownStatus))
+            DisableLockDown = _acu.ChangeLockDownState(Valvivio.Enums.LockDownStatus.Disabled)
             '1) Refresh the status of the ACU so it updates all users
             _acu.RefreshLockDownStatus()
             System.Threading.Thread.Sleep(refreshWaitTime * 1000)
