@@ -579,7 +579,7 @@ Public Class AuroraDoorControlUnit
 
                 ' This indexes the first item, so it assumes a non-empty list whenever the list is
                 ' not Nothing.
-                If IOCBInputs(0).Status = 0 Then
+                If IOCBInputs(0).Status = Enums.IOCBStatus.Unknown Then
                     'Send the package. The reply to this package will notify all connected users of the ACU's status, thereby
                     'updating all components, so we don't need to refresh anything yet.
                     RefreshIOCBInputStatuses = _acu.RefreshIOCBInputStatus
@@ -686,7 +686,7 @@ Public Class AuroraDoorControlUnit
 
                 ' This indexes the first item, so it assumes a non-empty list whenever the list is
                 ' not Nothing.
-                If IOCBOutputs(0).Status = 0 Then
+                If IOCBOutputs(0).Status = Enums.IOCBStatus.Unknown Then
                     'Send the package. The reply to this package will notify all connected users of the ACU's status, thereby
                     'updating all components, so we don't need to refresh anything yet.
                     RefreshIOCBOutputStatuses = _acu.RefreshIOCBOutputStatus
