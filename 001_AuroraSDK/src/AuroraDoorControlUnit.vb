@@ -1380,7 +1380,6 @@ Public Class AuroraDoorControlUnit
                 Dim underlyingObjectType As Type = validationError.Instance.GetType
 
                 If underlyingObjectType = GetType(Valvivio.ACU) Then
-                    Dim underlyingObject As Valvivio.ACU = validationError.Instance
                     For Each propertyName In validationError.PropertyNames
                         ' A name is recorded only when this wrapper has a property of exactly that
                         ' name, so the error can be bound. An existing entry is never overwritten,
