@@ -324,11 +324,11 @@ Public Class AuroraDoorControlUnit
                 currentUser?.StartBaseClassOperation()
                 Dim caughtEx As Exception = Nothing
                 Try
-                    Dim IOCBInpuList As Valvivio.IOCBList = _acu.IOCBInputs
+                    Dim iocbInputList As Valvivio.IOCBList = _acu.IOCBInputs
 
                     ' When the ACU has no IOCB list, the property returns Nothing rather than an
                     ' empty collection, and the next read tries again. Callers test for Nothing.
-                    If IOCBInpuList IsNot Nothing Then _iocbInputs = New System.Collections.ObjectModel.ObservableCollection(Of AuroraIOCBInput)(IOCBInpuList.Select(Function(i) _
+                    If iocbInputList IsNot Nothing Then _iocbInputs = New System.Collections.ObjectModel.ObservableCollection(Of AuroraIOCBInput)(iocbInputList.Select(Function(i) _
                         New AuroraIOCBInput(i, Me)))
                 Catch ex As Exception
                     caughtEx = ex
@@ -349,9 +349,9 @@ Public Class AuroraDoorControlUnit
                 currentUser?.StartBaseClassOperation()
                 Dim caughtEx As Exception = Nothing
                 Try
-                    Dim iocbOuputList As Valvivio.IOCBList = _acu.IOCBOutputs
+                    Dim iocbOutputList As Valvivio.IOCBList = _acu.IOCBOutputs
 
-                    If iocbOuputList IsNot Nothing Then _iocbOutputs = New System.Collections.ObjectModel.ObservableCollection(Of AuroraIOCBOutput)(iocbOuputList.Select(Function(i) _
+                    If iocbOutputList IsNot Nothing Then _iocbOutputs = New System.Collections.ObjectModel.ObservableCollection(Of AuroraIOCBOutput)(iocbOutputList.Select(Function(i) _
                         New AuroraIOCBOutput(i, Me)))
                 Catch ex As Exception
                     caughtEx = ex
@@ -579,7 +579,7 @@ Public Class AuroraDoorControlUnit
 
                 ' This indexes the first item, so it assumes a non-empty list whenever the list is
                 ' not Nothing.
-                If IOCBInputs(0).Status = 0 Then
+                If IOCBInputs(0).Status = Enums.IOCBStatus.Unknown Then
                     'Send the package. The reply to this package will notify all connected users of the ACU's status, thereby
                     'updating all components, so we don't need to refresh anything yet.
                     RefreshIOCBInputStatuses = _acu.RefreshIOCBInputStatus
@@ -686,7 +686,7 @@ Public Class AuroraDoorControlUnit
 
                 ' This indexes the first item, so it assumes a non-empty list whenever the list is
                 ' not Nothing.
-                If IOCBOutputs(0).Status = 0 Then
+                If IOCBOutputs(0).Status = Enums.IOCBStatus.Unknown Then
                     'Send the package. The reply to this package will notify all connected users of the ACU's status, thereby
                     'updating all components, so we don't need to refresh anything yet.
                     RefreshIOCBOutputStatuses = _acu.RefreshIOCBOutputStatus
@@ -1069,7 +1069,7 @@ Public Class AuroraDoorControlUnit
         currentUser?.StartBaseClassOperation()
         Dim caughtEx As Exception = Nothing
         Try
-            EnableLockDown = _acu.ChangeLockDownState(CType(2, Valvivio.Enums.LockDownStatus))
+            EnableLockDown = _acu.ChangeLockDownState(Valvivio.Enums.LockDownStatus.Enabled)
             '1) Refresh the status of the ACU so it updates all users
             _acu.RefreshLockDownStatus()
             System.Threading.Thread.Sleep(refreshWaitTime * 1000)
@@ -1103,7 +1103,7 @@ Public Class AuroraDoorControlUnit
         currentUser?.StartBaseClassOperation()
         Dim caughtEx As Exception = Nothing
         Try
-            DisableLockDown = _acu.ChangeLockDownState(CType(3, Valvivio.Enums.LockDownStatus))
+            DisableLockDown = _acu.ChangeLockDownState(Valvivio.Enums.LockDownStatus.Disabled)
             '1) Refresh the status of the ACU so it updates all users
             _acu.RefreshLockDownStatus()
             System.Threading.Thread.Sleep(refreshWaitTime * 1000)
@@ -1380,7 +1380,6 @@ Public Class AuroraDoorControlUnit
                 Dim underlyingObjectType As Type = validationError.Instance.GetType
 
                 If underlyingObjectType = GetType(Valvivio.ACU) Then
-                    Dim underlyingObject As Valvivio.ACU = validationError.Instance
                     For Each propertyName In validationError.PropertyNames
                         ' A name is recorded only when this wrapper has a property of exactly that
                         ' name, so the error can be bound. An existing entry is never overwritten,
