@@ -497,12 +497,12 @@ Public Class AuroraElevatorControlUnit
         Dim id As Guid = Guid.Empty
         AuroraUser.CheckThreadUser()
 
-        Dim normalizedTimeZones As New List(Of Integer)
+        Dim timeZoneNumbers As New List(Of Integer)
 
         ' This read stays outside the Start/End pair below; on first use the SchedulesStatus
         ' getter runs its own pair. Only schedules matched to a site schedule are toggled.
         For Each status As AuroraScheduleStatus In SchedulesStatus
-            normalizedTimeZones.Add(status.GetTimeZoneNumber)
+            timeZoneNumbers.Add(status.GetTimeZoneNumber)
         Next
 
         Dim au As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
@@ -512,7 +512,7 @@ Public Class AuroraElevatorControlUnit
 
         Dim caughtEx As Exception = Nothing
         Try
-            id = _ecu.ToggleTimeZones(New List(Of Integer)(normalizedTimeZones))
+            id = _ecu.ToggleTimeZones(New List(Of Integer)(timeZoneNumbers))
 
         Catch ex As Exception
             caughtEx = ex
@@ -537,7 +537,7 @@ Public Class AuroraElevatorControlUnit
 #Region "Property Change"
 
     Private Sub ECUPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
-        Dim updateABC As Boolean = False
+        Dim raiseUnderSameName As Boolean = False
 
         Select Case e.PropertyName
             Case "Name"
@@ -545,45 +545,45 @@ Public Class AuroraElevatorControlUnit
                 ' notification that changes nothing.
                 If _name = _ecu.Name Then Return
                 _name = _ecu.Name
-                updateABC = True
+                raiseUnderSameName = True
             Case "SerialNumber"
                 If _serialNumber = _ecu.SerialNumber Then Return
                 _serialNumber = _ecu.SerialNumber
-                updateABC = True
+                raiseUnderSameName = True
             Case "Status"
                 ' Ignored until LoadStatus has run, because the Status and LockDownStatus getters
                 ' read the live values themselves on first use.
                 If _statusIsLoaded = False Then Return
                 If _ecuStatus = _ecu.Status Then Return
                 _ecuStatus = _ecu.Status
-                updateABC = True
+                raiseUnderSameName = True
             Case "LockDownStatus"
                 If _statusIsLoaded = False Then Return
                 If _lockdownStatus = _ecu.LockDownStatus Then Return
                 _lockdownStatus = _ecu.LockDownStatus
-                updateABC = True
+                raiseUnderSameName = True
             Case "FirmwareVersion"
                 If _firmwareVersion = _ecu.FirmwareVersion Then Return
                 _firmwareVersion = _ecu.FirmwareVersion
-                updateABC = True
+                raiseUnderSameName = True
             Case "RegionalTimeZone"
                 ' Compared by DisplayName, so a different TimeZoneInfo with the same display name
                 ' counts as unchanged. Both zones must be non-Nothing here.
                 If _regionalTimeZone.DisplayName = _ecu.RegionalTimeZone.DisplayName Then Return
                 _regionalTimeZone = _ecu.RegionalTimeZone
-                updateABC = True
+                raiseUnderSameName = True
             Case "Location"
                 ' The panel's Location is exposed here as Comment, so the event is raised under
-                ' that name rather than through updateABC.
+                ' that name rather than through raiseUnderSameName.
                 If _comment = _ecu.Location Then Exit Select
                 _comment = _ecu.Location
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Comment"))
         End Select
 
-        If updateABC Then
+        If raiseUnderSameName Then
 
             ' Raised only when this wrapper has a property of the same name. Every case above that
-            ' sets updateABC uses such a name.
+            ' sets raiseUnderSameName uses such a name.
             If Not TypeDescriptor.GetProperties(Me)(e.PropertyName) Is Nothing Then
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(e.PropertyName))
             End If
@@ -591,7 +591,7 @@ Public Class AuroraElevatorControlUnit
     End Sub
 
     Private Sub ECUCommunicationsPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
-        Dim updateABC As Boolean = False
+        Dim raiseUnderSameName As Boolean = False
 
         ' The communication names differ from this wrapper's, for example IP becomes
         ' CommsIPAddress, so each case raises its own event.
@@ -641,7 +641,7 @@ Public Class AuroraElevatorControlUnit
 
         End Select
 
-        If updateABC Then
+        If raiseUnderSameName Then
 
             If Not TypeDescriptor.GetProperties(Me)(e.PropertyName) Is Nothing Then
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(e.PropertyName))
