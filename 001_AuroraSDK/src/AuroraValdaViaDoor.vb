@@ -61,9 +61,9 @@ Public Class AuroraValdaViaDoor
             If _gateway Is Nothing AndAlso _valdaviaDoor.Gateway IsNot Nothing Then
                 AuroraUser.CheckThreadUser()
 
-                Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+                Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-                If _user IsNot Nothing Then _user.StartBaseClassOperation()
+                If user IsNot Nothing Then user.StartBaseClassOperation()
 
                 Dim ex As Exception = Nothing
 
@@ -75,7 +75,7 @@ Public Class AuroraValdaViaDoor
 
                 ' The exception is held until the base-class operation has ended and is then
                 ' rethrown, so a failure never leaves the operation open.
-                If _user IsNot Nothing Then _user.EndBaseClassOperation()
+                If user IsNot Nothing Then user.EndBaseClassOperation()
 
                 If ex IsNot Nothing Then Throw ex
             End If
@@ -122,9 +122,9 @@ Public Class AuroraValdaViaDoor
             If Not _isLockDownStatusLoaded Then
                 AuroraUser.CheckThreadUser()
 
-                Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+                Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-                If _user IsNot Nothing Then _user.StartBaseClassOperation()
+                If user IsNot Nothing Then user.StartBaseClassOperation()
 
                 Dim ex As Exception = Nothing
 
@@ -137,7 +137,7 @@ Public Class AuroraValdaViaDoor
                     ex = caughtEx
                 End Try
 
-                If _user IsNot Nothing Then _user.EndBaseClassOperation()
+                If user IsNot Nothing Then user.EndBaseClassOperation()
 
                 If ex IsNot Nothing Then Throw ex
             End If
@@ -177,9 +177,9 @@ Public Class AuroraValdaViaDoor
         ' long, for example 2 gives 2000 ms.
         If refreshWaitTime < 0 Or refreshWaitTime > 30 Then Throw New ArgumentException("Please provide a refresh wait time between 0 and 30 seconds")
 
-        Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+        Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-        If _user IsNot Nothing Then _user.StartBaseClassOperation()
+        If user IsNot Nothing Then user.StartBaseClassOperation()
 
         Try
             _valdaviaDoor.Lock()
@@ -190,7 +190,7 @@ Public Class AuroraValdaViaDoor
         Catch ex As Exception
             Throw ex
         Finally
-            If _user IsNot Nothing Then _user.EndBaseClassOperation()
+            If user IsNot Nothing Then user.EndBaseClassOperation()
         End Try
     End Sub
 
@@ -203,9 +203,9 @@ Public Class AuroraValdaViaDoor
 
         If refreshWaitTime < 0 Or refreshWaitTime > 30 Then Throw New ArgumentException("Please provide a refresh wait time between 0 and 30 seconds")
 
-        Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+        Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-        If _user IsNot Nothing Then _user.StartBaseClassOperation()
+        If user IsNot Nothing Then user.StartBaseClassOperation()
 
         Try
             _valdaviaDoor.Pulse()
@@ -219,7 +219,7 @@ Public Class AuroraValdaViaDoor
         Catch ex As Exception
             Throw ex
         Finally
-            If _user IsNot Nothing Then _user.EndBaseClassOperation()
+            If user IsNot Nothing Then user.EndBaseClassOperation()
         End Try
     End Sub
 
@@ -232,9 +232,9 @@ Public Class AuroraValdaViaDoor
 
         If refreshWaitTime < 0 Or refreshWaitTime > 30 Then Throw New ArgumentException("Please provide a refresh wait time between 0 and 30 seconds")
 
-        Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+        Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-        If _user IsNot Nothing Then _user.StartBaseClassOperation()
+        If user IsNot Nothing Then user.StartBaseClassOperation()
 
         Try
             _valdaviaDoor.Unlock()
@@ -249,7 +249,7 @@ Public Class AuroraValdaViaDoor
         Catch ex As Exception
             Throw ex
         Finally
-            If _user IsNot Nothing Then _user.EndBaseClassOperation()
+            If user IsNot Nothing Then user.EndBaseClassOperation()
         End Try
     End Sub
 
@@ -266,9 +266,9 @@ Public Class AuroraValdaViaDoor
 
         If refreshWaitTime < 0 Or refreshWaitTime > 30 Then Throw New ArgumentException("Please provide a refresh wait time between 0 and 30 seconds")
 
-        Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+        Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-        If _user IsNot Nothing Then _user.StartBaseClassOperation()
+        If user IsNot Nothing Then user.StartBaseClassOperation()
 
         Try
             If setToAssignedScheduleState Then
@@ -285,16 +285,16 @@ Public Class AuroraValdaViaDoor
         Catch ex As Exception
             Throw ex
         Finally
-            If _user IsNot Nothing Then _user.EndBaseClassOperation()
+            If user IsNot Nothing Then user.EndBaseClassOperation()
         End Try
     End Sub
 
     Private Sub Page()
         AuroraUser.CheckThreadUser()
 
-        Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+        Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-        If _user IsNot Nothing Then _user.StartBaseClassOperation()
+        If user IsNot Nothing Then user.StartBaseClassOperation()
 
         Try
             _valdaviaDoor.Page()
@@ -305,16 +305,16 @@ Public Class AuroraValdaViaDoor
         Catch ex As Exception
             Throw ex
         Finally
-            If _user IsNot Nothing Then _user.EndBaseClassOperation()
+            If user IsNot Nothing Then user.EndBaseClassOperation()
         End Try
     End Sub
 
     Public Sub Sync()
         AuroraUser.CheckThreadUser()
 
-        Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+        Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-        If _user IsNot Nothing Then _user.StartBaseClassOperation()
+        If user IsNot Nothing Then user.StartBaseClassOperation()
 
         Try
             ' Refreshes the base door's status directly, so this wrapper's cached fields change
@@ -325,16 +325,16 @@ Public Class AuroraValdaViaDoor
         Catch ex As Exception
             Throw ex
         Finally
-            If _user IsNot Nothing Then _user.EndBaseClassOperation()
+            If user IsNot Nothing Then user.EndBaseClassOperation()
         End Try
     End Sub
 
     Public Sub SyncClock()
         AuroraUser.CheckThreadUser()
 
-        Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+        Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-        If _user IsNot Nothing Then _user.StartBaseClassOperation()
+        If user IsNot Nothing Then user.StartBaseClassOperation()
 
         Try
             _valdaviaDoor.SyncClock()
@@ -343,16 +343,16 @@ Public Class AuroraValdaViaDoor
         Catch ex As Exception
             Throw ex
         Finally
-            If _user IsNot Nothing Then _user.EndBaseClassOperation()
+            If user IsNot Nothing Then user.EndBaseClassOperation()
         End Try
     End Sub
 
     Public Sub RefreshStatus()
         AuroraUser.CheckThreadUser()
 
-        Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+        Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-        If _user IsNot Nothing Then _user.StartBaseClassOperation()
+        If user IsNot Nothing Then user.StartBaseClassOperation()
 
         Try
             _valdaviaDoor.RefreshStatus()
@@ -373,7 +373,7 @@ Public Class AuroraValdaViaDoor
         Catch ex As Exception
             Throw ex
         Finally
-            If _user IsNot Nothing Then _user.EndBaseClassOperation()
+            If user IsNot Nothing Then user.EndBaseClassOperation()
         End Try
     End Sub
 
@@ -386,9 +386,9 @@ Public Class AuroraValdaViaDoor
 
         If refreshWaitTime < 0 Or refreshWaitTime > 30 Then Throw New ArgumentException("Please provide a refresh wait time between 0 and 30 seconds")
 
-        Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+        Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-        If _user IsNot Nothing Then _user.StartBaseClassOperation()
+        If user IsNot Nothing Then user.StartBaseClassOperation()
 
         Try
             ' The lockdown call takes the current principal and an array of doors, so this door is
@@ -403,7 +403,7 @@ Public Class AuroraValdaViaDoor
         Catch ex As Exception
             Throw ex
         Finally
-            If _user IsNot Nothing Then _user.EndBaseClassOperation()
+            If user IsNot Nothing Then user.EndBaseClassOperation()
         End Try
     End Sub
 
@@ -412,9 +412,9 @@ Public Class AuroraValdaViaDoor
     End Sub
 
     Public Sub DisableLockdown(refreshWaitTime As Integer)
-        Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+        Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-        If _user IsNot Nothing Then _user.StartBaseClassOperation()
+        If user IsNot Nothing Then user.StartBaseClassOperation()
 
         Try
             ' Sets lockdown off and then follows the same refresh-and-wait steps as
@@ -429,7 +429,7 @@ Public Class AuroraValdaViaDoor
         Catch ex As Exception
             Throw ex
         Finally
-            If _user IsNot Nothing Then _user.EndBaseClassOperation()
+            If user IsNot Nothing Then user.EndBaseClassOperation()
         End Try
     End Sub
 #End Region
@@ -545,9 +545,9 @@ Public Class AuroraValdaViaDoor
         Get
             AuroraUser.CheckThreadUser()
 
-            Dim _user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
+            Dim user As AuroraUser = TryCast(Threading.Thread.CurrentPrincipal, AuroraUser)
 
-            If _user IsNot Nothing Then _user.StartBaseClassOperation()
+            If user IsNot Nothing Then user.StartBaseClassOperation()
 
             Dim ex As Exception = Nothing
 
@@ -555,7 +555,7 @@ Public Class AuroraValdaViaDoor
             Try
                 CheckForErrors(ex)
             Finally
-                If _user IsNot Nothing Then _user.EndBaseClassOperation()
+                If user IsNot Nothing Then user.EndBaseClassOperation()
             End Try
 
             If ex IsNot Nothing Then Throw ex
