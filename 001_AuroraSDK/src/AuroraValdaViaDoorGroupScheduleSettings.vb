@@ -49,11 +49,11 @@ Public Class AuroraValdaViaDoorGroupScheduleSettings
                 Else
                     ' Matches by ID against the parent door group's site schedules and takes
                     ' the first match.
-                    Dim schedulesBySite = _doorGroup.Site.Schedules.FirstOrDefault(Function(x)
+                    Dim matchedSettings = _doorGroup.Site.Schedules.FirstOrDefault(Function(x)
                                                                                        Return Object.Equals(x.Schedule.ID, _doorGroupSchedule.TimeZone.ID)
                                                                                    End Function)
-                    If schedulesBySite IsNot Nothing Then
-                        _timeZone = schedulesBySite.Schedule
+                    If matchedSettings IsNot Nothing Then
+                        _timeZone = matchedSettings.Schedule
                     End If
                 End If
             End If
