@@ -787,7 +787,6 @@ Public Class AuroraElevatorControlUnit
                     ' of ECU, are skipped.
                     If err.Instance.GetType = GetType(Valvivio.ECU) Then
                         'Get the property name
-                        Dim invalidECU = CType(err.Instance, Valvivio.ECU)
 
                         For Each propertyName In err.PropertyNames
                             ' Only names this wrapper exposes are kept. An error on the panel's

@@ -526,7 +526,6 @@ Public Class AuroraValdaViaDoorGroup
                 For Each ValidationError In errorList
                     Dim errorType As Type = ValidationError.Instance.GetType
                     If errorType = GetType(Valvivio.DoorGroup) Then
-                        Dim errorDoorGroup As Valvivio.DoorGroup = DirectCast(ValidationError.Instance, Valvivio.DoorGroup)
                         For Each propName In ValidationError.PropertyNames
                             ' A group error is recorded only for a property name this class
                             ' exposes, and only if that name has no recorded error yet, so the
