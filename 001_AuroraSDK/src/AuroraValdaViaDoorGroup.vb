@@ -337,8 +337,7 @@ Public Class AuroraValdaViaDoorGroup
                     ' Wrappers are matched by door ID, so a door the Doors getter has already
                     ' wrapped is not added twice.
                     If _valdaviaDoors.FirstOrDefault(Function(x) x.Equals(valdaviaDoorID)) Is Nothing Then
-                        Dim newValdaviaDoor As AuroraValdaViaDoor = New AuroraValdaViaDoor(Me, valdaviaDoor)
-                        _valdaviaDoors.Add(newValdaviaDoor)
+                        _valdaviaDoors.Add(New AuroraValdaViaDoor(Me, valdaviaDoor))
                     End If
                 Next
             Case NotifyCollectionChangedAction.Remove
@@ -367,8 +366,7 @@ Public Class AuroraValdaViaDoorGroup
                     ' Schedule wrappers are matched by Equals against the model schedule object,
                     ' not by an ID.
                     If _valdaviaDoorGroupSchedules.FirstOrDefault(Function(x) x.Equals(myItem)) Is Nothing Then
-                        Dim valdaviaDoorGroupSchedule As New AuroraValdaViaDoorGroupScheduleSettings(myItem, Me)
-                        _valdaviaDoorGroupSchedules.Add(valdaviaDoorGroupSchedule)
+                        _valdaviaDoorGroupSchedules.Add(New AuroraValdaViaDoorGroupScheduleSettings(myItem, Me))
                     End If
                 Next
             Case NotifyCollectionChangedAction.Remove
