@@ -38,9 +38,6 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						M_XDHSP M_Msg_0x0002 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_ZigBeeNetworkControl);
 						XDHSP_ZigBeeNetworkControl ZigBeeNetworkControl = (XDHSP_ZigBeeNetworkControl)M_Msg_0x0002.GetMessage ();
 
-						Type DHSP_Cmd_0x0002_type = M_Msg_0x0002.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0002_class = M_Msg_0x0002.GetMessageClass ();
-
 						// Header fields come from the text boxes shared by all messages.
 						// Convert.ToUInt16 limits values to 0–65535 and Convert.ToByte to 0–255.
 						// DateTime.Parse reads the time in the current culture's format.
@@ -111,15 +108,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						}
 						// The hex text is built from the same array that was published, so after a
 						// successful build the box matches globalPayloadMessage.
-						String PayLoad_DHSP_Cmd_0x0002 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_0x0002;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 2:
 						M_XDHSP M_Msg_0x0003 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_StatusRequest);
 						XDHSP_StatusRequest StatusRequest = (XDHSP_StatusRequest)M_Msg_0x0003.GetMessage ();
-
-						Type DHSP_Cmd_0x0003_type = M_Msg_0x0003.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0003_class = M_Msg_0x0003.GetMessageClass ();
 
 						StatusRequest.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						StatusRequest.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -193,15 +186,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0003 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0003;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 3:
 						M_XDHSP M_Msg_0x0004 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_ZigbeeMiscControl);
 						XDHSP_ZigbeeMiscControl ZigbeeMiscControl = (XDHSP_ZigbeeMiscControl)M_Msg_0x0004.GetMessage ();
-
-						Type DHSP_Cmd_0x0004_type = M_Msg_0x0004.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0004_class = M_Msg_0x0004.GetMessageClass ();
 
 						ZigbeeMiscControl.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						ZigbeeMiscControl.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -247,8 +236,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0004 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0004;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 4:
 						break;
@@ -257,9 +245,6 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 					case 6:
 						M_XDHSP M_MSG_DHSP_Cmd_0x0011 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_LockControl);
 						XDHSP_LockControl LockControl = (XDHSP_LockControl)M_MSG_DHSP_Cmd_0x0011.GetMessage ();
-
-						Type DHSP_Cmd_0x0011_type = M_MSG_DHSP_Cmd_0x0011.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0011_class = M_MSG_DHSP_Cmd_0x0011.GetMessageClass ();
 
 						LockControl.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockControl.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -376,15 +361,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0011 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0011;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 7:
 						M_XDHSP M_Msg_0x0020 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_GatewayRouterIdentification);
 						XDHSP_GatewayRouterIdentification GatewayRouterIdentification = (XDHSP_GatewayRouterIdentification)M_Msg_0x0020.GetMessage ();
-
-						Type DHSP_Cmd_0x0020_type = M_Msg_0x0020.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0020_class = M_Msg_0x0020.GetMessageClass ();
 
 						GatewayRouterIdentification.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						GatewayRouterIdentification.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -446,15 +427,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0020 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0020;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 8:
 						M_XDHSP M_Msg_0x0021 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_GatewayRouterStatus);
 						XDHSP_GatewayRouterStatus GatewayRouterStatus = (XDHSP_GatewayRouterStatus)M_Msg_0x0021.GetMessage ();
-
-						Type DHSP_Cmd_0x0021_type = M_Msg_0x0021.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0021_class = M_Msg_0x0021.GetMessageClass ();
 
 						GatewayRouterStatus.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						GatewayRouterStatus.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -523,15 +500,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0021 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0021;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 9:
 						M_XDHSP M_Msg_0x0022 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_ZigbeeNetworkTopology);
 						XDHSP_ZigbeeNetworkTopology ZigbeeNetworkTopology = (XDHSP_ZigbeeNetworkTopology)M_Msg_0x0022.GetMessage ();
-
-						Type DHSP_Cmd_0x0022_type = M_Msg_0x0022.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0022_class = M_Msg_0x0022.GetMessageClass ();
 
 						ZigbeeNetworkTopology.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						ZigbeeNetworkTopology.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -619,14 +592,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0022 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0022;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 10:
 						M_XDHSP M_Msg_0x0023 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_LockIdentification);
 						XDHSP_LockIdentification LockIdentification = (XDHSP_LockIdentification)M_Msg_0x0023.GetMessage ();
-						Type DHSP_Cmd_0x0023_type = M_Msg_0x0023.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0023_class = M_Msg_0x0023.GetMessageClass ();
 
 						LockIdentification.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockIdentification.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -685,14 +655,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0023 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0023;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 11:
 						M_XDHSP M_Msg_0x0024 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_LockEvent);
 						XDHSP_LockEvent LockEvent = (XDHSP_LockEvent)M_Msg_0x0024.GetMessage ();
-						Type DHSP_Cmd_0x0024_type = M_Msg_0x0024.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0024_class = M_Msg_0x0024.GetMessageClass ();
 
 						LockEvent.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockEvent.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -738,16 +705,13 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0024 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0024;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 12:
 						break;
 					case 13:
 						M_XDHSP M_Msg_0x0026 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_LockUpdate);
 						XDHSP_LockUpdateProgress LockUpdate = (XDHSP_LockUpdateProgress)M_Msg_0x0026.GetMessage ();
-						Type DHSP_Cmd_0x0026_type = M_Msg_0x0026.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0026_class = M_Msg_0x0026.GetMessageClass ();
 
 						LockUpdate.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockUpdate.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -785,14 +749,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0026 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0026;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 14:
 						M_XDHSP M_Msg_0x0027 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_MiscellaneousRequest);
 						XDHSP_MiscellaneousRequest MiscellaneousRequest = (XDHSP_MiscellaneousRequest)M_Msg_0x0027.GetMessage ();
-						Type DHSP_Cmd_0x0027_type = M_Msg_0x0027.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0027_class = M_Msg_0x0027.GetMessageClass ();
 
 						MiscellaneousRequest.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						MiscellaneousRequest.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -854,15 +815,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0027 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0027;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 15:
 						M_XDHSP M_Msg_0x0028 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_TransactionResponse);
 						XDHSP_TransactionResponse TransactionResponse = (XDHSP_TransactionResponse)M_Msg_0x0028.GetMessage ();
-
-						Type DHSP_Cmd_0x0028_type = M_Msg_0x0028.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0028_class = M_Msg_0x0028.GetMessageClass ();
 
 						TransactionResponse.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						TransactionResponse.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -928,15 +885,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0028 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0028;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 16:
 						M_XDHSP M_Msg_0x0029 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_LockRFState);
 						XDHSP_LockRFState LockRFState = (XDHSP_LockRFState)M_Msg_0x0029.GetMessage ();
-
-						Type DHSP_Cmd_0x0029_type = M_Msg_0x0029.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0029_class = M_Msg_0x0029.GetMessageClass ();
 
 						LockRFState.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockRFState.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -987,15 +940,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0029 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0029;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 17:
 						M_XDHSP M_Msg_0x0030 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_LockStatus);
 						XDHSP_LockStatus LockStatus = (XDHSP_LockStatus)M_Msg_0x0030.GetMessage ();
-
-						Type DHSP_Cmd_0x0030_type = M_Msg_0x0030.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0030_class = M_Msg_0x0030.GetMessageClass ();
 
 						LockStatus.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockStatus.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -1055,15 +1004,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0030 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0030;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 18:
 						M_XDHSP M_Msg_0x0031 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_ZACRequest);
 						XDHSP_ZACRequest ZACRequest = (XDHSP_ZACRequest)M_Msg_0x0031.GetMessage ();
-
-						Type DHSP_Cmd_0x0031_type = M_Msg_0x0031.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0031_class = M_Msg_0x0031.GetMessageClass ();
 
 						ZACRequest.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						ZACRequest.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
@@ -1115,8 +1060,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0031 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0031;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					// SelectedIndex is -1 when no message is selected. That lands here and shows
 					// the dialog instead of building anything.
