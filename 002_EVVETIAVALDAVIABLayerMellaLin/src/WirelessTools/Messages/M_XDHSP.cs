@@ -8,12 +8,10 @@ namespace EVVETIA.Wireless.BLayer.WirelessTools
     /// </summary>
     public class M_XDHSP
     {
-        private readonly eLegacyMessageClass m_MessageClass;
         private readonly XDHSP m_Message;
 
         public M_XDHSP(eLegacyMessageClass messageClass)
         {
-            m_MessageClass = messageClass;
             switch (messageClass)
             {
                 case eLegacyMessageClass.XDHSP_Cmd_ZigBeeNetworkControl: m_Message = new XDHSP_ZigBeeNetworkControl(); break;
@@ -36,21 +34,11 @@ namespace EVVETIA.Wireless.BLayer.WirelessTools
         }
 
         /// <summary>
-        /// The message itself, of the XDHSP_* class that GetMessageType names.
+        /// The message itself, of the XDHSP_* class that the constructor's message class names.
         /// </summary>
         public XDHSP GetMessage()
         {
             return m_Message;
-        }
-
-        public Type GetMessageType()
-        {
-            return m_Message.GetType();
-        }
-
-        public eLegacyMessageClass GetMessageClass()
-        {
-            return m_MessageClass;
         }
 
         /// <summary>
