@@ -90,7 +90,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin.Tests
             Set("textBoxGatewayUniqueID", "A1 B2 C3");
             Set("textBoxMessageTime", "2000-01-02 00:00:00");
             Set("textBoxMessageDuration", "5");
-            Set("textBoxMessagePrirority", "1");
+            Set("textBoxMessagePriority", "1");
             Set("comboBoxDeviceType", 1);
             Set("textBoxMessageDeviceID", "7");
             Set("textBoxLockIDcmd0029", "3");

@@ -41,7 +41,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             this.textBoxMessageDeviceID = new System.Windows.Forms.TextBox();
             this.label8 = new System.Windows.Forms.Label();
             this.label9 = new System.Windows.Forms.Label();
-            this.textBoxMessagePrirority = new System.Windows.Forms.TextBox();
+            this.textBoxMessagePriority = new System.Windows.Forms.TextBox();
             this.label10 = new System.Windows.Forms.Label();
             this.textBoxPayLoad = new System.Windows.Forms.TextBox();
             this.label1 = new System.Windows.Forms.Label();
@@ -75,7 +75,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             this.label23 = new System.Windows.Forms.Label();
             this.textBoxJoinOnDurationcmd0002 = new System.Windows.Forms.TextBox();
             this.label26 = new System.Windows.Forms.Label();
-            this.textBoxTransactionIDcom0002 = new System.Windows.Forms.TextBox();
+            this.textBoxTransactionIDcmd0002 = new System.Windows.Forms.TextBox();
             this.label25 = new System.Windows.Forms.Label();
             this.comboBoxControlMessagecmd0002 = new System.Windows.Forms.ComboBox();
             this.label24 = new System.Windows.Forms.Label();
@@ -198,7 +198,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             this.label75 = new System.Windows.Forms.Label();
             this.textBoxBatteryStatecmd0030 = new System.Windows.Forms.TextBox();
             this.label76 = new System.Windows.Forms.Label();
-            this.textBoxBatteryLevetcmd0030 = new System.Windows.Forms.TextBox();
+            this.textBoxBatteryLevelcmd0030 = new System.Windows.Forms.TextBox();
             this.label77 = new System.Windows.Forms.Label();
             this.textBoxDeviceIDcmd0030 = new System.Windows.Forms.TextBox();
             this.label78 = new System.Windows.Forms.Label();
@@ -435,13 +435,13 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             this.label10.TabIndex = 12;
             this.label10.Text = "Priority";
             // 
-            // textBoxMessagePrirority
+            // textBoxMessagePriority
             // 
-            this.textBoxMessagePrirority.Location = new System.Drawing.Point(430, 66);
-            this.textBoxMessagePrirority.Name = "textBoxMessagePrirority";
-            this.textBoxMessagePrirority.Size = new System.Drawing.Size(150, 20);
-            this.textBoxMessagePrirority.TabIndex = 13;
-            this.textBoxMessagePrirority.Text = "0";
+            this.textBoxMessagePriority.Location = new System.Drawing.Point(430, 66);
+            this.textBoxMessagePriority.Name = "textBoxMessagePriority";
+            this.textBoxMessagePriority.Size = new System.Drawing.Size(150, 20);
+            this.textBoxMessagePriority.TabIndex = 13;
+            this.textBoxMessagePriority.Text = "0";
             // 
             // label8
             // 
@@ -506,7 +506,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             this.tabPage2.Controls.Add(this.label26);
             this.tabPage2.Controls.Add(this.textBoxJoinOnDurationcmd0002);
             this.tabPage2.Controls.Add(this.label25);
-            this.tabPage2.Controls.Add(this.textBoxTransactionIDcom0002);
+            this.tabPage2.Controls.Add(this.textBoxTransactionIDcmd0002);
             this.tabPage2.Location = new System.Drawing.Point(4, 22);
             this.tabPage2.Name = "tabPage2";
             this.tabPage2.Padding = new System.Windows.Forms.Padding(3);
@@ -564,13 +564,13 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             this.label25.TabIndex = 4;
             this.label25.Text = "Transaction ID";
             // 
-            // textBoxTransactionIDcom0002
+            // textBoxTransactionIDcmd0002
             // 
-            this.textBoxTransactionIDcom0002.Location = new System.Drawing.Point(182, 66);
-            this.textBoxTransactionIDcom0002.Name = "textBoxTransactionIDcom0002";
-            this.textBoxTransactionIDcom0002.Size = new System.Drawing.Size(170, 20);
-            this.textBoxTransactionIDcom0002.TabIndex = 5;
-            this.textBoxTransactionIDcom0002.Text = "0";
+            this.textBoxTransactionIDcmd0002.Location = new System.Drawing.Point(182, 66);
+            this.textBoxTransactionIDcmd0002.Name = "textBoxTransactionIDcmd0002";
+            this.textBoxTransactionIDcmd0002.Size = new System.Drawing.Size(170, 20);
+            this.textBoxTransactionIDcmd0002.TabIndex = 5;
+            this.textBoxTransactionIDcmd0002.Text = "0";
             // 
             // tabPage3
             // 
@@ -2359,7 +2359,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             this.tabPage18.Controls.Add(this.label78);
             this.tabPage18.Controls.Add(this.textBoxDeviceIDcmd0030);
             this.tabPage18.Controls.Add(this.label77);
-            this.tabPage18.Controls.Add(this.textBoxBatteryLevetcmd0030);
+            this.tabPage18.Controls.Add(this.textBoxBatteryLevelcmd0030);
             this.tabPage18.Controls.Add(this.label76);
             this.tabPage18.Controls.Add(this.textBoxBatteryStatecmd0030);
             this.tabPage18.Controls.Add(this.label75);
@@ -2415,13 +2415,13 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             this.label77.TabIndex = 2;
             this.label77.Text = "Battery Level";
             // 
-            // textBoxBatteryLevetcmd0030
+            // textBoxBatteryLevelcmd0030
             // 
-            this.textBoxBatteryLevetcmd0030.Location = new System.Drawing.Point(182, 39);
-            this.textBoxBatteryLevetcmd0030.Name = "textBoxBatteryLevetcmd0030";
-            this.textBoxBatteryLevetcmd0030.Size = new System.Drawing.Size(170, 20);
-            this.textBoxBatteryLevetcmd0030.TabIndex = 3;
-            this.textBoxBatteryLevetcmd0030.Text = "0";
+            this.textBoxBatteryLevelcmd0030.Location = new System.Drawing.Point(182, 39);
+            this.textBoxBatteryLevelcmd0030.Name = "textBoxBatteryLevelcmd0030";
+            this.textBoxBatteryLevelcmd0030.Size = new System.Drawing.Size(170, 20);
+            this.textBoxBatteryLevelcmd0030.TabIndex = 3;
+            this.textBoxBatteryLevelcmd0030.Text = "0";
             // 
             // label76
             // 
@@ -2824,7 +2824,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             this.Controls.Add(this.label6);
             this.Controls.Add(this.textBoxMessageDuration);
             this.Controls.Add(this.label10);
-            this.Controls.Add(this.textBoxMessagePrirority);
+            this.Controls.Add(this.textBoxMessagePriority);
             this.Controls.Add(this.label8);
             this.Controls.Add(this.textBoxMessageDeviceID);
             this.Controls.Add(this.tabControl1);

@@ -81,7 +81,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
                 // Subitem indexes 0 to 9 must follow the list view column order. A row with fewer
                 // subitems throws ArgumentOutOfRangeException.
                 this.textBoxDeviceIDcmd0030.Text = this.listViewLockStatuscmd0030.SelectedItems[0].SubItems[0].Text;
-                this.textBoxBatteryLevetcmd0030.Text = this.listViewLockStatuscmd0030.SelectedItems[0].SubItems[1].Text;
+                this.textBoxBatteryLevelcmd0030.Text = this.listViewLockStatuscmd0030.SelectedItems[0].SubItems[1].Text;
                 this.textBoxBatteryStatecmd0030.Text = this.listViewLockStatuscmd0030.SelectedItems[0].SubItems[2].Text;
                 this.textBoxLockHWFlagscmd0030.Text = this.listViewLockStatuscmd0030.SelectedItems[0].SubItems[3].Text;
                 this.textBoxLockFunctioncmd0030.Text = this.listViewLockStatuscmd0030.SelectedItems[0].SubItems[4].Text;

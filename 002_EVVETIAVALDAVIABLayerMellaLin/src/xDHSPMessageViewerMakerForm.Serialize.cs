@@ -44,7 +44,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						ZigBeeNetworkControl.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						ZigBeeNetworkControl.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						ZigBeeNetworkControl.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						ZigBeeNetworkControl.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						ZigBeeNetworkControl.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						// Index 0–3 maps to Gateway, Lock, Remote and Unknown. Any other index,
 						// including -1 when nothing is selected, leaves DeviceType as GetMessage
 						// returned it. The same mapping repeats in every case.
@@ -76,7 +76,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						Array.Copy(GatewayUniqueID_DHSP_Cmd_0x0002_preParsed, GatewayUniqueID_DHSP_Cmd_0x0002, GatewayUniqueID_DHSP_Cmd_0x0002_preParsed.Length);
 						ZigBeeNetworkControl.GatewayUniqueID = GatewayUniqueID_DHSP_Cmd_0x0002;
 
-						ZigBeeNetworkControl.TransactionID = Convert.ToUInt32(textBoxTransactionIDcom0002.Text);
+						ZigBeeNetworkControl.TransactionID = Convert.ToUInt32(textBoxTransactionIDcmd0002.Text);
 						// Index 3, or any unlisted index, sets no network action on the message.
 						switch (comboBoxControlMessagecmd0002.SelectedIndex)
 						{
@@ -117,7 +117,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						StatusRequest.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						StatusRequest.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						StatusRequest.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						StatusRequest.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						StatusRequest.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -195,7 +195,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						ZigbeeMiscControl.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						ZigbeeMiscControl.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						ZigbeeMiscControl.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						ZigbeeMiscControl.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						ZigbeeMiscControl.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -249,7 +249,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						LockControl.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockControl.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						LockControl.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						LockControl.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						LockControl.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -370,7 +370,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						GatewayRouterIdentification.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						GatewayRouterIdentification.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						GatewayRouterIdentification.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						GatewayRouterIdentification.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						GatewayRouterIdentification.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -436,7 +436,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						GatewayRouterStatus.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						GatewayRouterStatus.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						GatewayRouterStatus.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						GatewayRouterStatus.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						GatewayRouterStatus.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -509,7 +509,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						ZigbeeNetworkTopology.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						ZigbeeNetworkTopology.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						ZigbeeNetworkTopology.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						ZigbeeNetworkTopology.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						ZigbeeNetworkTopology.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -601,7 +601,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						LockIdentification.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockIdentification.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						LockIdentification.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						LockIdentification.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						LockIdentification.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -664,7 +664,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						LockEvent.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockEvent.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						LockEvent.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						LockEvent.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						LockEvent.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -716,7 +716,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						LockUpdate.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockUpdate.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						LockUpdate.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						LockUpdate.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						LockUpdate.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -758,7 +758,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						MiscellaneousRequest.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						MiscellaneousRequest.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						MiscellaneousRequest.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						MiscellaneousRequest.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						MiscellaneousRequest.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -824,7 +824,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						TransactionResponse.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						TransactionResponse.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						TransactionResponse.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						TransactionResponse.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						TransactionResponse.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -894,7 +894,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						LockRFState.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockRFState.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						LockRFState.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						LockRFState.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						LockRFState.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -949,7 +949,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						LockStatus.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockStatus.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						LockStatus.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						LockStatus.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						LockStatus.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -982,7 +982,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						LockStatus.DeviceID = Convert.ToUInt16(textBoxDeviceIDcmd0030.Text);
 						// Battery level is 0–65535. Battery state, hardware flags, function and
 						// lock state are single bytes. Odometer and openings are 0–4294967295.
-						LockStatus.BatteryLevel = Convert.ToUInt16(textBoxBatteryLevetcmd0030.Text);
+						LockStatus.BatteryLevel = Convert.ToUInt16(textBoxBatteryLevelcmd0030.Text);
 						LockStatus.BatteryState = Convert.ToByte(textBoxBatteryStatecmd0030.Text);
 						LockStatus.LockHWFlags = Convert.ToByte(textBoxLockHWFlagscmd0030.Text);
 						LockStatus.LockFunction = Convert.ToByte(textBoxLockFunctioncmd0030.Text);
@@ -1013,7 +1013,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						ZACRequest.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						ZACRequest.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						ZACRequest.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						ZACRequest.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						ZACRequest.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:

@@ -48,7 +48,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin {
 		private System.Windows.Forms.TextBox textBoxMessageDeviceID;
 		private System.Windows.Forms.Label label8;
 		private System.Windows.Forms.Label label9;
-		private System.Windows.Forms.TextBox textBoxMessagePrirority;
+		private System.Windows.Forms.TextBox textBoxMessagePriority;
 		private System.Windows.Forms.Label label10;
 		private System.Windows.Forms.TextBox textBoxPayLoad;
 		private System.Windows.Forms.Label label1;
@@ -82,7 +82,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin {
 		private System.Windows.Forms.Label label23;
 		private System.Windows.Forms.TextBox textBoxJoinOnDurationcmd0002;
 		private System.Windows.Forms.Label label26;
-		private System.Windows.Forms.TextBox textBoxTransactionIDcom0002;
+		private System.Windows.Forms.TextBox textBoxTransactionIDcmd0002;
 		private System.Windows.Forms.Label label25;
 		private System.Windows.Forms.ComboBox comboBoxControlMessagecmd0002;
 		private System.Windows.Forms.Label label24;
@@ -205,7 +205,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin {
 		private System.Windows.Forms.Label label75;
 		private System.Windows.Forms.TextBox textBoxBatteryStatecmd0030;
 		private System.Windows.Forms.Label label76;
-		private System.Windows.Forms.TextBox textBoxBatteryLevetcmd0030;
+		private System.Windows.Forms.TextBox textBoxBatteryLevelcmd0030;
 		private System.Windows.Forms.Label label77;
 		private System.Windows.Forms.TextBox textBoxDeviceIDcmd0030;
 		private System.Windows.Forms.Label label78;
