@@ -777,11 +777,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						MiscellaneousRequest.DeviceID = Convert.ToUInt32(textBoxMessageDeviceID.Text);
 						MiscellaneousRequest.TransactionID = Convert.ToUInt32(textBoxTransactionIDcmd0027.Text);
 						int DataSizecmd0027;
-						Byte[] Data_Pre_Parssed_cmd0027;
-						Data_Pre_Parssed_cmd0027 = HexEncoding.GetBytes(textBoxGatewayUniqueID.Text, out DataSizecmd0027);
+						Byte[] Data_Pre_Parsed_cmd0027;
+						Data_Pre_Parsed_cmd0027 = HexEncoding.GetBytes(textBoxGatewayUniqueID.Text, out DataSizecmd0027);
 
 						Byte[] Data_cmd0027 = new Byte[6];
-						Array.Copy(Data_Pre_Parssed_cmd0027, Data_cmd0027, Data_Pre_Parssed_cmd0027.Length);
+						Array.Copy(Data_Pre_Parsed_cmd0027, Data_cmd0027, Data_Pre_Parsed_cmd0027.Length);
 
 						MiscellaneousRequest.GatewayUniqueID = Data_cmd0027;
 
@@ -971,11 +971,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						// ID a few lines below.
 						LockStatus.DeviceID = Convert.ToUInt16(textBoxMessageDeviceID.Text);
 						int DataSizecmd0030;
-						Byte[] Data_Pre_Parased_cmd0030;
-						Data_Pre_Parased_cmd0030 = HexEncoding.GetBytes(textBoxGatewayUniqueID.Text, out DataSizecmd0030);
+						Byte[] Data_Pre_Parsed_cmd0030;
+						Data_Pre_Parsed_cmd0030 = HexEncoding.GetBytes(textBoxGatewayUniqueID.Text, out DataSizecmd0030);
 
 						Byte[] Data_cmd0030 = new Byte[6];
-						Array.Copy(Data_Pre_Parased_cmd0030, Data_cmd0030, Data_Pre_Parased_cmd0030.Length);
+						Array.Copy(Data_Pre_Parsed_cmd0030, Data_cmd0030, Data_Pre_Parsed_cmd0030.Length);
 
 						LockStatus.GatewayUniqueID = Data_cmd0030;
 
@@ -1045,13 +1045,13 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						ZACRequest.LockID = Convert.ToUInt16(textBoxLockIDcmd0031.Text);
 						ZACRequest.NodeID = Convert.ToUInt16(textBoxNodeIDcmd0031.Text);
 						int MacSizecmd0031;
-						Byte[] MAC_Pre_Arsed_cmd0031;
+						Byte[] MAC_Pre_Parsed_cmd0031;
 						// The Zigbee MAC is fixed at 8 bytes and zero-padded at the end. More than
 						// 8 parsed bytes throws, and the catch logs it.
-						MAC_Pre_Arsed_cmd0031 = HexEncoding.GetBytes(textBoxMACcmd0031.Text, out MacSizecmd0031);
+						MAC_Pre_Parsed_cmd0031 = HexEncoding.GetBytes(textBoxMACcmd0031.Text, out MacSizecmd0031);
 
 						Byte[] MAC_cmd0031 = new Byte[8];
-						Array.Copy(MAC_Pre_Arsed_cmd0031, MAC_cmd0031, MAC_Pre_Arsed_cmd0031.Length);
+						Array.Copy(MAC_Pre_Parsed_cmd0031, MAC_cmd0031, MAC_Pre_Parsed_cmd0031.Length);
 
 						ZACRequest.ZigbeeMAC = MAC_cmd0031;
 
