@@ -264,8 +264,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
         /// </summary>
         public System.Collections.Generic.IList<CControllerStatusInfo> GetMessageList()
         {
-            System.Collections.Generic.IList<CControllerStatusInfo> ReadOnlyMessages = m_MessageList.AsReadOnly();
-            return ReadOnlyMessages;
+            return m_MessageList.AsReadOnly();
         }
 
         public int GetMessagesCount()
@@ -519,8 +518,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
         private System.Collections.Generic.List<CControllerStatusInfoLegacy> m_MessageList;
         public System.Collections.Generic.IList<CControllerStatusInfoLegacy> GetMessageList()
         {
-            System.Collections.Generic.IList<CControllerStatusInfoLegacy> ReadOnlyMessages = m_MessageList.AsReadOnly();
-            return ReadOnlyMessages;
+            return m_MessageList.AsReadOnly();
         }
 
         public int GetMessagesCount()
@@ -801,8 +799,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
         System.Collections.Generic.List<CDoorListInfo> m_MessageList = null;
         public System.Collections.Generic.IList<CDoorListInfo> GetMessageList()
         {
-            System.Collections.Generic.IList<CDoorListInfo> gwMessages = m_MessageList.AsReadOnly();
-            return gwMessages;
+            return m_MessageList.AsReadOnly();
         }
 
         public int GetMessagesCount()
