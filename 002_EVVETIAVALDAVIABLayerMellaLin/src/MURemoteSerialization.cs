@@ -108,9 +108,8 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
                 memStream.Close();
                 return MsgToSend;
             }
-            catch (Exception e)
+            catch (Exception)
             {
-                string sMessage = e.Message;
                 return string.Empty;
             }
             finally
@@ -156,9 +155,8 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             {
                 throw e;
             }
-            catch (Exception e)
+            catch (Exception)
             {
-                string sMessage = e.Message;
                 return ReturnedObj;
             }
             return ReturnedObj;
@@ -213,8 +211,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             // The match is the date, time, optional one to seven fraction digits, sign and hh:mm
             // offset.
             string pattern = @"(?<DATE>\d{4}-\d{2}-\d{2})(?<TIME>T\d{2}:\d{2}:\d{2})((-|\+)|(.\d{7}(-|\+))|(.\d{6}(-|\+))|(.\d{5}(-|\+))|(.\d{4}(-|\+))|(.\d{3}(-|\+))|(.\d{2}(-|\+))|(.\d{1}(-|\+)))(?<HOUR>\d{2})(?<LAST>:\d{2})";
-            string returnString = Regex.Replace(xmlString, pattern, new MatchEvaluator(getDateTimeWithoutTZ));
-            return returnString;
+            return Regex.Replace(xmlString, pattern, new MatchEvaluator(getDateTimeWithoutTZ));
         }
 
         /// <summary>
@@ -261,8 +258,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             // givenHour cancels out, so the value written is the offset alone.
             string hourString = (givenHour + (offset - givenHour)).ToString("0#");
 
-            string returnString = m.Result("${date}${time}" + hourString + "${last}");
-            return returnString;
+            return m.Result("${date}${time}" + hourString + "${last}");
         }
     }
 }
