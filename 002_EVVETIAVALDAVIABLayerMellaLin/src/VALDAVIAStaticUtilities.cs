@@ -112,8 +112,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
         public static string FormatDateWithConfig(DateTime inDate, ValdaViaDateFormat eTimeSetting)
         {
             string sDate = string.Empty;
-            ValdaViaDateFormat eIn = eTimeSetting;
-            switch(eIn)
+            switch(eTimeSetting)
             {
                 case ValdaViaDateFormat.Standard:
                     sDate = inDate.ToString("MM/dd/yyyy");
@@ -134,9 +133,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 
         public static string ConcatLast_FirstNames(string LastName, string FirstName)
         {
-            string NameOut = string.Empty;
-            NameOut = LastName + ", " + FirstName;
-            return NameOut;
+            return LastName + ", " + FirstName;
         }
 
         /// <summary>
@@ -144,9 +141,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
         /// </summary>
         public static string ConcatFirst_LastNames(string FirstName, string LastName)
         {
-            string NameOut = string.Empty;
-            NameOut = FirstName + ", " + LastName;
-            return NameOut;
+            return FirstName + ", " + LastName;
 
         }
 
@@ -201,8 +196,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
         }
         public static int GetMaxUsersForCurrentLockType(LockType LockTypeID, string fwVersion)
         {
-            int MaxUsersOut = GetMaxUsersForCurrentLockType(Convert.ToInt32(LockTypeID), fwVersion);
-            return MaxUsersOut;
+            return GetMaxUsersForCurrentLockType(Convert.ToInt32(LockTypeID), fwVersion);
         }
         /// <summary>
         /// Only the 7900 Prox and 7900 Smart locks get 10000 users; all others get 3000. The
