@@ -26,7 +26,6 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 		public bool IsFWVersionCompatible(int lockType, string fwVersion, Functionality functionality)
 		{
 			bool retVal = false;
-			LockType type = (LockType)lockType;
 			Version currentVersion = new Version(fwVersion);
 			try
 			{
