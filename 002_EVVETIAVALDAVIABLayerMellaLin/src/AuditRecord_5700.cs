@@ -74,7 +74,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             // Values above int.MaxValue, such as the all-0xFF "no PIN" marker, are reported as -1.
             get
             {
-                if (m_UserPIN > 2147483647)
+                if (m_UserPIN > int.MaxValue)
                 {
                     return -1;
                 }
@@ -95,7 +95,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
             get
             {
                 DateTime Origin = new DateTime(2000, 1, 1);
-                TimeSpan TimeOffset = new TimeSpan((long)m_TimeStamp * 10000000);   // seconds to 100 ns
+                TimeSpan TimeOffset = new TimeSpan((long)m_TimeStamp * TimeSpan.TicksPerSecond);   // seconds to 100 ns
 
                 return Origin + TimeOffset;
             }
