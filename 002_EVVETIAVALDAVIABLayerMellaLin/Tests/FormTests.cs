@@ -49,7 +49,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin.Tests
             return Get<TextBox>("textBoxPayLoad").Text;
         }
 
-        // J2: message index, one of its own fields, two values of it, the message code.
+        // Message index, one of its own fields, two values of it, the message code.
         [Theory]
         [InlineData(1, "textBoxJoinOnDurationcmd0002", "30", "31", "0002")]
         [InlineData(2, "comboBoxSelectedRequestcmd0003", 0, 5, "0003")]
@@ -123,7 +123,6 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin.Tests
             Assert.Contains("buttonSerialize_Click : System.FormatException", log.ToString());
         }
 
-        // J3
         [Fact]
         public void MessageComboAndTabsFollowEachOther()
         {
@@ -133,7 +132,6 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin.Tests
             Assert.Equal(17, Get<ComboBox>("comboBoxListOfMessages").SelectedIndex);
         }
 
-        // J4
         [Fact]
         public void SelectedLockRowFillsFields()
         {
