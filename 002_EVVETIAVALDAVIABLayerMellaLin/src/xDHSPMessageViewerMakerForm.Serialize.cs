@@ -38,16 +38,13 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						M_XDHSP M_Msg_0x0002 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_ZigBeeNetworkControl);
 						XDHSP_ZigBeeNetworkControl ZigBeeNetworkControl = (XDHSP_ZigBeeNetworkControl)M_Msg_0x0002.GetMessage ();
 
-						Type DHSP_Cmd_0x0002_type = M_Msg_0x0002.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0002_class = M_Msg_0x0002.GetMessageClass ();
-
 						// Header fields come from the text boxes shared by all messages.
 						// Convert.ToUInt16 limits values to 0–65535 and Convert.ToByte to 0–255.
 						// DateTime.Parse reads the time in the current culture's format.
 						ZigBeeNetworkControl.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						ZigBeeNetworkControl.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						ZigBeeNetworkControl.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						ZigBeeNetworkControl.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						ZigBeeNetworkControl.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						// Index 0–3 maps to Gateway, Lock, Remote and Unknown. Any other index,
 						// including -1 when nothing is selected, leaves DeviceType as GetMessage
 						// returned it. The same mapping repeats in every case.
@@ -79,7 +76,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						Array.Copy(GatewayUniqueID_DHSP_Cmd_0x0002_preParsed, GatewayUniqueID_DHSP_Cmd_0x0002, GatewayUniqueID_DHSP_Cmd_0x0002_preParsed.Length);
 						ZigBeeNetworkControl.GatewayUniqueID = GatewayUniqueID_DHSP_Cmd_0x0002;
 
-						ZigBeeNetworkControl.TransactionID = Convert.ToUInt32(textBoxTransactionIDcom0002.Text);
+						ZigBeeNetworkControl.TransactionID = Convert.ToUInt32(textBoxTransactionIDcmd0002.Text);
 						// Index 3, or any unlisted index, sets no network action on the message.
 						switch (comboBoxControlMessagecmd0002.SelectedIndex)
 						{
@@ -111,20 +108,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						}
 						// The hex text is built from the same array that was published, so after a
 						// successful build the box matches globalPayloadMessage.
-						String PayLoad_DHSP_Cmd_0x0002 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_0x0002;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 2:
 						M_XDHSP M_Msg_0x0003 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_StatusRequest);
 						XDHSP_StatusRequest StatusRequest = (XDHSP_StatusRequest)M_Msg_0x0003.GetMessage ();
 
-						Type DHSP_Cmd_0x0003_type = M_Msg_0x0003.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0003_class = M_Msg_0x0003.GetMessageClass ();
-
 						StatusRequest.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						StatusRequest.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						StatusRequest.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						StatusRequest.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						StatusRequest.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -193,20 +186,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0003 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0003;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 3:
 						M_XDHSP M_Msg_0x0004 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_ZigbeeMiscControl);
 						XDHSP_ZigbeeMiscControl ZigbeeMiscControl = (XDHSP_ZigbeeMiscControl)M_Msg_0x0004.GetMessage ();
 
-						Type DHSP_Cmd_0x0004_type = M_Msg_0x0004.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0004_class = M_Msg_0x0004.GetMessageClass ();
-
 						ZigbeeMiscControl.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						ZigbeeMiscControl.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						ZigbeeMiscControl.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						ZigbeeMiscControl.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						ZigbeeMiscControl.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -247,8 +236,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0004 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0004;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 4:
 						break;
@@ -258,13 +246,10 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						M_XDHSP M_MSG_DHSP_Cmd_0x0011 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_LockControl);
 						XDHSP_LockControl LockControl = (XDHSP_LockControl)M_MSG_DHSP_Cmd_0x0011.GetMessage ();
 
-						Type DHSP_Cmd_0x0011_type = M_MSG_DHSP_Cmd_0x0011.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0011_class = M_MSG_DHSP_Cmd_0x0011.GetMessageClass ();
-
 						LockControl.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockControl.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						LockControl.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						LockControl.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						LockControl.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -376,20 +361,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0011 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0011;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 7:
 						M_XDHSP M_Msg_0x0020 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_GatewayRouterIdentification);
 						XDHSP_GatewayRouterIdentification GatewayRouterIdentification = (XDHSP_GatewayRouterIdentification)M_Msg_0x0020.GetMessage ();
 
-						Type DHSP_Cmd_0x0020_type = M_Msg_0x0020.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0020_class = M_Msg_0x0020.GetMessageClass ();
-
 						GatewayRouterIdentification.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						GatewayRouterIdentification.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						GatewayRouterIdentification.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						GatewayRouterIdentification.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						GatewayRouterIdentification.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -446,20 +427,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0020 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0020;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 8:
 						M_XDHSP M_Msg_0x0021 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_GatewayRouterStatus);
 						XDHSP_GatewayRouterStatus GatewayRouterStatus = (XDHSP_GatewayRouterStatus)M_Msg_0x0021.GetMessage ();
 
-						Type DHSP_Cmd_0x0021_type = M_Msg_0x0021.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0021_class = M_Msg_0x0021.GetMessageClass ();
-
 						GatewayRouterStatus.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						GatewayRouterStatus.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						GatewayRouterStatus.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						GatewayRouterStatus.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						GatewayRouterStatus.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -523,20 +500,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0021 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0021;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 9:
 						M_XDHSP M_Msg_0x0022 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_ZigbeeNetworkTopology);
 						XDHSP_ZigbeeNetworkTopology ZigbeeNetworkTopology = (XDHSP_ZigbeeNetworkTopology)M_Msg_0x0022.GetMessage ();
 
-						Type DHSP_Cmd_0x0022_type = M_Msg_0x0022.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0022_class = M_Msg_0x0022.GetMessageClass ();
-
 						ZigbeeNetworkTopology.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						ZigbeeNetworkTopology.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						ZigbeeNetworkTopology.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						ZigbeeNetworkTopology.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						ZigbeeNetworkTopology.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -619,19 +592,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0022 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0022;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 10:
 						M_XDHSP M_Msg_0x0023 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_LockIdentification);
 						XDHSP_LockIdentification LockIdentification = (XDHSP_LockIdentification)M_Msg_0x0023.GetMessage ();
-						Type DHSP_Cmd_0x0023_type = M_Msg_0x0023.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0023_class = M_Msg_0x0023.GetMessageClass ();
 
 						LockIdentification.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockIdentification.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						LockIdentification.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						LockIdentification.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						LockIdentification.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -685,19 +655,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0023 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0023;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 11:
 						M_XDHSP M_Msg_0x0024 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_LockEvent);
 						XDHSP_LockEvent LockEvent = (XDHSP_LockEvent)M_Msg_0x0024.GetMessage ();
-						Type DHSP_Cmd_0x0024_type = M_Msg_0x0024.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0024_class = M_Msg_0x0024.GetMessageClass ();
 
 						LockEvent.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockEvent.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						LockEvent.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						LockEvent.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						LockEvent.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -738,21 +705,18 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0024 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0024;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 12:
 						break;
 					case 13:
 						M_XDHSP M_Msg_0x0026 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_LockUpdate);
 						XDHSP_LockUpdateProgress LockUpdate = (XDHSP_LockUpdateProgress)M_Msg_0x0026.GetMessage ();
-						Type DHSP_Cmd_0x0026_type = M_Msg_0x0026.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0026_class = M_Msg_0x0026.GetMessageClass ();
 
 						LockUpdate.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockUpdate.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						LockUpdate.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						LockUpdate.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						LockUpdate.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -785,19 +749,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0026 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0026;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 14:
 						M_XDHSP M_Msg_0x0027 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_MiscellaneousRequest);
 						XDHSP_MiscellaneousRequest MiscellaneousRequest = (XDHSP_MiscellaneousRequest)M_Msg_0x0027.GetMessage ();
-						Type DHSP_Cmd_0x0027_type = M_Msg_0x0027.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0027_class = M_Msg_0x0027.GetMessageClass ();
 
 						MiscellaneousRequest.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						MiscellaneousRequest.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						MiscellaneousRequest.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						MiscellaneousRequest.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						MiscellaneousRequest.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -816,11 +777,11 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						MiscellaneousRequest.DeviceID = Convert.ToUInt32(textBoxMessageDeviceID.Text);
 						MiscellaneousRequest.TransactionID = Convert.ToUInt32(textBoxTransactionIDcmd0027.Text);
 						int DataSizecmd0027;
-						Byte[] Data_Pre_Parssed_cmd0027;
-						Data_Pre_Parssed_cmd0027 = HexEncoding.GetBytes(textBoxGatewayUniqueID.Text, out DataSizecmd0027);
+						Byte[] Data_Pre_Parsed_cmd0027;
+						Data_Pre_Parsed_cmd0027 = HexEncoding.GetBytes(textBoxGatewayUniqueID.Text, out DataSizecmd0027);
 
 						Byte[] Data_cmd0027 = new Byte[6];
-						Array.Copy(Data_Pre_Parssed_cmd0027, Data_cmd0027, Data_Pre_Parssed_cmd0027.Length);
+						Array.Copy(Data_Pre_Parsed_cmd0027, Data_cmd0027, Data_Pre_Parsed_cmd0027.Length);
 
 						MiscellaneousRequest.GatewayUniqueID = Data_cmd0027;
 
@@ -854,20 +815,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0027 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0027;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 15:
 						M_XDHSP M_Msg_0x0028 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_TransactionResponse);
 						XDHSP_TransactionResponse TransactionResponse = (XDHSP_TransactionResponse)M_Msg_0x0028.GetMessage ();
 
-						Type DHSP_Cmd_0x0028_type = M_Msg_0x0028.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0028_class = M_Msg_0x0028.GetMessageClass ();
-
 						TransactionResponse.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						TransactionResponse.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						TransactionResponse.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						TransactionResponse.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						TransactionResponse.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -928,20 +885,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0028 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0028;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 16:
 						M_XDHSP M_Msg_0x0029 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_LockRFState);
 						XDHSP_LockRFState LockRFState = (XDHSP_LockRFState)M_Msg_0x0029.GetMessage ();
 
-						Type DHSP_Cmd_0x0029_type = M_Msg_0x0029.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0029_class = M_Msg_0x0029.GetMessageClass ();
-
 						LockRFState.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockRFState.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						LockRFState.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						LockRFState.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						LockRFState.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -987,20 +940,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0029 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0029;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 17:
 						M_XDHSP M_Msg_0x0030 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_LockStatus);
 						XDHSP_LockStatus LockStatus = (XDHSP_LockStatus)M_Msg_0x0030.GetMessage ();
 
-						Type DHSP_Cmd_0x0030_type = M_Msg_0x0030.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0030_class = M_Msg_0x0030.GetMessageClass ();
-
 						LockStatus.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						LockStatus.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						LockStatus.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						LockStatus.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						LockStatus.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -1022,18 +971,18 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						// ID a few lines below.
 						LockStatus.DeviceID = Convert.ToUInt16(textBoxMessageDeviceID.Text);
 						int DataSizecmd0030;
-						Byte[] Data_Pre_Parased_cmd0030;
-						Data_Pre_Parased_cmd0030 = HexEncoding.GetBytes(textBoxGatewayUniqueID.Text, out DataSizecmd0030);
+						Byte[] Data_Pre_Parsed_cmd0030;
+						Data_Pre_Parsed_cmd0030 = HexEncoding.GetBytes(textBoxGatewayUniqueID.Text, out DataSizecmd0030);
 
 						Byte[] Data_cmd0030 = new Byte[6];
-						Array.Copy(Data_Pre_Parased_cmd0030, Data_cmd0030, Data_Pre_Parased_cmd0030.Length);
+						Array.Copy(Data_Pre_Parsed_cmd0030, Data_cmd0030, Data_Pre_Parsed_cmd0030.Length);
 
 						LockStatus.GatewayUniqueID = Data_cmd0030;
 
 						LockStatus.DeviceID = Convert.ToUInt16(textBoxDeviceIDcmd0030.Text);
 						// Battery level is 0–65535. Battery state, hardware flags, function and
 						// lock state are single bytes. Odometer and openings are 0–4294967295.
-						LockStatus.BatteryLevel = Convert.ToUInt16(textBoxBatteryLevetcmd0030.Text);
+						LockStatus.BatteryLevel = Convert.ToUInt16(textBoxBatteryLevelcmd0030.Text);
 						LockStatus.BatteryState = Convert.ToByte(textBoxBatteryStatecmd0030.Text);
 						LockStatus.LockHWFlags = Convert.ToByte(textBoxLockHWFlagscmd0030.Text);
 						LockStatus.LockFunction = Convert.ToByte(textBoxLockFunctioncmd0030.Text);
@@ -1055,20 +1004,16 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0030 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0030;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					case 18:
 						M_XDHSP M_Msg_0x0031 = new M_XDHSP(eLegacyMessageClass.XDHSP_Cmd_ZACRequest);
 						XDHSP_ZACRequest ZACRequest = (XDHSP_ZACRequest)M_Msg_0x0031.GetMessage ();
 
-						Type DHSP_Cmd_0x0031_type = M_Msg_0x0031.GetMessageType ();
-						eLegacyMessageClass DHSP_Cmd_0x0031_class = M_Msg_0x0031.GetMessageClass ();
-
 						ZACRequest.GatewayID = Convert.ToUInt16(textBoxGatewayId.Text);
 						ZACRequest.MessageTime = DateTime.Parse(textBoxMessageTime.Text);
 						ZACRequest.MessageTTL = Convert.ToByte(textBoxMessageDuration.Text);
-						ZACRequest.Priority = Convert.ToByte(textBoxMessagePrirority.Text);
+						ZACRequest.Priority = Convert.ToByte(textBoxMessagePriority.Text);
 						switch (comboBoxDeviceType.SelectedIndex)
 						{
 							case 0:
@@ -1100,13 +1045,13 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						ZACRequest.LockID = Convert.ToUInt16(textBoxLockIDcmd0031.Text);
 						ZACRequest.NodeID = Convert.ToUInt16(textBoxNodeIDcmd0031.Text);
 						int MacSizecmd0031;
-						Byte[] MAC_Pre_Arsed_cmd0031;
+						Byte[] MAC_Pre_Parsed_cmd0031;
 						// The Zigbee MAC is fixed at 8 bytes and zero-padded at the end. More than
 						// 8 parsed bytes throws, and the catch logs it.
-						MAC_Pre_Arsed_cmd0031 = HexEncoding.GetBytes(textBoxMACcmd0031.Text, out MacSizecmd0031);
+						MAC_Pre_Parsed_cmd0031 = HexEncoding.GetBytes(textBoxMACcmd0031.Text, out MacSizecmd0031);
 
 						Byte[] MAC_cmd0031 = new Byte[8];
-						Array.Copy(MAC_Pre_Arsed_cmd0031, MAC_cmd0031, MAC_Pre_Arsed_cmd0031.Length);
+						Array.Copy(MAC_Pre_Parsed_cmd0031, MAC_cmd0031, MAC_Pre_Parsed_cmd0031.Length);
 
 						ZACRequest.ZigbeeMAC = MAC_cmd0031;
 
@@ -1115,8 +1060,7 @@ namespace EVVETIA.VALDAVIA.BLayer.MellaLin
 						{
 							globalPayloadMessage = payload;
 						}
-						String PayLoad_DHSP_Cmd_dec_0x0031 = HexEncoding.ToString(payload);
-						textBoxPayLoad.Text = PayLoad_DHSP_Cmd_dec_0x0031;
+						textBoxPayLoad.Text = HexEncoding.ToString(payload);
 						break;
 					// SelectedIndex is -1 when no message is selected. That lands here and shows
 					// the dialog instead of building anything.
