@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>The people jobs (4 to 12) through the SDK's public calls, and the rules they rest on.</summary>
+''' <summary>People through the SDK's public calls, and the rules they rest on.</summary>
 Public Class PeopleTests
 
     Private Shared Function Png(width As Integer, height As Integer) As Byte()
