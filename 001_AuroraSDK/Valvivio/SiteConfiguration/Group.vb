@@ -69,16 +69,16 @@ Public Class Group
 
     Public Overrides Sub RejectChanges()
         MyBase.RejectChanges()
-        RaiseValuesChanged()
+        RaiseGroupValuesChanged()
     End Sub
 
     Public Overrides Sub Refresh(keepChanges As Boolean)
         MyBase.Refresh(keepChanges)
-        RaiseValuesChanged()
+        RaiseGroupValuesChanged()
     End Sub
 
     ''' <summary>Names each value, so that those who follow single properties see them again.</summary>
-    Private Sub RaiseValuesChanged()
+    Private Sub RaiseGroupValuesChanged()
         For Each propertyName In {NameOf(Me.Name), NameOf(Active), NameOf(IsVisitor), NameOf(Number), NameOf(IsValdaVia), NameOf(WasModified)}
             OnPropertyChanged(propertyName)
         Next
