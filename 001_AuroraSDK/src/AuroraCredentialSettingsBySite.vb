@@ -244,11 +244,11 @@ Public Class AuroraCredentialSettingsBySite
         End Get
     End Property
 
-    Friend Sub New(ByVal credential As AuroraCredential, ByVal site As AuroraSite, ByVal credentailSetting As Valvivio.CredentialSettingsBySite)
+    Friend Sub New(ByVal credential As AuroraCredential, ByVal site As AuroraSite, ByVal credentialSetting As Valvivio.CredentialSettingsBySite)
         AuroraUser.CheckThreadUser()
         _credential = credential
         _site = site
-        _credentialSettings = credentailSetting
+        _credentialSettings = credentialSetting
 
         ' This is a snapshot of the data-layer values. From here on it changes only through
         ' Synchronize and the PropertyChanged handler below.
