@@ -69,7 +69,7 @@ Public Class AuroraCredential
             If disposedValue Then Throw New ObjectDisposedException("AuroraCredential")
 
             ' This is a lazy fallback for when the constructor saw a Nothing card number. Once a
-            ' value is cached it is only refreshed by CredentailPropertyChanged.
+            ' value is cached it is only refreshed by CredentialPropertyChanged.
             If Me._batch Is Nothing Then
                 If String.IsNullOrEmpty(Me._credential.CardNumber) Then
                     Me._batch = ""
@@ -96,7 +96,7 @@ Public Class AuroraCredential
             If disposedValue Then Throw New ObjectDisposedException("AuroraCredential")
 
             ' The value is computed once and cached. Later changes reach _cardNumber only through
-            ' CredentailPropertyChanged, not through this getter.
+            ' CredentialPropertyChanged, not through this getter.
             If Me._cardNumber Is Nothing AndAlso Me._credential.CardNumber IsNot Nothing AndAlso Not String.IsNullOrEmpty(Me._credential.CardNumber) Then
                 Dim index As Integer = Me._credential.CardNumber.IndexOf("-")
                 If index > 0 Then
@@ -315,7 +315,7 @@ Public Class AuroraCredential
                 End If
             End If
         End If
-        AddHandler DirectCast(Me._credential, UniqueBase).PropertyChanged, AddressOf Me.CredentailPropertyChanged
+        AddHandler DirectCast(Me._credential, UniqueBase).PropertyChanged, AddressOf Me.CredentialPropertyChanged
 
     End Sub
 
@@ -1162,7 +1162,7 @@ Public Class AuroraCredential
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
-    Private Sub CredentailPropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
+    Private Sub CredentialPropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
         Dim wasModified As Boolean = False
         Dim pd As PropertyDescriptor
         Select Case e.PropertyName
@@ -1594,7 +1594,7 @@ Public Class AuroraCredential
                 If Me._credential IsNot Nothing Then
                     ' The handler on the underlying credential is detached, so later changes to
                     ' that credential no longer reach this wrapper.
-                    RemoveHandler DirectCast(Me._credential, UniqueBase).PropertyChanged, AddressOf Me.CredentailPropertyChanged
+                    RemoveHandler DirectCast(Me._credential, UniqueBase).PropertyChanged, AddressOf Me.CredentialPropertyChanged
                     Me._credential = Nothing
                 End If
             End If
