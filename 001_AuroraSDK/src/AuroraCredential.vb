@@ -240,13 +240,13 @@ Public Class AuroraCredential
                             For i As Integer = 0 To Me._credential.SettingsBySite.Count - 1
                                 If Not TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal Then currentuser.StartBaseClassOperation()
                                 Dim valvivioSBS As CredentialSettingsBySite = Me._credential.SettingsBySite(i)
-                                Dim auturasite As Valvivio.Site = valvivioSBS.Site
-                                If auturasite IsNot Nothing Then
+                                Dim valvivioSite As Valvivio.Site = valvivioSBS.Site
+                                If valvivioSite IsNot Nothing Then
                                     ' Only sites in the user's Sites list are wrapped. Settings
                                     ' for other sites stay on the credential but are never exposed
                                     ' here.
-                                    Dim actualSite As AuroraSite = Sites.FirstOrDefault(Function(aurs) aurs.Equals(auturasite))
-                                    If auturasite IsNot Nothing AndAlso actualSite IsNot Nothing Then
+                                    Dim actualSite As AuroraSite = Sites.FirstOrDefault(Function(aurs) aurs.Equals(valvivioSite))
+                                    If valvivioSite IsNot Nothing AndAlso actualSite IsNot Nothing Then
                                         Me._settingsBySite.Add(New AuroraCredentialSettingsBySite(Me, actualSite, valvivioSBS))
                                     End If
                                 End If
@@ -1554,8 +1554,8 @@ Public Class AuroraCredential
         ' be announced afterwards.
         Dim temp As List(Of String) = Me._propertyErrors.Keys.ToList()
         Me._propertyErrors.Clear()
-        For Each pO As String In temp
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(pO))
+        For Each propName As String In temp
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
         Next
         If Me._settingsBySite IsNot Nothing Then
             For Each sbs As AuroraCredentialSettingsBySite In Me._settingsBySite
@@ -1570,12 +1570,12 @@ Public Class AuroraCredential
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                Dim currentUser As IPrincipal = Thread.CurrentPrincipal
+                Dim current As IPrincipal = Thread.CurrentPrincipal
 
                 Dim usr As AuroraUser = AuroraUser.GetCurrentAuroraUser
                 If Me._settingsBySite IsNot Nothing Then
                     If usr IsNot Nothing Then usr.StartBaseClassOperation()
-                    If usr IsNot Nothing Then usr.EndBaseClassOperation(currentUser)
+                    If usr IsNot Nothing Then usr.EndBaseClassOperation(current)
 
                     For Each setting As AuroraCredentialSettingsBySite In Me._settingsBySite
                         ' Handlers are removed before each wrapper is disposed so the wrappers no
