@@ -228,7 +228,7 @@ Public Class AuroraCredential
                 ' underlying list. Settings for sites the user cannot see are skipped, so in that
                 ' case the counts stay unequal and every read builds new wrappers.
                 If Me._settingsBySite Is Nothing OrElse Me._settingsBySite.Count <> Me._credential.SettingsBySite.Count Then
-                    Dim te As Exception = Nothing
+                    Dim caughtEx As Exception = Nothing
                     Try
                         ' Without an AuroraUser, the user is looked up from the thread principal.
                         ' The cast throws when the principal is not a ValvivioPrincipal, and that
@@ -258,10 +258,10 @@ Public Class AuroraCredential
                             Next
                         End If
                     Catch ex As Exception
-                        te = ex
+                        caughtEx = ex
                     End Try
 
-                    If te IsNot Nothing Then Throw te
+                    If caughtEx IsNot Nothing Then Throw caughtEx
                 End If
             End If
 
@@ -330,7 +330,7 @@ Public Class AuroraCredential
             Dim usercurrent As AuroraUser = AuroraUser.GetCurrentAuroraUser
             Dim current As IPrincipal = Thread.CurrentPrincipal
             If usercurrent IsNot Nothing Then usercurrent.StartBaseClassOperation()
-            Dim te As Exception = Nothing
+            Dim caughtEx As Exception = Nothing
             Try
                 ' RejectChanges must come first so that Synchronize copies the restored values.
                 ' Errors are cleared afterwards because they described the rejected values.
@@ -340,10 +340,10 @@ Public Class AuroraCredential
                 Me._wasModified = False
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Name"))
             Catch ex As Exception
-                te = ex
+                caughtEx = ex
             End Try
             If usercurrent IsNot Nothing Then usercurrent.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End If
     End Sub
 
@@ -406,16 +406,16 @@ Public Class AuroraCredential
             Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
             Dim current As IPrincipal = Thread.CurrentPrincipal
             If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-            Dim te As Exception = Nothing
+            Dim caughtEx As Exception = Nothing
             Try
                 ' This removes the credential from the owning person's list. The wrapper itself is
                 ' not disposed.
                 Me._person.GetPerson().Credentials.Remove(Me._credential)
             Catch ex As Exception
-                te = ex
+                caughtEx = ex
             Finally
                 If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-                If te IsNot Nothing Then Throw te
+                If caughtEx IsNot Nothing Then Throw caughtEx
             End Try
         End If
     End Sub
@@ -441,7 +441,7 @@ Public Class AuroraCredential
         If Me._credential IsNot Nothing Then
             Me._wasModified = True
             If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-            Dim te As Exception = Nothing
+            Dim caughtEx As Exception = Nothing
             Try
                 retSBS = New AuroraCredentialSettingsBySite(Me, site, Me._credential.AddToSite(site.GetSite()))
                 ' The Contains check keeps a second wrapper for the same site out of the
@@ -451,10 +451,10 @@ Public Class AuroraCredential
                     AddHandler retSBS.MarkedForDeletionChanged, AddressOf SettingsBySiteMarkedForDeletionChanged
                 End If
             Catch ex As Exception
-                te = ex
+                caughtEx = ex
             Finally
                 If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-                If te IsNot Nothing Then Throw te
+                If caughtEx IsNot Nothing Then Throw caughtEx
             End Try
         End If
         Return retSBS
@@ -477,7 +477,7 @@ Public Class AuroraCredential
         Dim current As IPrincipal = Thread.CurrentPrincipal
         If Me._credential IsNot Nothing Then
             If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-            Dim te As Exception = Nothing
+            Dim caughtEx As Exception = Nothing
             Try
                 ' The result from the credential is boxed in an Object and converted with CBool.
                 ' When there is no underlying credential, False is returned without calling it.
@@ -485,10 +485,10 @@ Public Class AuroraCredential
                 Me._wasModified = True
             Catch ex As Exception
                 retVal = False
-                te = ex
+                caughtEx = ex
             Finally
                 If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-                If te IsNot Nothing Then Throw te
+                If caughtEx IsNot Nothing Then Throw caughtEx
             End Try
         Else
             retVal = False
@@ -514,15 +514,15 @@ Public Class AuroraCredential
 
         Dim retval As Boolean = False
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             If Me._credential IsNot Nothing Then retval = Me._credential.HasSettingsForSite(site.GetSite())
         Catch ex As Exception
             retval = False
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
         Return retval
 
@@ -547,16 +547,16 @@ Public Class AuroraCredential
 
         If Me._credential IsNot Nothing Then
             If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-            Dim te As Exception = Nothing
+            Dim caughtEx As Exception = Nothing
             Try
                 ' Each call returns a new wrapper that is neither added to SettingsBySite nor
                 ' subscribed to deletion changes.
                 retVal = New AuroraCredentialSettingsBySite(Me, site, Me._credential.GetSettingsForSite(site.GetSite()))
             Catch ex As Exception
-                te = ex
+                caughtEx = ex
             Finally
                 If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-                If te IsNot Nothing Then Throw te
+                If caughtEx IsNot Nothing Then Throw caughtEx
             End Try
 
         Else
@@ -575,7 +575,7 @@ Public Class AuroraCredential
         If Me._credential IsNot Nothing Then
             Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
             If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-            Dim te As Exception = Nothing
+            Dim caughtEx As Exception = Nothing
             Try
                 cred = Me._person.GetPerson().Credentials.AddClone(Me._credential, type, Nothing)
                 cred.CardNumber = cardNumber
@@ -584,10 +584,10 @@ Public Class AuroraCredential
                 ' the person's credential list. A half-initialised credential is not left behind
                 ' to be saved.
                 If cred IsNot Nothing Then _person.GetPerson().Credentials.Remove(cred)
-                te = ex
+                caughtEx = ex
             Finally
                 If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-                If te IsNot Nothing Then Throw te
+                If caughtEx IsNot Nothing Then Throw caughtEx
             End Try
         End If
         ' The wrapper comes from the owner's Credentials list by ID, not from a new
@@ -605,7 +605,7 @@ Public Class AuroraCredential
         If Me._credential IsNot Nothing Then
             Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
             If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-            Dim te As Exception = Nothing
+            Dim caughtEx As Exception = Nothing
             Try
                 cred = Me._person.GetPerson().Credentials.AddClone(Me._credential, type, Nothing)
                 ' The clone's number is written as "BATCH-NUMBER" in upper case, so "ab" and "12c"
@@ -613,11 +613,11 @@ Public Class AuroraCredential
                 ' on. A Nothing batch or number throws here, and the clone is then removed again.
                 cred.CardNumber = String.Format("{0}-{1}", cardBatch.ToUpper(), cardNumber.ToUpper())
             Catch ex As Exception
-                te = ex
+                caughtEx = ex
                 If cred IsNot Nothing Then _person.GetPerson().Credentials.Remove(cred)
             Finally
                 If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-                If te IsNot Nothing Then Throw te
+                If caughtEx IsNot Nothing Then Throw caughtEx
             End Try
         End If
         Return If(cred Is Nothing, Nothing, Owner.Credentials.FirstOrDefault(Function(x) Guid.Equals(x.ID, cred.ID)))
@@ -658,7 +658,7 @@ Public Class AuroraCredential
         Dim current As IPrincipal = Thread.CurrentPrincipal
         Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             If Me._person IsNot Nothing Then
                 ' The order of checks decides which message the caller gets. A missing person comes
@@ -679,25 +679,25 @@ Public Class AuroraCredential
                         ' When SendEmail returns False, that is turned into an exception. A successful
                         ' send returns normally.
                         If emails.Count > 0 AndAlso Not ApplicationSettings.SMTP.SendEmail(emails.ToArray, subject, body, Nothing, False) Then
-                            te = New Exception(Utils.GetResource("CouldNotSendEmail"))
+                            caughtEx = New Exception(Utils.GetResource("CouldNotSendEmail"))
                         End If
                     Else
-                        te = New Exception(Utils.GetResource("MobileBLENoEmail"))
+                        caughtEx = New Exception(Utils.GetResource("MobileBLENoEmail"))
                     End If
 
                 ElseIf Me._credential.IsNew Then
-                    te = New Exception(Utils.GetResource("PersonSaveRequired"))
+                    caughtEx = New Exception(Utils.GetResource("PersonSaveRequired"))
                 ElseIf Me._credential.Type <> Valvivio.Enums.CredentialType.MobileAccess Then
-                    te = New Exception(Utils.GetResource("MobileCredentialSendOnly"))
+                    caughtEx = New Exception(Utils.GetResource("MobileCredentialSendOnly"))
                 End If
             Else
-                te = New Exception(Utils.GetResource("PersonNoLongerExists"))
+                caughtEx = New Exception(Utils.GetResource("PersonNoLongerExists"))
             End If
         Finally
             ' The operation is ended on every path, also when sending throws.
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
         End Try
-        If te IsNot Nothing Then Throw te
+        If caughtEx IsNot Nothing Then Throw caughtEx
     End Sub
 
     Public Shared Function CreateCredentialDirect(ByVal personID As Guid, ByVal credentialType As CredentialType, ByVal cardNumber As String, ByVal batchNumber As String,
@@ -711,7 +711,7 @@ Public Class AuroraCredential
         ' failed create.
         Dim CredentialId As New Guid
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             Dim keySiteAssignments As Dictionary(Of Valvivio.Site, List(Of Valvivio.Group)) = Nothing
             If siteAssignments IsNot Nothing Then
@@ -737,10 +737,10 @@ Public Class AuroraCredential
 
             CredentialId = CredentialList.CreateDirect(personID, credentialType, cardNumber, batchNumber, PIN, credentialDescription, credentialActive, keySiteAssignments)
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
         Return CredentialId
 
@@ -754,15 +754,15 @@ Public Class AuroraCredential
         Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
         Dim CredentialId As New Guid
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             CredentialId = CredentialList.CloneDirect(personID, credentialIDToClone, credentialType, cardNumber, batchNumber, PIN, credentialDescription, credentialActive)
 
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
         Return CredentialId
 
@@ -774,15 +774,15 @@ Public Class AuroraCredential
         If Guid.Equals(credentialID, Guid.Empty) Then Throw New ArgumentException("Please provide a Credential ID.", "credentialID")
         Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             CredentialList.UpdateDirect(credentialID, properties)
 
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
 
     End Sub
@@ -802,16 +802,16 @@ Public Class AuroraCredential
         End If
         If Guid.Equals(credentialID, Guid.Empty) Then Throw New ArgumentException("Please provide a Credential ID.", "credentialID")
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             Dim passGroupList As New List(Of Valvivio.Group)(auroraGroups.Select(Function(g) g.GetGroup()))
             CredentialList.AddCredentialGroupsBySite(credentialID, site.GetSite(), passGroupList, False)
 
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
     End Sub
 
@@ -848,7 +848,7 @@ Public Class AuroraCredential
         End If
         If Guid.Equals(credentialID, Guid.Empty) Then Throw New ArgumentException("Please provide a Credential ID.", "credentialID")
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             Dim theSite As Valvivio.Site = Nothing
             If auroraSite IsNot Nothing Then
@@ -869,14 +869,14 @@ Public Class AuroraCredential
             Catch ex As Exception
                 'doesn't work, remove previously added groups
                 CredentialList.RemoveCredentialGroupsBySite(credentialID, theSite, passGroupList)
-                te = ex
+                caughtEx = ex
             End Try
 
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
     End Sub
 
@@ -895,15 +895,15 @@ Public Class AuroraCredential
         End If
         If Guid.Equals(credentialID, Guid.Empty) Then Throw New ArgumentException("Please provide a Credential ID.", "credentialID")
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             Dim passGroupList As New List(Of Valvivio.Group)(auroraGroups.Select(Function(g) g.GetGroup()))
             CredentialList.RemoveCredentialGroupsBySite(credentialID, site.GetSite(), passGroupList)
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
     End Sub
 
@@ -922,17 +922,17 @@ Public Class AuroraCredential
         End If
         If Guid.Equals(credentialID, Guid.Empty) Then Throw New ArgumentException("Please provide a Credential ID.", "credentialID")
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             ' Every group currently assigned for the site is looked up and removed, which takes
             ' the credential off the site entirely.
             Dim passGroupList As New List(Of Valvivio.Group)(GetAssignedSiteGroups(credentialID, site).Select(Function(g) g.GetGroup()))
             CredentialList.RemoveCredentialGroupsBySite(credentialID, site.GetSite(), passGroupList)
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
     End Sub
 
@@ -972,7 +972,7 @@ Public Class AuroraCredential
         End If
         If Guid.Equals(credentialID, Guid.Empty) Then Throw New ArgumentException("Please provide a Credential ID.", "credentialID")
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             Dim theSite As Valvivio.Site = Nothing
             If auroraSite IsNot Nothing Then
@@ -984,10 +984,10 @@ Public Class AuroraCredential
             End If
             CredentialList.UpdateTemporarySettingsBySite(credentialID, theSite, isTemporary, validFrom, validTo, limitedUses, targetGroup)
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
     End Sub
 
@@ -997,15 +997,15 @@ Public Class AuroraCredential
         Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
         If Guid.Equals(credentialID, Guid.Empty) Then Throw New ArgumentException("Please provide a Credential ID.", "credentialID")
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             CredentialList.DeleteDirect(credentialID)
 
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
     End Sub
 
@@ -1016,14 +1016,14 @@ Public Class AuroraCredential
         Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
         Dim credID As New Guid
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             credID = CredentialList.GetCredentialID(credentialType, credentialNumber, batchNumber)
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
         Return credID
 
@@ -1041,17 +1041,17 @@ Public Class AuroraCredential
         Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
 
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             Dim sites As List(Of Guid) = CredentialList.GetAssignedSites(credentialID)
             ' The result holds only sites in the user's Sites list, so assigned sites the user
             ' cannot see are left out. The Finally block runs before the value is returned.
             Return (From site In currentuser.Sites, sID In sites Where Guid.Equals(site.ID, sID) Select site).ToList
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
         Return Nothing
     End Function
@@ -1062,17 +1062,17 @@ Public Class AuroraCredential
         Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
         Dim retVal As List(Of AuroraGroup) = Nothing
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             Dim groups As List(Of Guid) = CredentialList.GetAssignedSiteGroups(credentialID, site.ID)
             ' Groups are taken from site.Groups in that list's order. IDs that do not belong to
             ' the site are dropped.
             retVal = New List(Of AuroraGroup)(From grp In site.Groups, gID In groups Where Guid.Equals(grp.ID, gID) Select grp)
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
         Return retVal
     End Function
@@ -1081,16 +1081,16 @@ Public Class AuroraCredential
         AuroraUser.CheckThreadUser()
         Dim current As IPrincipal = Thread.CurrentPrincipal
         Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Dim creds As List(Of Guid) = Nothing
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
         Try
             creds = CredentialList.GetCredentialIDs(personID)
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
         Return creds
     End Function
@@ -1113,15 +1113,15 @@ Public Class AuroraCredential
         AuroraUser.CheckThreadUser()
         Dim current As IPrincipal = Thread.CurrentPrincipal
         Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
         Try
             Return CredentialList.GetAssignedSites(credentialID)
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
         Return Nothing
     End Function
@@ -1143,14 +1143,14 @@ Public Class AuroraCredential
         Dim current As IPrincipal = Thread.CurrentPrincipal
         Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
         If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-        Dim te As Exception = Nothing
+        Dim caughtEx As Exception = Nothing
         Try
             newPin = CredentialList.GenerateNewPIN(credentialID, site.GetSite().ID)
         Catch ex As Exception
-            te = ex
+            caughtEx = ex
         Finally
             If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
         End Try
         Return newPin
     End Function
@@ -1413,13 +1413,13 @@ Public Class AuroraCredential
             Dim current As IPrincipal = Thread.CurrentPrincipal
             Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
             If currentuser IsNot Nothing Then currentuser.StartBaseClassOperation()
-            Dim te As Exception = Nothing
+            Dim caughtEx As Exception = Nothing
             Try
-                CheckForErrors(te)
+                CheckForErrors(caughtEx)
             Finally
                 If currentuser IsNot Nothing Then currentuser.EndBaseClassOperation(current)
             End Try
-            If te IsNot Nothing Then Throw te
+            If caughtEx IsNot Nothing Then Throw caughtEx
             ' The result counts only this credential's own errors. Errors recorded on the site
             ' settings wrappers are not included.
             Return Me._propertyErrors.Count > 0
