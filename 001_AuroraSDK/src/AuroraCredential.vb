@@ -139,8 +139,7 @@ Public Class AuroraCredential
                 ' here. The message is then stored as the PINNumber error, and _pin keeps the raw
                 ' text that was entered. On success, _pin is replaced by the credential's own
                 ' PINString.
-                Dim IntPIN As Integer = Integer.Parse(value)
-                Me._credential.PINNumber = IntPIN
+                Me._credential.PINNumber = Integer.Parse(value)
                 Me._pin = Me._credential.PINString
             Catch ex As Exception
                 _propertyErrors.Add("PINNumber", ex.Message)
@@ -640,7 +639,6 @@ Public Class AuroraCredential
     Public Sub GeneratePIN()
         If disposedValue Then Throw New ObjectDisposedException("AuroraCredential")
         If Me._credential IsNot Nothing Then
-            Dim current As IPrincipal = Thread.CurrentPrincipal
             Dim currentuser As AuroraUser = AuroraUser.GetCurrentAuroraUser
             If currentuser IsNot Nothing Then
                 currentuser.StartBaseClassOperation()
