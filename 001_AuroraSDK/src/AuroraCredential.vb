@@ -1495,14 +1495,14 @@ Public Class AuroraCredential
                 ' go to the matching wrapper, and errors on any other instance type are ignored.
                 For Each KSError As ValvivioValidationError In ValErrors
 
-                    Dim errType As System.Type = CObj(KSError.Instance).GetType()
+                    Dim errType As System.Type = KSError.Instance.GetType()
                     If errType Is GetType(Valvivio.Credential) Then
                         For Each pn As String In KSError.PropertyNames
                             Me.ErrorDetected(pn, KSError.ErrorMessage)
 
                         Next
                     ElseIf errType Is GetType(Valvivio.CredentialSettingsBySite) Then
-                        Dim errorSettings As Valvivio.CredentialSettingsBySite = CType(CObj(KSError.Instance), Valvivio.CredentialSettingsBySite)
+                        Dim errorSettings As Valvivio.CredentialSettingsBySite = CType(KSError.Instance, Valvivio.CredentialSettingsBySite)
                         Dim sbsItem = Me.SettingsBySite.FirstOrDefault(Function(s) s.Equals(errorSettings))
                         If sbsItem IsNot Nothing Then
                             For Each pn As String In KSError.PropertyNames

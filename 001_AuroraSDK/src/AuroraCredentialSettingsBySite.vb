@@ -427,7 +427,7 @@ Public Class AuroraCredentialSettingsBySite
                 Case "OriginalLimitedUses"
                     If Not _propertyErrors.ContainsKey("OriginalLimitedUses") Then
                         If Not Nullable.Equals(_originalLimitedUses, _credentialSettings.OriginalLimitedUses) Then
-                            _originalLimitedUses = CType(_credentialSettings.OriginalLimitedUses, Integer?)
+                            _originalLimitedUses = _credentialSettings.OriginalLimitedUses
                             fireEvent = True
                         End If
                     End If
