@@ -268,7 +268,6 @@ Public Class AuroraUser
             searchCriteria = New AuroraPersonSearchCriteria
         End If
 
-        'SDK-109
         'This needs to be first
         System.Threading.Thread.CurrentPrincipal = Me._valvivioPrincipal
 
@@ -289,7 +288,6 @@ Public Class AuroraUser
                 dt2.Dispose()
             End If
 
-            'SDK-107
             If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then
                 System.Threading.Thread.CurrentPrincipal = Me._valvivioPrincipal
             End If
@@ -297,7 +295,6 @@ Public Class AuroraUser
             Dim people As List(Of Person) = Me._valvivioPrincipal.People.GetPeople(dt)
 
             For Each kPerson As Person In people
-                'SDK-107
                 aPeople.Add(New AuroraPerson(kPerson))
             Next
             dt.Dispose()
