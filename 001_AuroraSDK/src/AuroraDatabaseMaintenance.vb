@@ -20,8 +20,8 @@ Public Class AuroraDatabaseMaintenance
 
         ' This is Nothing when the thread principal is not an AuroraUser, and the call then
         ' runs without the base-class bracket.
-        Dim mu As AuroraUser = TryCast(CurrentPrincipal, AuroraUser)
-        If mu IsNot Nothing Then mu.StartBaseClassOperation()
+        Dim currentUser As AuroraUser = TryCast(CurrentPrincipal, AuroraUser)
+        If currentUser IsNot Nothing Then currentUser.StartBaseClassOperation()
         ' A SecurityException from the library is replaced with one whose message states that
         ' only the Master user may do this.
         Try
@@ -33,7 +33,7 @@ Public Class AuroraDatabaseMaintenance
         Finally
             ' Placed in Finally so the operation bracket closes even when the library call
             ' throws.
-            If mu IsNot Nothing Then mu.EndBaseClassOperation()
+            If currentUser IsNot Nothing Then currentUser.EndBaseClassOperation()
         End Try
         Return dbBackupLocation
     End Function
@@ -45,8 +45,8 @@ Public Class AuroraDatabaseMaintenance
     Public Shared Sub SetDatabaseBackupLocation(ByVal newDatabaseBackupLocation As String)
         AuroraUser.CheckThreadUser()
 
-        Dim mu As AuroraUser = TryCast(CurrentPrincipal, AuroraUser)
-        If mu IsNot Nothing Then mu.StartBaseClassOperation()
+        Dim currentUser As AuroraUser = TryCast(CurrentPrincipal, AuroraUser)
+        If currentUser IsNot Nothing Then currentUser.StartBaseClassOperation()
         Try
             ' A null or empty location is replaced with a fixed value before it reaches the
             ' library.
@@ -59,7 +59,7 @@ Public Class AuroraDatabaseMaintenance
         Catch ex As Exception
             Throw ex
         Finally
-            If mu IsNot Nothing Then mu.EndBaseClassOperation()
+            If currentUser IsNot Nothing Then currentUser.EndBaseClassOperation()
         End Try
     End Sub
 
