@@ -244,11 +244,11 @@ Public Class AuroraCredentialSettingsBySite
         End Get
     End Property
 
-    Friend Sub New(ByVal credential As AuroraCredential, ByVal site As AuroraSite, ByVal credentailSetting As Valvivio.CredentialSettingsBySite)
+    Friend Sub New(ByVal credential As AuroraCredential, ByVal site As AuroraSite, ByVal credentialSetting As Valvivio.CredentialSettingsBySite)
         AuroraUser.CheckThreadUser()
         _credential = credential
         _site = site
-        _credentialSettings = credentailSetting
+        _credentialSettings = credentialSetting
 
         ' This is a snapshot of the data-layer values. From here on it changes only through
         ' Synchronize and the PropertyChanged handler below.
@@ -427,7 +427,7 @@ Public Class AuroraCredentialSettingsBySite
                 Case "OriginalLimitedUses"
                     If Not _propertyErrors.ContainsKey("OriginalLimitedUses") Then
                         If Not Nullable.Equals(_originalLimitedUses, _credentialSettings.OriginalLimitedUses) Then
-                            _originalLimitedUses = CType(_credentialSettings.OriginalLimitedUses, Integer?)
+                            _originalLimitedUses = _credentialSettings.OriginalLimitedUses
                             fireEvent = True
                         End If
                     End If
