@@ -390,7 +390,7 @@ Public Class AuroraSite
         Dim invalid As Boolean
         AuroraUser.CheckThreadUser()
         ' Captured so the same principal is passed back to EndBaseClassOperation.
-        Dim userPrincpal As IPrincipal = System.Threading.Thread.CurrentPrincipal
+        Dim userPrincipal As IPrincipal = System.Threading.Thread.CurrentPrincipal
         Dim u As AuroraUser = AuroraUser.GetCurrentAuroraUser
         If u IsNot Nothing Then u.StartBaseClassOperation()
         Dim ex As Exception = Nothing
@@ -419,7 +419,7 @@ Public Class AuroraSite
         Catch dex As Exception
             ex = dex
         Finally
-            u.EndBaseClassOperation(userPrincpal)
+            u.EndBaseClassOperation(userPrincipal)
         End Try
         ' Rethrown after the Finally block, so the base-class operation has already ended.
         If ex IsNot Nothing Then Throw ex
