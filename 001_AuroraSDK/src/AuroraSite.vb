@@ -70,8 +70,8 @@ Public Class AuroraSite
                     ' GroupActivePropertyChanged. Dispose removes these handlers.
                     AddHandler grp.PropertyChanged, AddressOf GroupPropertyChanged
                 Next
-            Catch dex As Exception
-                ex = dex
+            Catch caughtEx As Exception
+                ex = caughtEx
                 If ex IsNot Nothing Then Throw ex
             Finally
                 ' Start and End of the base-class operation are paired. Finally makes End run
@@ -339,8 +339,8 @@ Public Class AuroraSite
                     _valdaViaGroupAccessLevels = New ObservableCollection(Of AuroraValdaViaGroupAccessLevel)(From g As Valvivio.ValdaViaGroupAccessLevel In _site.ValdaViaGroupAccessLevels
                                                                                                        Select New AuroraValdaViaGroupAccessLevel(Me, g))
                     AddHandler _site.ValdaViaGroupAccessLevels.CollectionChanged, AddressOf ValdaViaGroupAccessLevelsCollectionChangedHandler
-                Catch dex As Exception
-                    ex = dex
+                Catch caughtEx As Exception
+                    ex = caughtEx
                 End Try
                 If u IsNot Nothing Then u.EndBaseClassOperation()
                 If ex IsNot Nothing Then Throw ex
@@ -416,8 +416,8 @@ Public Class AuroraSite
             Else
                 Throw New ValidationException(String.Format("Could not save the schedules. {0}Please correct the following validation errors and try again: {0}{1}", Environment.NewLine, sb))
             End If
-        Catch dex As Exception
-            ex = dex
+        Catch caughtEx As Exception
+            ex = caughtEx
         Finally
             u.EndBaseClassOperation(userPrincipal)
         End Try
@@ -512,8 +512,8 @@ Public Class AuroraSite
                         s.CheckForErrors(ex)
                     Next
                 End If
-            Catch dex As Exception
-                ex = dex
+            Catch caughtEx As Exception
+                ex = caughtEx
                 Throw ex
             Finally
                 If u IsNot Nothing Then u.EndBaseClassOperation()
@@ -644,8 +644,8 @@ Public Class AuroraSite
                         egal.CheckForErrors(ex)
                     Next
                 End If
-            Catch dex As Exception
-                ex = dex
+            Catch caughtEx As Exception
+                ex = caughtEx
                 Throw ex
             Finally
                 If u IsNot Nothing Then u.EndBaseClassOperation(userPrincipal)
@@ -764,8 +764,8 @@ Public Class AuroraSite
                     Throw New ValidationException(String.Format("Could not save the group access levels. {0}Please correct the following validation errors and try again: {0}{1}", Environment.NewLine, sb))
                 End If
             End If
-        Catch det As Exception
-            ex = det
+        Catch caughtEx As Exception
+            ex = caughtEx
             Throw ex
         Finally
             If u IsNot Nothing Then u.EndBaseClassOperation()
@@ -828,8 +828,8 @@ Public Class AuroraSite
                     Throw New ValidationException(String.Format("Could not save the group access levels. {0}Please correct the following validation errors and try again: {0}{1}", Environment.NewLine, sb))
                 End If
             End If
-        Catch det As Exception
-            ex = det
+        Catch caughtEx As Exception
+            ex = caughtEx
             Throw ex
         Finally
             If u IsNot Nothing Then u.EndBaseClassOperation()
@@ -865,8 +865,8 @@ Public Class AuroraSite
             Else
                 Throw New ValidationException(String.Format("Could not save the group access levels. {0}Please correct the following validation errors and try again: {0}{1}", Environment.NewLine, sb))
             End If
-        Catch det As Exception
-            ex = det
+        Catch caughtEx As Exception
+            ex = caughtEx
             Throw ex
         Finally
             If u IsNot Nothing Then u.EndBaseClassOperation()
@@ -975,8 +975,8 @@ Public Class AuroraSite
             End If
         Catch keValvivioConcurrencyException As Valvivio.ValvivioConcurrencyException
             Throw New Valvivio.ValvivioConcurrencyException(String.Format("Could not save the groups. Another user has made modifications to some or all of the groups that you have also modified. Please refresh the groups and indicate if you want to keep your changes or take the other user's changes."))
-        Catch det As Exception
-            ex = det
+        Catch caughtEx As Exception
+            ex = caughtEx
             Throw ex
         Finally
             If u IsNot Nothing Then u.EndBaseClassOperation()
@@ -1110,8 +1110,8 @@ Public Class AuroraSite
                         bank.CheckForErrors(ex)
                     Next
                 End If
-            Catch dex As Exception
-                ex = dex
+            Catch caughtEx As Exception
+                ex = caughtEx
                 Throw ex
             Finally
                 If u IsNot Nothing Then u.EndBaseClassOperation()
