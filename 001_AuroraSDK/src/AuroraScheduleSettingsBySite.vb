@@ -299,7 +299,6 @@ Public Class AuroraScheduleSettingsBySite
                     For Each validationError As Valvivio.ValvivioValidationError In validationErrors
                         Select Case validationError.Instance.GetType
                             Case GetType(Valvivio.TimeZone)
-                                Dim timeZone As Valvivio.TimeZone = validationError.Instance
                                 If Me._timeZone IsNot Nothing Then
                                     For Each propertyName In validationError.PropertyNames
                                         Me._timeZone.ErrorDetected(propertyName, validationError.ErrorMessage)

@@ -1286,7 +1286,6 @@ Public Class AuroraSite
                 For Each p In e.OldItems
                     Select Case p.GetType
                         Case GetType(Valvivio.ACU)
-                            Dim rdAcu As Valvivio.ACU = CType(p, Valvivio.ACU)
                             Dim rdAcuId As Guid = p.id
                             Dim acu As AuroraDoorControlUnit = _acus.FirstOrDefault(Function(x) x.Equals(rdAcuId))
                             ' The removed wrapper is disposed once it is out of the list.
@@ -1319,7 +1318,6 @@ Public Class AuroraSite
             Case Specialized.NotifyCollectionChangedAction.Remove
                 For Each p In e.OldItems
                     If p.GetType = GetType(Valvivio.DoorGroup) Then
-                        Dim rdDG As Valvivio.DoorGroup = CType(p, Valvivio.DoorGroup)
                         Dim rdDGID As Guid = p.id
                         Dim dg As AuroraValdaViaDoorGroup = _valdaViaDoorGroups.FirstOrDefault(Function(x) x.Equals(rdDGID))
                         If dg IsNot Nothing Then
@@ -1346,7 +1344,6 @@ Public Class AuroraSite
             Case Specialized.NotifyCollectionChangedAction.Remove
                 For Each p In e.OldItems
                     If p.GetType = GetType(Valvivio.Bank) Then
-                        Dim rdDG As Valvivio.Bank = CType(p, Valvivio.Bank)
                         Dim rdDGID As Guid = p.id
                         Dim dg As AuroraElevatorBank = _banks.FirstOrDefault(Function(x) x.Equals(rdDGID))
                         If dg IsNot Nothing Then
