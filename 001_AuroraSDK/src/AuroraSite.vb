@@ -1334,20 +1334,20 @@ Public Class AuroraSite
                 For Each p In e.NewItems
                     ' Exact type match, followed by a duplicate check on the bank's ID.
                     If p.GetType = GetType(Valvivio.Bank) Then
-                        Dim newDG As Valvivio.Bank = CType(p, Valvivio.Bank)
-                        Dim dgID As Guid = newDG.ID
-                        If _banks.FirstOrDefault(Function(x) x.Equals(dgID)) Is Nothing Then
-                            _banks.Add(New AuroraElevatorBank(newDG, Me))
+                        Dim newBank As Valvivio.Bank = CType(p, Valvivio.Bank)
+                        Dim bankID As Guid = newBank.ID
+                        If _banks.FirstOrDefault(Function(x) x.Equals(bankID)) Is Nothing Then
+                            _banks.Add(New AuroraElevatorBank(newBank, Me))
                         End If
                     End If
                 Next
             Case Specialized.NotifyCollectionChangedAction.Remove
                 For Each p In e.OldItems
                     If p.GetType = GetType(Valvivio.Bank) Then
-                        Dim rdDGID As Guid = p.id
-                        Dim dg As AuroraElevatorBank = _banks.FirstOrDefault(Function(x) x.Equals(rdDGID))
-                        If dg IsNot Nothing Then
-                            _banks.Remove(dg)
+                        Dim rdBankID As Guid = p.id
+                        Dim bank As AuroraElevatorBank = _banks.FirstOrDefault(Function(x) x.Equals(rdBankID))
+                        If bank IsNot Nothing Then
+                            _banks.Remove(bank)
                         End If
                     End If
                 Next
