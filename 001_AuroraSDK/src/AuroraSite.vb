@@ -632,16 +632,16 @@ Public Class AuroraSite
                 If Not keepChanges AndAlso _valdaViaGroupAccessLevels IsNot Nothing Then
                     ' Same clear-before, recheck-after handling of error state as in
                     ' RefreshSchedules.
-                    For Each egal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
-                        egal.ClearErrors()
+                    For Each vgal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
+                        vgal.ClearErrors()
                     Next
                 End If
                 If _valdaViaGroupAccessLevels IsNot Nothing Then
                     _site.ValdaViaGroupAccessLevels.Refresh(keepChanges)
                 End If
                 If Not keepChanges AndAlso _valdaViaGroupAccessLevels IsNot Nothing Then
-                    For Each egal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
-                        egal.CheckForErrors(ex)
+                    For Each vgal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
+                        vgal.CheckForErrors(ex)
                     Next
                 End If
             Catch caughtEx As Exception
@@ -851,10 +851,10 @@ Public Class AuroraSite
             If _valdaViaGroupAccessLevels IsNot Nothing AndAlso _site IsNot Nothing Then
                 ' Unlike the door and elevator saves, every loaded ValdaVia level is validated,
                 ' not only modified ones. No modified flags are cleared after saving.
-                For Each egal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
-                    If egal.CheckForErrors(ex) Then
+                For Each vgal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
+                    If vgal.CheckForErrors(ex) Then
                         invalid = True
-                        sb.AppendLine(egal.Error)
+                        sb.AppendLine(vgal.Error)
                     End If
                 Next
             End If
@@ -879,15 +879,15 @@ Public Class AuroraSite
     Public Sub UndoChangesToValdaViaGroupAccessLevels()
         If _valdaViaGroupAccessLevels IsNot Nothing Then
             ' Same capture, clear, reject and reset order as for the door levels.
-            Dim modifiedEgals As List(Of AuroraValdaViaGroupAccessLevel) = (From egal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
-                                                                         Where egal.WasModified
-                                                                         Select egal).ToList
-            For Each megal As AuroraValdaViaGroupAccessLevel In modifiedEgals
-                megal.ClearWasModified()
+            Dim modifiedVgals As List(Of AuroraValdaViaGroupAccessLevel) = (From vgal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
+                                                                         Where vgal.WasModified
+                                                                         Select vgal).ToList
+            For Each mvgal As AuroraValdaViaGroupAccessLevel In modifiedVgals
+                mvgal.ClearWasModified()
             Next
             _site.ValdaViaGroupAccessLevels.RejectChanges()
-            For Each egal As AuroraValdaViaGroupAccessLevel In modifiedEgals
-                egal.ResetMembersFromBase()
+            For Each vgal As AuroraValdaViaGroupAccessLevel In modifiedVgals
+                vgal.ResetMembersFromBase()
             Next
         End If
     End Sub
@@ -1442,21 +1442,21 @@ Public Class AuroraSite
             Case Specialized.NotifyCollectionChangedAction.Add
                 For Each tz As Object In e.NewItems
                     If tz.GetType = GetType(Valvivio.ValdaViaGroupAccessLevel) Then
-                        Dim egl As Valvivio.ValdaViaGroupAccessLevel = CType(tz, Valvivio.ValdaViaGroupAccessLevel)
-                        Dim eglID As Guid = egl.ID
+                        Dim vgl As Valvivio.ValdaViaGroupAccessLevel = CType(tz, Valvivio.ValdaViaGroupAccessLevel)
+                        Dim vglID As Guid = vgl.ID
                         ' Duplicate check by ID before wrapping.
-                        If _valdaViaGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(eglID)) Is Nothing Then
-                            _valdaViaGroupAccessLevels.Add(New AuroraValdaViaGroupAccessLevel(Me, egl))
+                        If _valdaViaGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(vglID)) Is Nothing Then
+                            _valdaViaGroupAccessLevels.Add(New AuroraValdaViaGroupAccessLevel(Me, vgl))
                         End If
                     End If
                 Next
             Case Specialized.NotifyCollectionChangedAction.Remove
                 For Each tz As Object In e.OldItems
                     If tz.GetType = GetType(Valvivio.ValdaViaGroupAccessLevel) Then
-                        Dim egl As Valvivio.ValdaViaGroupAccessLevel = CType(tz, Valvivio.ValdaViaGroupAccessLevel)
-                        Dim eglID As Guid = egl.ID
-                        Dim eglToRemove As AuroraValdaViaGroupAccessLevel = _valdaViaGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(eglID))
-                        If eglToRemove IsNot Nothing Then _valdaViaGroupAccessLevels.Remove(eglToRemove)
+                        Dim vgl As Valvivio.ValdaViaGroupAccessLevel = CType(tz, Valvivio.ValdaViaGroupAccessLevel)
+                        Dim vglID As Guid = vgl.ID
+                        Dim vglToRemove As AuroraValdaViaGroupAccessLevel = _valdaViaGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(vglID))
+                        If vglToRemove IsNot Nothing Then _valdaViaGroupAccessLevels.Remove(vglToRemove)
                     End If
                 Next
         End Select
@@ -1606,8 +1606,8 @@ Public Class AuroraSite
                 End If
 
                 If _valdaViaGroupAccessLevels IsNot Nothing Then
-                    For Each egal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
-                        egal.Dispose()
+                    For Each vgal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
+                        vgal.Dispose()
                     Next
                     _valdaViaGroupAccessLevels.Clear()
                     _valdaViaGroupAccessLevels = Nothing
