@@ -1214,7 +1214,7 @@ Public Class AuroraSite
                     ' from the site only when none are shown yet, and levels of a deactivated
                     ' group are removed and disposed. This matches the Active filter applied
                     ' when DoorGroupAccessLevels first loads.
-                    If _doorGroupAccessLevels.FirstOrDefault(Function(egal) egal.Group.Equals(changedGrp)) Is Nothing Then
+                    If _doorGroupAccessLevels.FirstOrDefault(Function(dgal) dgal.Group.Equals(changedGrp)) Is Nothing Then
                         Dim gals As List(Of AuroraDoorGroupAccessLevel) = (From gal As Valvivio.DoorGroupAccessLevel In _site.DoorGroupAccessLevels
                                                                            Where gal.Group.Equals(changedGrp.GetGroup)
                                                                            Select New AuroraDoorGroupAccessLevel(Me, gal)).ToList
@@ -1378,9 +1378,9 @@ Public Class AuroraSite
     Private Sub DoorGroupAccessLevelsCollectionChangedHandler(ByVal sender As Object, ByVal e As System.Collections.Specialized.NotifyCollectionChangedEventArgs)
         Select Case e.Action
             Case Specialized.NotifyCollectionChangedAction.Add
-                For Each tz As Object In e.NewItems
-                    If tz.GetType = GetType(Valvivio.DoorGroupAccessLevel) Then
-                        Dim dgl As Valvivio.DoorGroupAccessLevel = CType(tz, Valvivio.DoorGroupAccessLevel)
+                For Each item As Object In e.NewItems
+                    If item.GetType = GetType(Valvivio.DoorGroupAccessLevel) Then
+                        Dim dgl As Valvivio.DoorGroupAccessLevel = CType(item, Valvivio.DoorGroupAccessLevel)
                         Dim dglID As Guid = dgl.ID
                         ' Duplicate check by ID before wrapping. The Active filter from the
                         ' initial load is not applied to added items.
@@ -1390,9 +1390,9 @@ Public Class AuroraSite
                     End If
                 Next
             Case Specialized.NotifyCollectionChangedAction.Remove
-                For Each tz As Object In e.OldItems
-                    If tz.GetType = GetType(Valvivio.DoorGroupAccessLevel) Then
-                        Dim dgl As Valvivio.DoorGroupAccessLevel = CType(tz, Valvivio.DoorGroupAccessLevel)
+                For Each item As Object In e.OldItems
+                    If item.GetType = GetType(Valvivio.DoorGroupAccessLevel) Then
+                        Dim dgl As Valvivio.DoorGroupAccessLevel = CType(item, Valvivio.DoorGroupAccessLevel)
                         Dim dglID As Guid = dgl.ID
                         Dim dglToRemove As AuroraDoorGroupAccessLevel = _doorGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(dglID))
                         If dglToRemove IsNot Nothing Then _doorGroupAccessLevels.Remove(dglToRemove)
@@ -1404,9 +1404,9 @@ Public Class AuroraSite
     Private Sub ElevatorGroupAccessLevelsCollectionChangedHandler(ByVal sender As Object, ByVal e As System.Collections.Specialized.NotifyCollectionChangedEventArgs)
         Select Case e.Action
             Case Specialized.NotifyCollectionChangedAction.Add
-                For Each tz As Object In e.NewItems
-                    If tz.GetType = GetType(Valvivio.ElevatorGroupAccessLevel) Then
-                        Dim egl As Valvivio.ElevatorGroupAccessLevel = CType(tz, Valvivio.ElevatorGroupAccessLevel)
+                For Each item As Object In e.NewItems
+                    If item.GetType = GetType(Valvivio.ElevatorGroupAccessLevel) Then
+                        Dim egl As Valvivio.ElevatorGroupAccessLevel = CType(item, Valvivio.ElevatorGroupAccessLevel)
                         Dim eglID As Guid = egl.ID
                         ' A level whose bank is not found triggers a bank refresh with
                         ' keepChanges False and one retry. If still no bank matches, the level
@@ -1422,9 +1422,9 @@ Public Class AuroraSite
                     End If
                 Next
             Case Specialized.NotifyCollectionChangedAction.Remove
-                For Each tz As Object In e.OldItems
-                    If tz.GetType = GetType(Valvivio.ElevatorGroupAccessLevel) Then
-                        Dim egl As Valvivio.ElevatorGroupAccessLevel = CType(tz, Valvivio.ElevatorGroupAccessLevel)
+                For Each item As Object In e.OldItems
+                    If item.GetType = GetType(Valvivio.ElevatorGroupAccessLevel) Then
+                        Dim egl As Valvivio.ElevatorGroupAccessLevel = CType(item, Valvivio.ElevatorGroupAccessLevel)
                         Dim eglID As Guid = egl.ID
                         Dim eglToRemove As AuroraElevatorGroupAccessLevel = _elevatorGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(eglID))
                         If eglToRemove IsNot Nothing Then
@@ -1440,9 +1440,9 @@ Public Class AuroraSite
     Private Sub ValdaViaGroupAccessLevelsCollectionChangedHandler(ByVal sender As Object, ByVal e As System.Collections.Specialized.NotifyCollectionChangedEventArgs)
         Select Case e.Action
             Case Specialized.NotifyCollectionChangedAction.Add
-                For Each tz As Object In e.NewItems
-                    If tz.GetType = GetType(Valvivio.ValdaViaGroupAccessLevel) Then
-                        Dim vgl As Valvivio.ValdaViaGroupAccessLevel = CType(tz, Valvivio.ValdaViaGroupAccessLevel)
+                For Each item As Object In e.NewItems
+                    If item.GetType = GetType(Valvivio.ValdaViaGroupAccessLevel) Then
+                        Dim vgl As Valvivio.ValdaViaGroupAccessLevel = CType(item, Valvivio.ValdaViaGroupAccessLevel)
                         Dim vglID As Guid = vgl.ID
                         ' Duplicate check by ID before wrapping.
                         If _valdaViaGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(vglID)) Is Nothing Then
@@ -1451,9 +1451,9 @@ Public Class AuroraSite
                     End If
                 Next
             Case Specialized.NotifyCollectionChangedAction.Remove
-                For Each tz As Object In e.OldItems
-                    If tz.GetType = GetType(Valvivio.ValdaViaGroupAccessLevel) Then
-                        Dim vgl As Valvivio.ValdaViaGroupAccessLevel = CType(tz, Valvivio.ValdaViaGroupAccessLevel)
+                For Each item As Object In e.OldItems
+                    If item.GetType = GetType(Valvivio.ValdaViaGroupAccessLevel) Then
+                        Dim vgl As Valvivio.ValdaViaGroupAccessLevel = CType(item, Valvivio.ValdaViaGroupAccessLevel)
                         Dim vglID As Guid = vgl.ID
                         Dim vglToRemove As AuroraValdaViaGroupAccessLevel = _valdaViaGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(vglID))
                         If vglToRemove IsNot Nothing Then _valdaViaGroupAccessLevels.Remove(vglToRemove)
