@@ -947,11 +947,11 @@ Public Class AuroraSchedule
                     Exit Select
                 End If
                 'Check for new time periods
-                Dim toAdd As New List(Of AuroraWeekdayTimePeriod)
+                Dim staleWrappers As New List(Of AuroraWeekdayTimePeriod)
                 For Each tza As AuroraWeekdayTimePeriod In _weeklyTimePeriods
                     Dim t As AuroraWeekdayTimePeriod = tza 'Local variable so query below persists
                     If _timeZone.TimeZoneTimePeriods.FirstOrDefault(Function(x) t.Equals(x)) Is Nothing Then
-                        toAdd.Add(t)
+                        staleWrappers.Add(t)
                     End If
                 Next
                 'Update TimePeriods as necessary
@@ -962,9 +962,9 @@ Public Class AuroraSchedule
                         ' SetTimePeriod instead of adding one, so an edited period keeps its
                         ' wrapper. Example: wrappers A,B and zone A,C give B retargeted to C,
                         ' nothing added and nothing removed.
-                        If toAdd.Count > 0 Then
-                            toAdd(0).SetTimePeriod(t)
-                            toAdd.RemoveAt(0)
+                        If staleWrappers.Count > 0 Then
+                            staleWrappers(0).SetTimePeriod(t)
+                            staleWrappers.RemoveAt(0)
                         Else
                             _weeklyTimePeriods.Add(New AuroraWeekdayTimePeriod(t, Me))
                         End If
@@ -984,16 +984,16 @@ Public Class AuroraSchedule
                 For Each tza As AuroraWeekdayTimePeriod In _weeklyTimePeriods
                     Dim tzaTp As AuroraWeekdayTimePeriod = tza 'Local variable so query below persists
                     If _weeklyTimePeriods.Where(Function(tp) tp.Equals(tzaTp)).Select(Function(tp) tp).Count > 1 Then
-                        If toAdd.Contains(tzaTp) AndAlso _weeklyTimePeriods.Where(Function(tp) tp.Equals(tzaTp)).Select(Function(tp) tp).Count <= 2 Then
+                        If staleWrappers.Contains(tzaTp) AndAlso _weeklyTimePeriods.Where(Function(tp) tp.Equals(tzaTp)).Select(Function(tp) tp).Count <= 2 Then
                             Continue For
                         End If
-                        toAdd.Add(tzaTp)
+                        staleWrappers.Add(tzaTp)
                     End If
                 Next
                 ' All removals happen here, after the enumerations above have finished. A queued
                 ' wrapper is dropped only if the period it holds is no longer in the zone, so equal
                 ' periods that the zone still holds keep their wrappers.
-                For Each intv As AuroraWeekdayTimePeriod In toAdd
+                For Each intv As AuroraWeekdayTimePeriod In staleWrappers
                     Dim t As AuroraWeekdayTimePeriod = intv 'Local variable so query below persists
                     If Not _timeZone.TimeZoneTimePeriods.Contains(t.GetTimePeriod()) Then
                         _weeklyTimePeriods.Remove(intv)
@@ -1009,13 +1009,13 @@ Public Class AuroraSchedule
                     Exit Select
                 End If
                 'Check for new time periods
-                Dim toAdd As New List(Of List(Of AuroraHolidayTimePeriod))
+                Dim staleWrappers As New List(Of List(Of AuroraHolidayTimePeriod))
                 For index As Integer = 0 To _holidayTimePeriods.Count - 1
-                    toAdd.Add(New List(Of AuroraHolidayTimePeriod))
+                    staleWrappers.Add(New List(Of AuroraHolidayTimePeriod))
                     For Each tza As AuroraHolidayTimePeriod In _holidayTimePeriods(index)
                         Dim t As AuroraHolidayTimePeriod = tza 'Local variable so query below persists
                         If _timeZone.HolidayTimePeriods(index).FirstOrDefault(Function(x) t.Equals(x)) Is Nothing Then
-                            toAdd(index).Add(t)
+                            staleWrappers(index).Add(t)
                         End If
                     Next
                 Next
@@ -1024,9 +1024,9 @@ Public Class AuroraSchedule
                     For Each tp As TimePeriod In _timeZone.HolidayTimePeriods(listIndex)
                         Dim t As TimePeriod = tp 'Local variable for query to persist
                         If _holidayTimePeriods(listIndex).FirstOrDefault(Function(tza) tza.GetTimePeriod() Is t OrElse (tza.Equals(t) AndAlso Not _timeZone.HolidayTimePeriods.Any(Function(l) l.Contains(tza.GetTimePeriod())))) Is Nothing Then
-                            If toAdd(listIndex).Count > 0 Then
-                                toAdd(listIndex)(0).SetTimePeriod(t)
-                                toAdd(listIndex).RemoveAt(0)
+                            If staleWrappers(listIndex).Count > 0 Then
+                                staleWrappers(listIndex)(0).SetTimePeriod(t)
+                                staleWrappers(listIndex).RemoveAt(0)
                             Else
                                 _holidayTimePeriods(listIndex).Add(New AuroraHolidayTimePeriod(tp, Me, listIndex))
                             End If
@@ -1043,15 +1043,15 @@ Public Class AuroraSchedule
                     For Each tza As AuroraHolidayTimePeriod In _holidayTimePeriods(listIndex)
                         Dim tzaTp As AuroraHolidayTimePeriod = tza 'Local variable so query below persists
                         If _holidayTimePeriods(listIndex).Where(Function(tp) tp.Equals(tzaTp)).Select(Function(tp) tp).Count > 1 Then
-                            If toAdd(listIndex).Contains(tzaTp) AndAlso _holidayTimePeriods(listIndex).Where(Function(tp) tp.Equals(tzaTp)).Select(Function(tp) tp).Count <= 2 Then
+                            If staleWrappers(listIndex).Contains(tzaTp) AndAlso _holidayTimePeriods(listIndex).Where(Function(tp) tp.Equals(tzaTp)).Select(Function(tp) tp).Count <= 2 Then
                                 Continue For
                             End If
-                            toAdd(listIndex).Add(tzaTp)
+                            staleWrappers(listIndex).Add(tzaTp)
                         End If
                     Next
                 Next
                 For listIndex As Integer = 0 To _timeZone.HolidayTimePeriods.Count - 1
-                    For Each intv As AuroraHolidayTimePeriod In toAdd(listIndex)
+                    For Each intv As AuroraHolidayTimePeriod In staleWrappers(listIndex)
                         Dim t As AuroraHolidayTimePeriod = intv 'Local variable so query below persists
                         If Not _timeZone.HolidayTimePeriods(listIndex).Contains(t.GetTimePeriod()) Then
                             _holidayTimePeriods(listIndex).Remove(intv)
