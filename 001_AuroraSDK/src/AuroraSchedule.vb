@@ -1067,7 +1067,7 @@ Public Class AuroraSchedule
                     Dim toRemove As New List(Of AuroraScheduleDefaultOffTime)
                     For Each aod As AuroraScheduleDefaultOffTime In _defaultOffTimes
                         Dim tempDefault As AuroraScheduleDefaultOffTime = aod
-                        If _timeZone.DefaultOffTimes.FirstOrDefault(Function(teza) tempDefault.Equals(teza)) Is Nothing Then
+                        If _timeZone.DefaultOffTimes.FirstOrDefault(Function(offTime) tempDefault.Equals(offTime)) Is Nothing Then
                             toRemove.Add(tempDefault)
                         End If
                     Next
@@ -1099,7 +1099,7 @@ Public Class AuroraSchedule
                     Dim toRemove As New List(Of AuroraScheduleHolidayDefaultOffTime)
                     For Each aod As AuroraScheduleHolidayDefaultOffTime In _defaultHolidayOffTimes
                         Dim tempDefault As AuroraScheduleHolidayDefaultOffTime = aod
-                        If _timeZone.DefaultHolidayOffTimes.FirstOrDefault(Function(teza) tempDefault.Equals(teza)) Is Nothing Then
+                        If _timeZone.DefaultHolidayOffTimes.FirstOrDefault(Function(offTime) tempDefault.Equals(offTime)) Is Nothing Then
                             toRemove.Add(tempDefault)
                         End If
                     Next
