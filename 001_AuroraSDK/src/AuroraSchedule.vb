@@ -1108,7 +1108,7 @@ Public Class AuroraSchedule
                     For Each doft As TimePeriod In _timeZone.DefaultHolidayOffTimes
                         Dim tempDoft As TimePeriod = doft
                         If _defaultHolidayOffTimes.FirstOrDefault(Function(aod) aod.Equals(tempDoft)) Is Nothing Then
-                            _defaultHolidayOffTimes.Add(New AuroraScheduleHolidayDefaultOffTime(tempDoft, Me, CInt(CType(tempDoft.Day, Integer))))
+                            _defaultHolidayOffTimes.Add(New AuroraScheduleHolidayDefaultOffTime(tempDoft, Me, CType(tempDoft.Day, Integer)))
                         End If
                     Next
 

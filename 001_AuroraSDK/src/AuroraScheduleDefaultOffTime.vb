@@ -18,7 +18,7 @@ Public Class AuroraScheduleDefaultOffTime
         Set(value As TimeSpan)
             ' Rebuilds the shared period in place, keeping EndTime. The day comes from the days
             ' part of the value: 1.02:00 gives day 1.
-            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(CInt(value.Days), value, Me.EndTime))
+            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(value.Days, value, Me.EndTime))
         End Set
     End Property
 
