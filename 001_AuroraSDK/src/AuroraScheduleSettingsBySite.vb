@@ -241,8 +241,8 @@ Public Class AuroraScheduleSettingsBySite
                 errs.AppendLine(String.Format("({0}) {1} : {2}", Me._timeZone.Name, key, _propertyErrors.Item(key)))
             Next
             If Me._timeZone IsNot Nothing Then
-                Dim dE As String = Me._timeZone.Error
-                If Not String.IsNullOrWhiteSpace(dE) Then errs.AppendLine(dE)
+                Dim scheduleError As String = Me._timeZone.Error
+                If Not String.IsNullOrWhiteSpace(scheduleError) Then errs.AppendLine(scheduleError)
             End If
             Return errs.ToString
         End Get
