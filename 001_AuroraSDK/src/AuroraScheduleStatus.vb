@@ -48,7 +48,7 @@ Public Class AuroraScheduleStatus
     ''' read the status or attach a handler. The handlers stay attached until Dispose detaches
     ''' them.
     ''' </summary>
-    Friend Sub New(scheduleSettings As AuroraScheduleSettingsBySite, acu As Panel, timeZoneStatus As TimeZoneStatus)
+    Friend Sub New(scheduleSettings As AuroraScheduleSettingsBySite, panel As Panel, timeZoneStatus As TimeZoneStatus)
         _timeZoneStatus = timeZoneStatus
         ' This is only the starting value. After this, the cached value changes solely through
         ' TimeZoneStatusPropertyChanged.
@@ -58,7 +58,7 @@ Public Class AuroraScheduleStatus
         _scheduleSettingsBySite = scheduleSettings
         AddHandler _scheduleSettingsBySite.Schedule.PropertyChanged, AddressOf TimeZoneSettingsChanged
 
-        _panel = acu
+        _panel = panel
         AddHandler _panel.PropertyChanged, AddressOf PanelPropertyChanged
 
     End Sub
