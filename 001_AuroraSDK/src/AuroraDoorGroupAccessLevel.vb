@@ -299,10 +299,10 @@ Public Class AuroraDoorGroupAccessLevel
                 If errors.Count > 0 Then
                     isInValid = True
                 End If
-                For Each erro In errors
-                    If erro.Instance.GetType = GetType(Valvivio.TimeZone) Then
-                        For Each eProp In erro.PropertyNames
-                            ErrorDetected(eProp, erro.ErrorMessage)
+                For Each valError In errors
+                    If valError.Instance.GetType = GetType(Valvivio.TimeZone) Then
+                        For Each propName In valError.PropertyNames
+                            ErrorDetected(propName, valError.ErrorMessage)
                         Next
                     End If
                 Next
@@ -339,8 +339,8 @@ Public Class AuroraDoorGroupAccessLevel
         ' to refresh.
         Dim currentErrors = _propertyErrors.Keys.ToList
         _propertyErrors.Clear()
-        For Each eP In currentErrors
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(eP))
+        For Each propName In currentErrors
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
         Next
 
     End Sub
