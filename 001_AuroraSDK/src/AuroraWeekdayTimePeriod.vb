@@ -116,8 +116,8 @@ Public Class AuroraWeekdayTimePeriod
         End Get
         Set(value As Integer)
             If Not (value >= 0 And value <= 23) Then Throw New ArgumentException("The end hour must be between 0 and 23")
-            Dim st As New TimeSpan(EndDay, value, Me.EndTime.Minutes, 0)
-            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(StartTime.Days, StartTime, st, EndDay))
+            Dim et As New TimeSpan(EndDay, value, Me.EndTime.Minutes, 0)
+            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(StartTime.Days, StartTime, et, EndDay))
         End Set
     End Property
 
@@ -127,8 +127,8 @@ Public Class AuroraWeekdayTimePeriod
         End Get
         Set(value As Integer)
             If Not (value >= 0 And value <= 59) Then Throw New ArgumentException("The end minutes must be between 0 and 59")
-            Dim st As New TimeSpan(EndDay, Me.EndTime.Hours, value, 0)
-            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(StartTime.Days, StartTime, st, EndDay))
+            Dim et As New TimeSpan(EndDay, Me.EndTime.Hours, value, 0)
+            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(StartTime.Days, StartTime, et, EndDay))
         End Set
     End Property
 
@@ -193,8 +193,8 @@ Public Class AuroraWeekdayTimePeriod
             ' Same midnight rule as the start: a 00:00 end keeps the old end day, and EndDay is
             ' not raised.
             If (oldTimePeriod.EndTime.Hours = 0 And oldTimePeriod.EndTime.Minutes = 0) AndAlso (_timePeriod.EndTime.Hours = 0 And _timePeriod.EndTime.Minutes = 0) Then
-                Dim st As New TimeSpan(oldTimePeriod.EndDay, _timePeriod.EndTime.Hours, _timePeriod.EndTime.Minutes, 0)
-                _timePeriod.EndTime = st
+                Dim et As New TimeSpan(oldTimePeriod.EndDay, _timePeriod.EndTime.Hours, _timePeriod.EndTime.Minutes, 0)
+                _timePeriod.EndTime = et
             Else
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("EndDay"))
             End If
