@@ -361,10 +361,9 @@ Public Class AuroraGroup
         ' An existing message for a property is kept, not replaced. Repeated validation
         ' therefore only adds errors for properties that had none.
         If Not _propertyErrors.ContainsKey(propertyName) And Not String.IsNullOrWhiteSpace(errorMessage) Then
-            Dim props = TypeDescriptor.GetProperties(Me)
             ' Errors for names this class does not expose are dropped, because a binding could
             ' never show them.
-            If props.Item(propertyName) Is Nothing Then Exit Sub
+            If TypeDescriptor.GetProperties(Me).Item(propertyName) Is Nothing Then Exit Sub
             If Not _propertyErrors.ContainsKey(propertyName) Then
                 _propertyErrors(propertyName) = errorMessage
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))

@@ -64,8 +64,7 @@ Public Class AuroraHolidayTimePeriod
             ' The day comes from StartDay, so changing the hour never moves the day. With
             ' StartDay Monday, hour 14 and minute 30 this gives 1.14:30:00.
             Dim newTimespan = New TimeSpan(Me.StartDay, value, Me.StartTime.Minutes, 0)
-            Dim newTimePeriod = New Valvivio.TimePeriod(Me.StartTime.Days, newTimespan, Me.EndTime, Me.EndDay)
-            _timePeriod.ResetTimePeriod(newTimePeriod)
+            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(Me.StartTime.Days, newTimespan, Me.EndTime, Me.EndDay))
         End Set
     End Property
 

@@ -76,8 +76,7 @@ Public Class AuroraWeekdayTimePeriod
             ' leaves the window unchanged.
             If Not (value >= 0 And value <= 23) Then Throw New ArgumentException("The start hour must be between 00 and 23")
             Dim st As New TimeSpan(StartDay, value, Me.StartTime.Minutes, 0)
-            Dim tp As New Valvivio.TimePeriod(StartTime.Days, st, EndTime, EndDay)
-            _timePeriod.ResetTimePeriod(tp)
+            _timePeriod.ResetTimePeriod(New Valvivio.TimePeriod(StartTime.Days, st, EndTime, EndDay))
         End Set
     End Property
 
