@@ -1187,8 +1187,8 @@ Public Class AuroraSite
                         Dim gals As List(Of AuroraElevatorGroupAccessLevel) = (From gal As Valvivio.ElevatorGroupAccessLevel In _site.ElevatorGroupAccessLevels
                                                                                Where gal.Group.Equals(changedGrp.GetGroup)
                                                                                Select New AuroraElevatorGroupAccessLevel(ElevatorBanks.FirstOrDefault(Function(x) x.Equals(gal.Floor.Parent)), gal)).ToList
-                        For Each eg As AuroraElevatorGroupAccessLevel In gals
-                            _elevatorGroupAccessLevels.Add(eg)
+                        For Each egal As AuroraElevatorGroupAccessLevel In gals
+                            _elevatorGroupAccessLevels.Add(egal)
                         Next
                     End If
                 Else
@@ -1199,9 +1199,9 @@ Public Class AuroraSite
                         Dim egals As List(Of AuroraElevatorGroupAccessLevel) = (From g As AuroraElevatorGroupAccessLevel In _elevatorGroupAccessLevels
                                                                                 Where g.Group.Equals(changedGrp)
                                                                                 Select g).ToList
-                        For Each eg As AuroraElevatorGroupAccessLevel In egals
-                            _elevatorGroupAccessLevels.Remove(eg)
-                            eg.Dispose()
+                        For Each egal As AuroraElevatorGroupAccessLevel In egals
+                            _elevatorGroupAccessLevels.Remove(egal)
+                            egal.Dispose()
                         Next
                     End If
                 End If
@@ -1218,8 +1218,8 @@ Public Class AuroraSite
                         Dim gals As List(Of AuroraDoorGroupAccessLevel) = (From gal As Valvivio.DoorGroupAccessLevel In _site.DoorGroupAccessLevels
                                                                            Where gal.Group.Equals(changedGrp.GetGroup)
                                                                            Select New AuroraDoorGroupAccessLevel(Me, gal)).ToList
-                        For Each dg As AuroraDoorGroupAccessLevel In gals
-                            _doorGroupAccessLevels.Add(dg)
+                        For Each dgal As AuroraDoorGroupAccessLevel In gals
+                            _doorGroupAccessLevels.Add(dgal)
                         Next
                     End If
                 Else
@@ -1229,9 +1229,9 @@ Public Class AuroraSite
                         Dim dgals As List(Of AuroraDoorGroupAccessLevel) = (From g As AuroraDoorGroupAccessLevel In _doorGroupAccessLevels
                                                                             Where g.Group.Equals(changedGrp)
                                                                             Select g).ToList
-                        For Each dg As AuroraDoorGroupAccessLevel In dgals
-                            _doorGroupAccessLevels.Remove(dg)
-                            dg.Dispose()
+                        For Each dgal As AuroraDoorGroupAccessLevel In dgals
+                            _doorGroupAccessLevels.Remove(dgal)
+                            dgal.Dispose()
                         Next
                     End If
                 End If
