@@ -241,8 +241,8 @@ Public Class AuroraScheduleSettingsBySite
                 errs.AppendLine(String.Format("({0}) {1} : {2}", Me._timeZone.Name, key, _propertyErrors.Item(key)))
             Next
             If Me._timeZone IsNot Nothing Then
-                Dim dE As String = Me._timeZone.Error
-                If Not String.IsNullOrWhiteSpace(dE) Then errs.AppendLine(dE)
+                Dim scheduleError As String = Me._timeZone.Error
+                If Not String.IsNullOrWhiteSpace(scheduleError) Then errs.AppendLine(scheduleError)
             End If
             Return errs.ToString
         End Get
@@ -299,7 +299,6 @@ Public Class AuroraScheduleSettingsBySite
                     For Each validationError As Valvivio.ValvivioValidationError In validationErrors
                         Select Case validationError.Instance.GetType
                             Case GetType(Valvivio.TimeZone)
-                                Dim timeZone As Valvivio.TimeZone = validationError.Instance
                                 If Me._timeZone IsNot Nothing Then
                                     For Each propertyName In validationError.PropertyNames
                                         Me._timeZone.ErrorDetected(propertyName, validationError.ErrorMessage)

@@ -70,8 +70,8 @@ Public Class AuroraSite
                     ' GroupActivePropertyChanged. Dispose removes these handlers.
                     AddHandler grp.PropertyChanged, AddressOf GroupPropertyChanged
                 Next
-            Catch dex As Exception
-                ex = dex
+            Catch caughtEx As Exception
+                ex = caughtEx
                 If ex IsNot Nothing Then Throw ex
             Finally
                 ' Start and End of the base-class operation are paired. Finally makes End run
@@ -339,8 +339,8 @@ Public Class AuroraSite
                     _valdaViaGroupAccessLevels = New ObservableCollection(Of AuroraValdaViaGroupAccessLevel)(From g As Valvivio.ValdaViaGroupAccessLevel In _site.ValdaViaGroupAccessLevels
                                                                                                        Select New AuroraValdaViaGroupAccessLevel(Me, g))
                     AddHandler _site.ValdaViaGroupAccessLevels.CollectionChanged, AddressOf ValdaViaGroupAccessLevelsCollectionChangedHandler
-                Catch dex As Exception
-                    ex = dex
+                Catch caughtEx As Exception
+                    ex = caughtEx
                 End Try
                 If u IsNot Nothing Then u.EndBaseClassOperation()
                 If ex IsNot Nothing Then Throw ex
@@ -390,7 +390,7 @@ Public Class AuroraSite
         Dim invalid As Boolean
         AuroraUser.CheckThreadUser()
         ' Captured so the same principal is passed back to EndBaseClassOperation.
-        Dim userPrincpal As IPrincipal = System.Threading.Thread.CurrentPrincipal
+        Dim userPrincipal As IPrincipal = System.Threading.Thread.CurrentPrincipal
         Dim u As AuroraUser = AuroraUser.GetCurrentAuroraUser
         If u IsNot Nothing Then u.StartBaseClassOperation()
         Dim ex As Exception = Nothing
@@ -416,10 +416,10 @@ Public Class AuroraSite
             Else
                 Throw New ValidationException(String.Format("Could not save the schedules. {0}Please correct the following validation errors and try again: {0}{1}", Environment.NewLine, sb))
             End If
-        Catch dex As Exception
-            ex = dex
+        Catch caughtEx As Exception
+            ex = caughtEx
         Finally
-            u.EndBaseClassOperation(userPrincpal)
+            u.EndBaseClassOperation(userPrincipal)
         End Try
         ' Rethrown after the Finally block, so the base-class operation has already ended.
         If ex IsNot Nothing Then Throw ex
@@ -512,8 +512,8 @@ Public Class AuroraSite
                         s.CheckForErrors(ex)
                     Next
                 End If
-            Catch dex As Exception
-                ex = dex
+            Catch caughtEx As Exception
+                ex = caughtEx
                 Throw ex
             Finally
                 If u IsNot Nothing Then u.EndBaseClassOperation()
@@ -632,20 +632,20 @@ Public Class AuroraSite
                 If Not keepChanges AndAlso _valdaViaGroupAccessLevels IsNot Nothing Then
                     ' Same clear-before, recheck-after handling of error state as in
                     ' RefreshSchedules.
-                    For Each egal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
-                        egal.ClearErrors()
+                    For Each vgal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
+                        vgal.ClearErrors()
                     Next
                 End If
                 If _valdaViaGroupAccessLevels IsNot Nothing Then
                     _site.ValdaViaGroupAccessLevels.Refresh(keepChanges)
                 End If
                 If Not keepChanges AndAlso _valdaViaGroupAccessLevels IsNot Nothing Then
-                    For Each egal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
-                        egal.CheckForErrors(ex)
+                    For Each vgal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
+                        vgal.CheckForErrors(ex)
                     Next
                 End If
-            Catch dex As Exception
-                ex = dex
+            Catch caughtEx As Exception
+                ex = caughtEx
                 Throw ex
             Finally
                 If u IsNot Nothing Then u.EndBaseClassOperation(userPrincipal)
@@ -764,8 +764,8 @@ Public Class AuroraSite
                     Throw New ValidationException(String.Format("Could not save the group access levels. {0}Please correct the following validation errors and try again: {0}{1}", Environment.NewLine, sb))
                 End If
             End If
-        Catch det As Exception
-            ex = det
+        Catch caughtEx As Exception
+            ex = caughtEx
             Throw ex
         Finally
             If u IsNot Nothing Then u.EndBaseClassOperation()
@@ -828,8 +828,8 @@ Public Class AuroraSite
                     Throw New ValidationException(String.Format("Could not save the group access levels. {0}Please correct the following validation errors and try again: {0}{1}", Environment.NewLine, sb))
                 End If
             End If
-        Catch det As Exception
-            ex = det
+        Catch caughtEx As Exception
+            ex = caughtEx
             Throw ex
         Finally
             If u IsNot Nothing Then u.EndBaseClassOperation()
@@ -851,10 +851,10 @@ Public Class AuroraSite
             If _valdaViaGroupAccessLevels IsNot Nothing AndAlso _site IsNot Nothing Then
                 ' Unlike the door and elevator saves, every loaded ValdaVia level is validated,
                 ' not only modified ones. No modified flags are cleared after saving.
-                For Each egal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
-                    If egal.CheckForErrors(ex) Then
+                For Each vgal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
+                    If vgal.CheckForErrors(ex) Then
                         invalid = True
-                        sb.AppendLine(egal.Error)
+                        sb.AppendLine(vgal.Error)
                     End If
                 Next
             End If
@@ -865,8 +865,8 @@ Public Class AuroraSite
             Else
                 Throw New ValidationException(String.Format("Could not save the group access levels. {0}Please correct the following validation errors and try again: {0}{1}", Environment.NewLine, sb))
             End If
-        Catch det As Exception
-            ex = det
+        Catch caughtEx As Exception
+            ex = caughtEx
             Throw ex
         Finally
             If u IsNot Nothing Then u.EndBaseClassOperation()
@@ -879,15 +879,15 @@ Public Class AuroraSite
     Public Sub UndoChangesToValdaViaGroupAccessLevels()
         If _valdaViaGroupAccessLevels IsNot Nothing Then
             ' Same capture, clear, reject and reset order as for the door levels.
-            Dim modifiedEgals As List(Of AuroraValdaViaGroupAccessLevel) = (From egal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
-                                                                         Where egal.WasModified
-                                                                         Select egal).ToList
-            For Each megal As AuroraValdaViaGroupAccessLevel In modifiedEgals
-                megal.ClearWasModified()
+            Dim modifiedVgals As List(Of AuroraValdaViaGroupAccessLevel) = (From vgal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
+                                                                         Where vgal.WasModified
+                                                                         Select vgal).ToList
+            For Each mvgal As AuroraValdaViaGroupAccessLevel In modifiedVgals
+                mvgal.ClearWasModified()
             Next
             _site.ValdaViaGroupAccessLevels.RejectChanges()
-            For Each egal As AuroraValdaViaGroupAccessLevel In modifiedEgals
-                egal.ResetMembersFromBase()
+            For Each vgal As AuroraValdaViaGroupAccessLevel In modifiedVgals
+                vgal.ResetMembersFromBase()
             Next
         End If
     End Sub
@@ -975,8 +975,8 @@ Public Class AuroraSite
             End If
         Catch keValvivioConcurrencyException As Valvivio.ValvivioConcurrencyException
             Throw New Valvivio.ValvivioConcurrencyException(String.Format("Could not save the groups. Another user has made modifications to some or all of the groups that you have also modified. Please refresh the groups and indicate if you want to keep your changes or take the other user's changes."))
-        Catch det As Exception
-            ex = det
+        Catch caughtEx As Exception
+            ex = caughtEx
             Throw ex
         Finally
             If u IsNot Nothing Then u.EndBaseClassOperation()
@@ -1110,8 +1110,8 @@ Public Class AuroraSite
                         bank.CheckForErrors(ex)
                     Next
                 End If
-            Catch dex As Exception
-                ex = dex
+            Catch caughtEx As Exception
+                ex = caughtEx
                 Throw ex
             Finally
                 If u IsNot Nothing Then u.EndBaseClassOperation()
@@ -1187,8 +1187,8 @@ Public Class AuroraSite
                         Dim gals As List(Of AuroraElevatorGroupAccessLevel) = (From gal As Valvivio.ElevatorGroupAccessLevel In _site.ElevatorGroupAccessLevels
                                                                                Where gal.Group.Equals(changedGrp.GetGroup)
                                                                                Select New AuroraElevatorGroupAccessLevel(ElevatorBanks.FirstOrDefault(Function(x) x.Equals(gal.Floor.Parent)), gal)).ToList
-                        For Each eg As AuroraElevatorGroupAccessLevel In gals
-                            _elevatorGroupAccessLevels.Add(eg)
+                        For Each egal As AuroraElevatorGroupAccessLevel In gals
+                            _elevatorGroupAccessLevels.Add(egal)
                         Next
                     End If
                 Else
@@ -1199,9 +1199,9 @@ Public Class AuroraSite
                         Dim egals As List(Of AuroraElevatorGroupAccessLevel) = (From g As AuroraElevatorGroupAccessLevel In _elevatorGroupAccessLevels
                                                                                 Where g.Group.Equals(changedGrp)
                                                                                 Select g).ToList
-                        For Each eg As AuroraElevatorGroupAccessLevel In egals
-                            _elevatorGroupAccessLevels.Remove(eg)
-                            eg.Dispose()
+                        For Each egal As AuroraElevatorGroupAccessLevel In egals
+                            _elevatorGroupAccessLevels.Remove(egal)
+                            egal.Dispose()
                         Next
                     End If
                 End If
@@ -1214,12 +1214,12 @@ Public Class AuroraSite
                     ' from the site only when none are shown yet, and levels of a deactivated
                     ' group are removed and disposed. This matches the Active filter applied
                     ' when DoorGroupAccessLevels first loads.
-                    If _doorGroupAccessLevels.FirstOrDefault(Function(egal) egal.Group.Equals(changedGrp)) Is Nothing Then
+                    If _doorGroupAccessLevels.FirstOrDefault(Function(dgal) dgal.Group.Equals(changedGrp)) Is Nothing Then
                         Dim gals As List(Of AuroraDoorGroupAccessLevel) = (From gal As Valvivio.DoorGroupAccessLevel In _site.DoorGroupAccessLevels
                                                                            Where gal.Group.Equals(changedGrp.GetGroup)
                                                                            Select New AuroraDoorGroupAccessLevel(Me, gal)).ToList
-                        For Each dg As AuroraDoorGroupAccessLevel In gals
-                            _doorGroupAccessLevels.Add(dg)
+                        For Each dgal As AuroraDoorGroupAccessLevel In gals
+                            _doorGroupAccessLevels.Add(dgal)
                         Next
                     End If
                 Else
@@ -1229,9 +1229,9 @@ Public Class AuroraSite
                         Dim dgals As List(Of AuroraDoorGroupAccessLevel) = (From g As AuroraDoorGroupAccessLevel In _doorGroupAccessLevels
                                                                             Where g.Group.Equals(changedGrp)
                                                                             Select g).ToList
-                        For Each dg As AuroraDoorGroupAccessLevel In dgals
-                            _doorGroupAccessLevels.Remove(dg)
-                            dg.Dispose()
+                        For Each dgal As AuroraDoorGroupAccessLevel In dgals
+                            _doorGroupAccessLevels.Remove(dgal)
+                            dgal.Dispose()
                         Next
                     End If
                 End If
@@ -1286,7 +1286,6 @@ Public Class AuroraSite
                 For Each p In e.OldItems
                     Select Case p.GetType
                         Case GetType(Valvivio.ACU)
-                            Dim rdAcu As Valvivio.ACU = CType(p, Valvivio.ACU)
                             Dim rdAcuId As Guid = p.id
                             Dim acu As AuroraDoorControlUnit = _acus.FirstOrDefault(Function(x) x.Equals(rdAcuId))
                             ' The removed wrapper is disposed once it is out of the list.
@@ -1319,7 +1318,6 @@ Public Class AuroraSite
             Case Specialized.NotifyCollectionChangedAction.Remove
                 For Each p In e.OldItems
                     If p.GetType = GetType(Valvivio.DoorGroup) Then
-                        Dim rdDG As Valvivio.DoorGroup = CType(p, Valvivio.DoorGroup)
                         Dim rdDGID As Guid = p.id
                         Dim dg As AuroraValdaViaDoorGroup = _valdaViaDoorGroups.FirstOrDefault(Function(x) x.Equals(rdDGID))
                         If dg IsNot Nothing Then
@@ -1336,21 +1334,20 @@ Public Class AuroraSite
                 For Each p In e.NewItems
                     ' Exact type match, followed by a duplicate check on the bank's ID.
                     If p.GetType = GetType(Valvivio.Bank) Then
-                        Dim newDG As Valvivio.Bank = CType(p, Valvivio.Bank)
-                        Dim dgID As Guid = newDG.ID
-                        If _banks.FirstOrDefault(Function(x) x.Equals(dgID)) Is Nothing Then
-                            _banks.Add(New AuroraElevatorBank(newDG, Me))
+                        Dim newBank As Valvivio.Bank = CType(p, Valvivio.Bank)
+                        Dim bankID As Guid = newBank.ID
+                        If _banks.FirstOrDefault(Function(x) x.Equals(bankID)) Is Nothing Then
+                            _banks.Add(New AuroraElevatorBank(newBank, Me))
                         End If
                     End If
                 Next
             Case Specialized.NotifyCollectionChangedAction.Remove
                 For Each p In e.OldItems
                     If p.GetType = GetType(Valvivio.Bank) Then
-                        Dim rdDG As Valvivio.Bank = CType(p, Valvivio.Bank)
-                        Dim rdDGID As Guid = p.id
-                        Dim dg As AuroraElevatorBank = _banks.FirstOrDefault(Function(x) x.Equals(rdDGID))
-                        If dg IsNot Nothing Then
-                            _banks.Remove(dg)
+                        Dim rdBankID As Guid = p.id
+                        Dim bank As AuroraElevatorBank = _banks.FirstOrDefault(Function(x) x.Equals(rdBankID))
+                        If bank IsNot Nothing Then
+                            _banks.Remove(bank)
                         End If
                     End If
                 Next
@@ -1381,9 +1378,9 @@ Public Class AuroraSite
     Private Sub DoorGroupAccessLevelsCollectionChangedHandler(ByVal sender As Object, ByVal e As System.Collections.Specialized.NotifyCollectionChangedEventArgs)
         Select Case e.Action
             Case Specialized.NotifyCollectionChangedAction.Add
-                For Each tz As Object In e.NewItems
-                    If tz.GetType = GetType(Valvivio.DoorGroupAccessLevel) Then
-                        Dim dgl As Valvivio.DoorGroupAccessLevel = CType(tz, Valvivio.DoorGroupAccessLevel)
+                For Each item As Object In e.NewItems
+                    If item.GetType = GetType(Valvivio.DoorGroupAccessLevel) Then
+                        Dim dgl As Valvivio.DoorGroupAccessLevel = CType(item, Valvivio.DoorGroupAccessLevel)
                         Dim dglID As Guid = dgl.ID
                         ' Duplicate check by ID before wrapping. The Active filter from the
                         ' initial load is not applied to added items.
@@ -1393,9 +1390,9 @@ Public Class AuroraSite
                     End If
                 Next
             Case Specialized.NotifyCollectionChangedAction.Remove
-                For Each tz As Object In e.OldItems
-                    If tz.GetType = GetType(Valvivio.DoorGroupAccessLevel) Then
-                        Dim dgl As Valvivio.DoorGroupAccessLevel = CType(tz, Valvivio.DoorGroupAccessLevel)
+                For Each item As Object In e.OldItems
+                    If item.GetType = GetType(Valvivio.DoorGroupAccessLevel) Then
+                        Dim dgl As Valvivio.DoorGroupAccessLevel = CType(item, Valvivio.DoorGroupAccessLevel)
                         Dim dglID As Guid = dgl.ID
                         Dim dglToRemove As AuroraDoorGroupAccessLevel = _doorGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(dglID))
                         If dglToRemove IsNot Nothing Then _doorGroupAccessLevels.Remove(dglToRemove)
@@ -1407,9 +1404,9 @@ Public Class AuroraSite
     Private Sub ElevatorGroupAccessLevelsCollectionChangedHandler(ByVal sender As Object, ByVal e As System.Collections.Specialized.NotifyCollectionChangedEventArgs)
         Select Case e.Action
             Case Specialized.NotifyCollectionChangedAction.Add
-                For Each tz As Object In e.NewItems
-                    If tz.GetType = GetType(Valvivio.ElevatorGroupAccessLevel) Then
-                        Dim egl As Valvivio.ElevatorGroupAccessLevel = CType(tz, Valvivio.ElevatorGroupAccessLevel)
+                For Each item As Object In e.NewItems
+                    If item.GetType = GetType(Valvivio.ElevatorGroupAccessLevel) Then
+                        Dim egl As Valvivio.ElevatorGroupAccessLevel = CType(item, Valvivio.ElevatorGroupAccessLevel)
                         Dim eglID As Guid = egl.ID
                         ' A level whose bank is not found triggers a bank refresh with
                         ' keepChanges False and one retry. If still no bank matches, the level
@@ -1425,9 +1422,9 @@ Public Class AuroraSite
                     End If
                 Next
             Case Specialized.NotifyCollectionChangedAction.Remove
-                For Each tz As Object In e.OldItems
-                    If tz.GetType = GetType(Valvivio.ElevatorGroupAccessLevel) Then
-                        Dim egl As Valvivio.ElevatorGroupAccessLevel = CType(tz, Valvivio.ElevatorGroupAccessLevel)
+                For Each item As Object In e.OldItems
+                    If item.GetType = GetType(Valvivio.ElevatorGroupAccessLevel) Then
+                        Dim egl As Valvivio.ElevatorGroupAccessLevel = CType(item, Valvivio.ElevatorGroupAccessLevel)
                         Dim eglID As Guid = egl.ID
                         Dim eglToRemove As AuroraElevatorGroupAccessLevel = _elevatorGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(eglID))
                         If eglToRemove IsNot Nothing Then
@@ -1443,23 +1440,23 @@ Public Class AuroraSite
     Private Sub ValdaViaGroupAccessLevelsCollectionChangedHandler(ByVal sender As Object, ByVal e As System.Collections.Specialized.NotifyCollectionChangedEventArgs)
         Select Case e.Action
             Case Specialized.NotifyCollectionChangedAction.Add
-                For Each tz As Object In e.NewItems
-                    If tz.GetType = GetType(Valvivio.ValdaViaGroupAccessLevel) Then
-                        Dim egl As Valvivio.ValdaViaGroupAccessLevel = CType(tz, Valvivio.ValdaViaGroupAccessLevel)
-                        Dim eglID As Guid = egl.ID
+                For Each item As Object In e.NewItems
+                    If item.GetType = GetType(Valvivio.ValdaViaGroupAccessLevel) Then
+                        Dim vgl As Valvivio.ValdaViaGroupAccessLevel = CType(item, Valvivio.ValdaViaGroupAccessLevel)
+                        Dim vglID As Guid = vgl.ID
                         ' Duplicate check by ID before wrapping.
-                        If _valdaViaGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(eglID)) Is Nothing Then
-                            _valdaViaGroupAccessLevels.Add(New AuroraValdaViaGroupAccessLevel(Me, egl))
+                        If _valdaViaGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(vglID)) Is Nothing Then
+                            _valdaViaGroupAccessLevels.Add(New AuroraValdaViaGroupAccessLevel(Me, vgl))
                         End If
                     End If
                 Next
             Case Specialized.NotifyCollectionChangedAction.Remove
-                For Each tz As Object In e.OldItems
-                    If tz.GetType = GetType(Valvivio.ValdaViaGroupAccessLevel) Then
-                        Dim egl As Valvivio.ValdaViaGroupAccessLevel = CType(tz, Valvivio.ValdaViaGroupAccessLevel)
-                        Dim eglID As Guid = egl.ID
-                        Dim eglToRemove As AuroraValdaViaGroupAccessLevel = _valdaViaGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(eglID))
-                        If eglToRemove IsNot Nothing Then _valdaViaGroupAccessLevels.Remove(eglToRemove)
+                For Each item As Object In e.OldItems
+                    If item.GetType = GetType(Valvivio.ValdaViaGroupAccessLevel) Then
+                        Dim vgl As Valvivio.ValdaViaGroupAccessLevel = CType(item, Valvivio.ValdaViaGroupAccessLevel)
+                        Dim vglID As Guid = vgl.ID
+                        Dim vglToRemove As AuroraValdaViaGroupAccessLevel = _valdaViaGroupAccessLevels.FirstOrDefault(Function(x) x.Equals(vglID))
+                        If vglToRemove IsNot Nothing Then _valdaViaGroupAccessLevels.Remove(vglToRemove)
                     End If
                 Next
         End Select
@@ -1609,8 +1606,8 @@ Public Class AuroraSite
                 End If
 
                 If _valdaViaGroupAccessLevels IsNot Nothing Then
-                    For Each egal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
-                        egal.Dispose()
+                    For Each vgal As AuroraValdaViaGroupAccessLevel In _valdaViaGroupAccessLevels
+                        vgal.Dispose()
                     Next
                     _valdaViaGroupAccessLevels.Clear()
                     _valdaViaGroupAccessLevels = Nothing
