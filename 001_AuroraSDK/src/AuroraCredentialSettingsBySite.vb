@@ -204,8 +204,8 @@ Public Class AuroraCredentialSettingsBySite
                 ElseIf _credentialSettings.TemporaryGroup Is Nothing Then
                     _temporaryGroup = Nothing
                 End If
-            Catch sex As SecurityException
-                Throw sex
+            Catch securityEx As SecurityException
+                Throw securityEx
             Catch ex As Exception
                 If _propertyErrors.ContainsKey("TemporaryGroup") Then _propertyErrors("TemporaryGroup") = ex.Message Else _propertyErrors.Add("TemporaryGroup", ex.Message)
             Finally
