@@ -117,7 +117,7 @@ Public Class AuroraPersonOptionalField
     End Function
 
     Friend Sub Synchronize()
-        'This should only be called from the owner AuroraSiteOptionalField object
+        'This should only be called from the owning AuroraPerson or AuroraPersonSettingsBySite object
         'and never for any other reason. 
 
         If _value <> _personOptionalField.Value Then
